@@ -17,7 +17,7 @@ Public Class Resource
         t.Columns.Add("Seq", GetType(Integer))
         t.Columns.Add("Title", GetType(String))
         t.Columns.Add("Content", GetType(String))
-        t.Columns.Add("NewsDate", GetType(Date))
+        t.Columns.Add("NewsDate", GetType(Date)).DateTimeMode = DataSetDateTime.Unspecified
         ds.ReadXml(Server.MapPath("News.xml"), XmlReadMode.IgnoreSchema)
         For Each r As DataRow In t.Select("News_ID <> " & News_ID)
             r.Delete()

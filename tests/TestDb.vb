@@ -1,0 +1,63 @@
+Imports System.Configuration
+Imports System.Windows.Forms
+
+' Test fixtures: rows the tests make, and closing the message boxes the library shows.
+Public Module TestDb
+
+    Public ReadOnly Property ConnectionString As String
+        Get
+            Return ConfigurationManager.AppSettings("ConnectSQLString")
+        End Get
+    End Property
+
+    Private Function Command(ByVal connection As SqlConnection, ByVal sql As String, ByVal values() As Object) As SqlCommand
+        Dim cmd As New SqlCommand(sql, connection)
+        For i As Integer = 0 To values.Length - 1
+            cmd.Parameters.AddWithValue("@p" & i, If(values(i), DBNull.Value))
+        Next
+        Return cmd
+    End Function
+
+    ''' <summary>Runs text with parameters @p0, @p1 … and returns the rows it changed.</summary>
+    Public Function Exec(ByVal sql As String, ByVal ParamArray values() As Object) As Integer
+        Using connection As New SqlConnection(ConnectionString)
+            connection.Open()
+            Return Command(connection, sql, values).ExecuteNonQuery()
+        End Using
+    End Function
+
+    Public Function Scalar(ByVal sql As String, ByVal ParamArray values() As Object) As Object
+        Using connection As New SqlConnection(ConnectionString)
+            connection.Open()
+            Return Command(connection, sql, values).ExecuteScalar()
+        End Using
+    End Function
+
+    Public Function Table(ByVal sql As String, ByVal ParamArray values() As Object) As DataTable
+        Using connection As New SqlConnection(ConnectionString)
+            Dim result As New DataTable
+            Call New SqlDataAdapter(Command(connection, sql, values)).Fill(result)
+            Return result
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Runs action while a timer on this thread closes every form it finds, and returns how many
+    ''' it closed (the library shows MessageBox on some paths).
+    ''' </summary>
+    Public Function ClosingMessageBoxes(ByVal action As Action) As Integer
+        Dim closed As Integer = 0
+        Using timer As New Timer With {.Interval = 200}
+            AddHandler timer.Tick, Sub()
+                                       For Each form As Form In New List(Of Form)(Application.OpenForms.Cast(Of Form)())
+                                           form.Close()
+                                           closed += 1
+                                       Next
+                                   End Sub
+            timer.Start()
+            action()
+        End Using
+        Return closed
+    End Function
+
+End Module
