@@ -163,12 +163,14 @@ CREATE TABLE Programs (
   ProgramName varchar(50),
   RunAt varchar(20) NOT NULL DEFAULT 'WIN');
 
+-- A user's rights go with the user (SY110 deletes or renumbers users).
 CREATE TABLE UserAuthority (
   UserID varchar(10) NOT NULL,
   ProgramID varchar(10) NOT NULL,
-  Running tinyint(1) NOT NULL DEFAULT 1,
+  Running tinyint(1) DEFAULT 1,
   PRIMARY KEY (UserID, ProgramID),
-  CONSTRAINT FK_UserAuthority_Users FOREIGN KEY (UserID) REFERENCES Users (UserID),
+  CONSTRAINT FK_UserAuthority_Users FOREIGN KEY (UserID) REFERENCES Users (UserID)
+    ON DELETE CASCADE ON UPDATE CASCADE,
   CONSTRAINT FK_UserAuthority_Programs FOREIGN KEY (ProgramID) REFERENCES Programs (ProgramID));
 
 CREATE TABLE SetParameter (
@@ -223,11 +225,20 @@ BEGIN
   SELECT s.ParName, s.ParValue FROM SetParameter s WHERE s.ParName = ParName;
 END//
 
--- Ends with the INSERT, so the caller sees 1 row changed whether the parameter was there or not.
+-- Sets one parameter, adding it when missing; one statement runs, so the caller sees 1 row
+-- changed (with the client's found-rows flag, as SQL Server counts an unchanged UPDATE).
+CREATE OR REPLACE PROCEDURE acc_SetParameter(pName varchar(50), pValue varchar(255))
+BEGIN
+  IF EXISTS (SELECT 1 FROM SetParameter WHERE ParName = pName) THEN
+    UPDATE SetParameter SET ParValue = pValue WHERE ParName = pName;
+  ELSE
+    INSERT INTO SetParameter (ParName, ParValue) VALUES (pName, pValue);
+  END IF;
+END//
+
 CREATE OR REPLACE PROCEDURE sp_ParamUpdate(ParName varchar(50), ParValue varchar(255))
 BEGIN
-  DELETE FROM SetParameter WHERE SetParameter.ParName = ParName;
-  INSERT INTO SetParameter (ParName, ParValue) VALUES (ParName, ParValue);
+  CALL acc_SetParameter(ParName, ParValue);
 END//
 
 CREATE OR REPLACE PROCEDURE sp_ParamSelect(ParName varchar(50), OUT ParValue varchar(255))
@@ -255,12 +266,11 @@ CREATE OR REPLACE PROCEDURE sp_UpdateAccData(DateStyle varchar(10), VouEncode va
   Year varchar(10), Mon varchar(10), Cur varchar(10), a1111 varchar(20), a3351 varchar(20),
   a3352 varchar(20), a3353 varchar(20), Start varchar(10))
 BEGIN
-  DELETE FROM SetParameter WHERE ParName IN ('accDateStyle', 'accVouEncode', 'accYear', 'accMon',
-    'accCur', 'acc1111', 'acc3351', 'acc3352', 'acc3353', 'accStart');
-  INSERT INTO SetParameter (ParName, ParValue) VALUES ('accDateStyle', DateStyle),
-    ('accVouEncode', VouEncode), ('accYear', Year), ('accMon', Mon), ('accCur', Cur),
-    ('acc1111', a1111), ('acc3351', a3351), ('acc3352', a3352), ('acc3353', a3353),
-    ('accStart', Start);
+  CALL acc_SetParameter('accDateStyle', DateStyle); CALL acc_SetParameter('accVouEncode', VouEncode);
+  CALL acc_SetParameter('accYear', Year); CALL acc_SetParameter('accMon', Mon);
+  CALL acc_SetParameter('accCur', Cur); CALL acc_SetParameter('acc1111', a1111);
+  CALL acc_SetParameter('acc3351', a3351); CALL acc_SetParameter('acc3352', a3352);
+  CALL acc_SetParameter('acc3353', a3353); CALL acc_SetParameter('accStart', Start);
 END//
 
 CREATE OR REPLACE PROCEDURE sp_SelectCompanyData()
@@ -287,20 +297,18 @@ CREATE OR REPLACE PROCEDURE sp_UpdateCompanyData(UnifyNo varchar(20), AttribName
   IndustryID varchar(200), Boss varchar(200), Email varchar(200), Site varchar(200),
   UseHyperWeb varchar(10))
 BEGIN
-  DELETE FROM SetParameter WHERE ParName IN ('comUnifyNo', 'comAttribName', 'comAddress',
-    'comTaxNo', 'comTel', 'comFax', 'comIndustryID', 'comBoss', 'comEmail', 'comSite',
-    'comUseHyperWeb');
-  INSERT INTO SetParameter (ParName, ParValue) VALUES ('comUnifyNo', UnifyNo),
-    ('comAttribName', AttribName), ('comAddress', Address), ('comTaxNo', TaxNo), ('comTel', Tel),
-    ('comFax', Fax), ('comIndustryID', IndustryID), ('comBoss', Boss), ('comEmail', Email),
-    ('comSite', Site), ('comUseHyperWeb', UseHyperWeb);
+  CALL acc_SetParameter('comUnifyNo', UnifyNo); CALL acc_SetParameter('comAttribName', AttribName);
+  CALL acc_SetParameter('comAddress', Address); CALL acc_SetParameter('comTaxNo', TaxNo);
+  CALL acc_SetParameter('comTel', Tel); CALL acc_SetParameter('comFax', Fax);
+  CALL acc_SetParameter('comIndustryID', IndustryID); CALL acc_SetParameter('comBoss', Boss);
+  CALL acc_SetParameter('comEmail', Email); CALL acc_SetParameter('comSite', Site);
+  CALL acc_SetParameter('comUseHyperWeb', UseHyperWeb);
 END//
 
 CREATE OR REPLACE PROCEDURE sp_UpdateCompanyData2(CompanyName varchar(200), RegisterCode varchar(200))
 BEGIN
-  DELETE FROM SetParameter WHERE ParName IN ('comCompanyName', 'comRegisterCode');
-  INSERT INTO SetParameter (ParName, ParValue) VALUES ('comCompanyName', CompanyName),
-    ('comRegisterCode', RegisterCode);
+  CALL acc_SetParameter('comCompanyName', CompanyName);
+  CALL acc_SetParameter('comRegisterCode', RegisterCode);
 END//
 
 CREATE OR REPLACE PROCEDURE sp_DataCount()

@@ -87,7 +87,7 @@ Public Class SY130
         sb.Append("FROM UserAuthority INNER JOIN Programs ON UserAuthority.ProgramID = Programs.ProgramID ")
         sb.Append("INNER JOIN Modules ON Left(UserAuthority.ProgramID,2) = Modules.ModuleID ")
         sb.Append("WHERE UserID>=@BegID And UserID<=@EndID ")
-        If mStrUserName <> "" Then sb.Append("AND UserName LIKE @UserName ")
+        If mStrUserName <> "" Then sb.Append("AND UserAuthority.UserID IN (SELECT UserID FROM Users WHERE UserName LIKE @UserName) ")
         If mStrBegModuleID <> "" Then sb.Append("AND ModuleID>=@BegModuleID ")
         If mStrEndModuleID <> "" Then sb.Append("AND ModuleID<=@EndModuleID ")
         If mStrModuleName <> "" Then sb.Append("AND ModuleName LIKE @ModuleName ")

@@ -10,7 +10,7 @@ Public Class CoreDbTests
         Return users
     End Function
 
-    Private Const RunAt As String = "W"
+    Private Const RunAt As String = "WIN"
 
     <Fact>
     Public Sub ConnectionStringPointsAtTheLocalServer()
