@@ -487,3 +487,516 @@ END//
 DELIMITER ;
 
 -- ==== Vouchers, bills, bank, year end, reports (second part) ====
+-- ACCDAL schema, part 2: vouchers, bills, bank slips, drafts, balances, purchase/delivery checks,
+-- and the procedures for vouchers, bills, bank, year end and reports. Loads after ACCDAL.sql.
+-- Balance sign rule (AccDataHelper.VouPost): items starting "1"-"3" D-C, others C-D.
+-- AccBalance: Year = Western yyyy, Mon "01".."12" = the month's postings, "00" = the opening the
+-- year-end close carried in. AccItemDetail holds the openings of every year before the first
+-- carried one.
+SET NAMES utf8mb4 COLLATE utf8mb4_unicode_ci;
+
+CREATE OR REPLACE TABLE AccVoucher (
+  VoucherID varchar(12) NOT NULL PRIMARY KEY, VoucherType varchar(1), VoucherDate datetime,
+  Status varchar(1), SysUser varchar(10), SysDate datetime, AppUser varchar(10), AppDate datetime,
+  Amount decimal(15,2) DEFAULT 0, Notes varchar(200), Source varchar(50), VouCount int,
+  KEY (VoucherDate));
+CREATE OR REPLACE TABLE AccVoucherDetail (
+  VoucherID varchar(12) NOT NULL, SEQ int NOT NULL, ItemID varchar(12), DepNo varchar(10),
+  Notes varchar(200), DAmount decimal(15,2) DEFAULT 0, CAmount decimal(15,2) DEFAULT 0,
+  Number varchar(12), PRIMARY KEY (VoucherID, SEQ), KEY (ItemID));
+CREATE OR REPLACE TABLE AccBilling (
+  Type varchar(1) NOT NULL, BillingID varchar(12) NOT NULL, BillingDate datetime,
+  CustomerID varchar(8), SupplierID varchar(8), AccountID varchar(10), BankID varchar(8),
+  AccountNo varchar(30), DueDate datetime, Amount decimal(15,2) DEFAULT 0, DepNo varchar(10),
+  BillingKind varchar(1), PreCashDay datetime, Status varchar(1), Notes varchar(200),
+  SysUser varchar(10), SysDate datetime, TrunVou tinyint(1) DEFAULT 0,
+  PRIMARY KEY (Type, BillingID));
+CREATE OR REPLACE TABLE AccBillingDetail (
+  Type varchar(1) NOT NULL, BillingID varchar(12) NOT NULL, Kind varchar(1) NOT NULL,
+  MoveDate datetime, VoucherID varchar(12), Notes varchar(200), SysUser varchar(10),
+  SysDate datetime DEFAULT CURRENT_TIMESTAMP, PRIMARY KEY (Type, BillingID, Kind));
+CREATE OR REPLACE TABLE VoucMasterTemp (
+  VoucID varchar(10) NOT NULL PRIMARY KEY, VoucDate varchar(10), VoucDRAmount int DEFAULT 0,
+  VoucCRAmount int DEFAULT 0, VoucType varchar(10), Status varchar(1), TranVoucID varchar(10),
+  UserNo varchar(10));
+CREATE OR REPLACE TABLE VoucDetailTemp (
+  VoucID varchar(10) NOT NULL, VoucItem varchar(10) NOT NULL, AccItemID varchar(12),
+  DRAmount int DEFAULT 0, CRAmount int DEFAULT 0, Description varchar(100), ModUser varchar(10),
+  TranVoucID varchar(10), PRIMARY KEY (VoucID, VoucItem));
+CREATE OR REPLACE TABLE VoucMaster (
+  VoucID varchar(10) NOT NULL PRIMARY KEY, VoucDate varchar(10), VoucDRAmount int DEFAULT 0,
+  VoucCRAmount int DEFAULT 0, VoucType varchar(10), VoucTempID varchar(10), UserNo varchar(10));
+CREATE OR REPLACE TABLE VoucDetail (
+  VoucID varchar(10) NOT NULL, VoucItem varchar(3) NOT NULL, AccItemID varchar(12),
+  DRAmount int DEFAULT 0, CRAmount int DEFAULT 0, Description varchar(40), UserNo varchar(10),
+  PRIMARY KEY (VoucID, VoucItem));
+-- Bank slip: Type I = deposit, O = withdrawal; ItemID is the slip's other item.
+CREATE OR REPLACE TABLE BankFund (
+  Type varchar(1) NOT NULL, FundID varchar(12) NOT NULL, FundDate datetime,
+  AccountID varchar(10), ItemID varchar(12), DepNo varchar(10), Amount decimal(15,2) DEFAULT 0,
+  Notes varchar(200), SysUser varchar(10), SysDate datetime, VoucherID varchar(12),
+  PRIMARY KEY (Type, FundID));
+CREATE OR REPLACE TABLE AccBalance (
+  Year varchar(4) NOT NULL, Mon varchar(2) NOT NULL, ItemID varchar(12) NOT NULL,
+  DepNo varchar(10) NOT NULL DEFAULT '', DAMT decimal(15,2) DEFAULT 0,
+  CAMT decimal(15,2) DEFAULT 0, Bal decimal(15,2) DEFAULT 0,
+  PRIMARY KEY (Year, Mon, ItemID, DepNo));
+CREATE OR REPLACE TABLE Purchase (
+  PurchaseID varchar(12) NOT NULL PRIMARY KEY, PurchaseDate datetime, PurchaseProperty varchar(1),
+  SupplierID varchar(8), InvoiceNo varchar(10), TaxType varchar(1),
+  SubTotal decimal(15,2) DEFAULT 0, ValueAddTax decimal(15,2) DEFAULT 0,
+  Amount decimal(15,2) DEFAULT 0);
+CREATE OR REPLACE TABLE PurchaseDetail (
+  PurchaseID varchar(12) NOT NULL, SEQ int NOT NULL, Amount decimal(15,2) DEFAULT 0,
+  PRIMARY KEY (PurchaseID, SEQ));
+CREATE OR REPLACE TABLE Delivery (
+  DeliveryID varchar(12) NOT NULL PRIMARY KEY, DeliveryDate datetime, CustomerID varchar(8),
+  InvoiceNo varchar(10), TaxType varchar(1), SubTotal decimal(15,2) DEFAULT 0,
+  ValueAddTax decimal(15,2) DEFAULT 0, Amount decimal(15,2) DEFAULT 0);
+CREATE OR REPLACE TABLE DeliveryDetail (
+  DeliveryID varchar(12) NOT NULL, SEQ int NOT NULL, Amount decimal(15,2) DEFAULT 0,
+  PRIMARY KEY (DeliveryID, SEQ));
+
+DELIMITER //
+
+-- ---------- helpers ----------
+CREATE OR REPLACE FUNCTION fnPar(n varchar(50)) RETURNS varchar(200) READS SQL DATA
+RETURN IFNULL((SELECT MAX(s.ParValue) FROM SetParameter s WHERE s.ParName = n), '')//
+
+CREATE OR REPLACE FUNCTION fnBal(i varchar(12), d decimal(18,2), c decimal(18,2))
+RETURNS decimal(18,2) DETERMINISTIC
+RETURN IF(LEFT(i,1) BETWEEN '1' AND '3', IFNULL(d,0) - IFNULL(c,0), IFNULL(c,0) - IFNULL(d,0))//
+
+-- Date text as the code sends it (culture short date, ISO, with or without time) to DATE.
+CREATE OR REPLACE FUNCTION fnDate(s varchar(40)) RETURNS date DETERMINISTIC
+BEGIN
+  DECLARE y, m, d int; DECLARE us int DEFAULT LOCATE('/', s) > 0;
+  SET s = REPLACE(REPLACE(TRIM(SUBSTRING_INDEX(TRIM(s), ' ', 1)), '/', '-'), '.', '-');
+  IF s REGEXP '^[0-9]{4}-[0-9]{1,2}-[0-9]{1,2}$' THEN
+    SET y = SUBSTRING_INDEX(s,'-',1), m = SUBSTRING_INDEX(SUBSTRING_INDEX(s,'-',2),'-',-1),
+        d = SUBSTRING_INDEX(s,'-',-1);
+  ELSEIF s REGEXP '^[0-9]{1,2}-[0-9]{1,2}-[0-9]{4}$' THEN
+    SET y = SUBSTRING_INDEX(s,'-',-1), m = SUBSTRING_INDEX(s,'-',1),
+        d = SUBSTRING_INDEX(SUBSTRING_INDEX(s,'-',2),'-',-1);
+    IF NOT us THEN SET y = m, m = d, d = y, y = SUBSTRING_INDEX(s,'-',-1); END IF;
+  ELSEIF s REGEXP '^[0-9]{8}$' THEN SET y = LEFT(s,4), m = SUBSTR(s,5,2), d = RIGHT(s,2);
+  ELSE RETURN NULL;
+  END IF;
+  IF y < 1000 OR m NOT BETWEEN 1 AND 12 OR d < 1
+     OR d > DAY(LAST_DAY(MAKEDATE(y,1) + INTERVAL m - 1 MONTH)) THEN RETURN NULL; END IF;
+  RETURN MAKEDATE(y,1) + INTERVAL m - 1 MONTH + INTERVAL d - 1 DAY;
+END//
+
+-- ROC date text ("113-03-05", "113/3/5", "1130305"; a Western year is shifted) to "yyymmdd".
+CREATE OR REPLACE FUNCTION fnRocDate(s varchar(40)) RETURNS varchar(7) DETERMINISTIC
+BEGIN
+  DECLARE y int; DECLARE m, d varchar(10);
+  SET s = REPLACE(REPLACE(TRIM(SUBSTRING_INDEX(TRIM(s), ' ', 1)), '/', '-'), '.', '-');
+  IF s REGEXP '^[0-9]{1,4}-[0-9]{1,2}-[0-9]{1,2}$' THEN
+    SET y = SUBSTRING_INDEX(s,'-',1), m = SUBSTRING_INDEX(SUBSTRING_INDEX(s,'-',2),'-',-1),
+        d = SUBSTRING_INDEX(s,'-',-1);
+  ELSEIF s REGEXP '^[0-9]{6,8}$' THEN
+    SET y = LEFT(s, LENGTH(s) - 4), m = SUBSTR(s, -4, 2), d = RIGHT(s, 2);
+  ELSE RETURN NULL;
+  END IF;
+  IF y > 1911 THEN SET y = y - 1911; END IF;
+  IF y < 1 OR m NOT BETWEEN 1 AND 12 OR d NOT BETWEEN 1 AND 31 THEN RETURN NULL; END IF;
+  RETURN CONCAT(LPAD(y,3,'0'), LPAD(m,2,'0'), LPAD(d,2,'0'));
+END//
+
+-- Next formal (tmp = 0: VoucMaster) or draft (tmp = 1: VoucMasterTemp) number: yyymmdd + 001..999.
+CREATE OR REPLACE FUNCTION fnNextVouc(s varchar(40), tmp int) RETURNS varchar(10) READS SQL DATA
+BEGIN
+  DECLARE p varchar(7) DEFAULT fnRocDate(s);
+  DECLARE n int;
+  IF tmp = 1 THEN
+    SELECT IFNULL(MAX(CAST(RIGHT(t.VoucID,3) AS unsigned)),0) + 1 INTO n
+      FROM VoucMasterTemp t WHERE t.VoucID LIKE CONCAT(p,'___');
+  ELSE
+    SELECT IFNULL(MAX(CAST(RIGHT(t.VoucID,3) AS unsigned)),0) + 1 INTO n
+      FROM VoucMaster t WHERE t.VoucID LIKE CONCAT(p,'___');
+  END IF;
+  IF n > 999 THEN SIGNAL SQLSTATE '45000' SET MESSAGE_TEXT = 'no voucher number left for that day'; END IF;
+  RETURN CONCAT(p, LPAD(n,3,'0'));
+END//
+
+-- Voucher lines plus, for cash vouchers (type <> 3), each line mirrored onto the cash item
+-- (acc1111) with debit and credit swapped, as PRT100 shows them "with cash".
+CREATE OR REPLACE VIEW vVouLine AS
+  SELECT v.VoucherID, v.VoucherDate, v.VoucherType, d.SEQ, 0 AS Cash, d.ItemID,
+         IFNULL(d.DepNo,'') AS DepNo, d.Notes, IFNULL(d.DAmount,0) AS DAmount,
+         IFNULL(d.CAmount,0) AS CAmount, d.Number
+    FROM AccVoucher v JOIN AccVoucherDetail d ON d.VoucherID = v.VoucherID
+  UNION ALL
+  SELECT v.VoucherID, v.VoucherDate, v.VoucherType, d.SEQ, 1, fnPar('acc1111'),
+         IFNULL(d.DepNo,''), d.Notes, IFNULL(d.CAmount,0), IFNULL(d.DAmount,0), d.Number
+    FROM AccVoucher v JOIN AccVoucherDetail d ON d.VoucherID = v.VoucherID
+   WHERE IFNULL(v.VoucherType,'') <> '3'//
+
+-- tOpen(ItemID, DepNo, D, C): the opening of year pY (Mon "00", or AccItemDetail before the first
+-- carried year) plus AccBalance months up to pM, plus the voucher lines from 1 January of pY
+-- to the day before pBeg (when pBeg is given).
+CREATE OR REPLACE PROCEDURE p2Open(pY varchar(4), pM varchar(2), pBeg date)
+BEGIN
+  DROP TEMPORARY TABLE IF EXISTS tOpen;
+  CREATE TEMPORARY TABLE tOpen AS
+    SELECT b.ItemID, b.DepNo, b.DAMT AS D, b.CAMT AS C FROM AccBalance b
+     WHERE b.Year = pY AND b.Mon <= pM
+    UNION ALL
+    SELECT i.ItemID, IFNULL(i.DepNo,''), IFNULL(i.DBalance,0), IFNULL(i.CBalance,0)
+      FROM AccItemDetail i
+     WHERE pM >= '00' AND NOT EXISTS (SELECT 1 FROM AccBalance z WHERE z.Mon = '00' AND z.Year <= pY)
+    UNION ALL
+    SELECT l.ItemID, l.DepNo, l.DAmount, l.CAmount FROM vVouLine l
+     WHERE pBeg IS NOT NULL AND l.VoucherDate >= CONCAT(pY,'-01-01') AND DATE(l.VoucherDate) < pBeg;
+END//
+
+-- ---------- vouchers, bills, bank, year end ----------
+CREATE OR REPLACE PROCEDURE sp_GetNewAccVoucIDNew(VoucDate varchar(20))
+  SELECT fnNextVouc(VoucDate, 0) AS VoucID//
+
+CREATE OR REPLACE PROCEDURE sp_GetNewAccVoucIDforTemp(VoucDate varchar(20))
+  SELECT fnNextVouc(VoucDate, 1) AS VoucID//
+
+-- Lines of a voucher still to post: none once posted (Status 2) or dated on or before the last
+-- close (accCloseDate), whose balances the close already wrote.
+CREATE OR REPLACE PROCEDURE sp_GetVouNoPostData(VouID varchar(12))
+  SELECT v.VoucherDate, d.ItemID, IFNULL(d.DepNo,'') AS DepNo, IFNULL(d.DAmount,0) AS DAmount,
+         IFNULL(d.CAmount,0) AS CAmount, v.VoucherType
+    FROM AccVoucher v JOIN AccVoucherDetail d ON d.VoucherID = v.VoucherID
+   WHERE v.VoucherID = VouID AND IFNULL(v.Status,'') <> '2'
+     AND (fnDate(fnPar('accCloseDate')) IS NULL OR DATE(v.VoucherDate) > fnDate(fnPar('accCloseDate')))
+   ORDER BY d.SEQ//
+
+-- Adds the amounts to the month's row (made when missing). REPLACE always reports a changed row.
+CREATE OR REPLACE PROCEDURE sp_UpdateBalance(Year varchar(4), Mon varchar(2), ItemID varchar(12),
+  DepNo varchar(10), DAMT decimal(18,2), CAMT decimal(18,2), Bal decimal(18,2))
+BEGIN
+  DECLARE d, c, b decimal(18,2);
+  SET DepNo = IFNULL(DepNo,''), Mon = LPAD(Mon,2,'0');
+  SELECT IFNULL(SUM(a.DAMT),0), IFNULL(SUM(a.CAMT),0), IFNULL(SUM(a.Bal),0) INTO d, c, b
+    FROM AccBalance a WHERE a.Year = Year AND a.Mon = Mon AND a.ItemID = ItemID AND a.DepNo = DepNo;
+  REPLACE INTO AccBalance (Year, Mon, ItemID, DepNo, DAMT, CAMT, Bal)
+    VALUES (Year, Mon, ItemID, DepNo, d + IFNULL(DAMT,0), c + IFNULL(CAMT,0), b + IFNULL(Bal,0));
+END//
+
+-- Writes (sets) the row: the close recomputes whole rows, so nothing is added twice.
+CREATE OR REPLACE PROCEDURE sp_AccBalanceAddNew(Year varchar(4), Mon varchar(2), ItemID varchar(12),
+  DepNo varchar(10), DebitAMT decimal(18,2), CreditAMT decimal(18,2), Balance decimal(18,2))
+  REPLACE INTO AccBalance (Year, Mon, ItemID, DepNo, DAMT, CAMT, Bal)
+    VALUES (Year, LPAD(Mon,2,'0'), ItemID, IFNULL(DepNo,''), IFNULL(DebitAMT,0),
+            IFNULL(CreditAMT,0), IFNULL(Balance,0))//
+
+-- Unconverted bank slip with its account's item; a slip already made into a voucher gives none.
+CREATE OR REPLACE PROCEDURE sp_GetFundData(FundType varchar(1), FundID varchar(12))
+  SELECT f.FundDate, IFNULL(f.SysUser,'') AS SysUser, IFNULL(f.SysDate, NOW()) AS SysDate,
+         IFNULL(f.Amount,0) AS Amount, f.Type, f.FundID, a.ItemID AS ACItemID, f.ItemID,
+         IFNULL(f.DepNo,'') AS DepNo, IFNULL(f.Notes,'') AS Notes
+    FROM BankFund f LEFT JOIN BankAccount a ON a.AccountID = f.AccountID
+   WHERE f.Type = FundType AND f.FundID = FundID AND IFNULL(f.VoucherID,'') = ''//
+
+CREATE OR REPLACE PROCEDURE sp_BankAccountBal(Kind varchar(1), AccountID varchar(10), Amount decimal(18,2))
+  UPDATE BankAccount b
+     SET b.EndBalance = IFNULL(b.EndBalance,0) + IF(Kind = 'R', 1, -1) * IFNULL(Amount,0)
+   WHERE b.AccountID = AccountID AND Kind IN ('R','P')//
+
+CREATE OR REPLACE PROCEDURE sp_SelectVoucherDetail(VoucherID varchar(12))
+  SELECT d.VoucherID, d.SEQ, d.ItemID, i.ItemChineseName, d.DepNo, p.DepName, d.Notes,
+         d.DAmount, d.CAmount, d.Number
+    FROM AccVoucherDetail d LEFT JOIN AccItem i ON i.ItemID = d.ItemID
+         LEFT JOIN Department p ON p.DepNo = d.DepNo
+   WHERE d.VoucherID = VoucherID ORDER BY d.SEQ//
+
+CREATE OR REPLACE PROCEDURE sp_SelectRecordDetail(RecordID varchar(12))
+  SELECT r.RecordID, r.SEQ, r.ItemID, i.ItemChineseName, r.DepNo, p.DepName, r.Notes,
+         r.DAmount, r.CAmount
+    FROM AccRecordDetail r LEFT JOIN AccItem i ON i.ItemID = r.ItemID
+         LEFT JOIN Department p ON p.DepNo = r.DepNo
+   WHERE r.RecordID = RecordID ORDER BY r.SEQ//
+
+-- Kind empty or NULL: every movement of the bill.
+CREATE OR REPLACE PROCEDURE sp_SelectBillingDetail(BillingType varchar(1), BillingID varchar(12), Kind varchar(1))
+  SELECT d.Type, d.BillingID, d.Kind,
+         CASE d.Kind WHEN '1' THEN '未兌' WHEN '2' THEN '託收' WHEN '3' THEN '兌現'
+                     WHEN '4' THEN '退票' WHEN '5' THEN '轉付' END AS MoveKind,
+         d.MoveDate, d.VoucherID, d.Notes, d.SysUser, d.SysDate
+    FROM AccBillingDetail d
+   WHERE d.Type = BillingType AND d.BillingID = BillingID AND (IFNULL(Kind,'') = '' OR d.Kind = Kind)
+   ORDER BY d.Kind//
+
+-- Eight text/decimal columns (GetBillingValue reads them with GetString/GetDecimal).
+CREATE OR REPLACE PROCEDURE sp_GetBillingValue(Type varchar(1), BillingID varchar(12))
+BEGIN
+  IF Type = 'R' THEN
+    SELECT b.BillingID, b.CustomerID, c.CustomerAttribName, DATE_FORMAT(b.DueDate,'%Y/%m/%d') AS DueDate,
+           b.Amount, b.AccountID, b.AccountNo, b.Status
+      FROM AccBilling b LEFT JOIN Customer c ON c.CustomerID = b.CustomerID
+     WHERE b.Type = Type AND b.BillingID = BillingID;
+  ELSE
+    SELECT b.BillingID, b.SupplierID, s.SupplierAttribName, DATE_FORMAT(b.DueDate,'%Y/%m/%d') AS DueDate,
+           b.Amount, b.AccountID, b.AccountNo, b.Status
+      FROM AccBilling b LEFT JOIN Supplier s ON s.SupplierID = b.SupplierID
+     WHERE b.Type = Type AND b.BillingID = BillingID;
+  END IF;
+END//
+
+-- Month rows as VouPost posts them, for every voucher up to the close date (and the posted ones
+-- later in that month, already in the balances): the line on its item; lines of items above "3"
+-- again on acc3353 (Bal C-D); lines of cash vouchers (type <> 3) on the cash item acc1111
+-- (type 2: C = line's D, Bal -D; else D = line's C, Bal +C). sp_AccBalanceAddNew sets each row.
+CREATE OR REPLACE PROCEDURE sp_SelectVoucherBal(CloseDate varchar(40))
+BEGIN
+  DECLARE cd date DEFAULT fnDate(CloseDate);
+  SELECT DATE_FORMAT(x.VoucherDate,'%Y') AS YY, DATE_FORMAT(x.VoucherDate,'%m') AS MM,
+         x.ItemID, x.DepNo, CAST(SUM(x.D) AS decimal(18,2)) AS DAMT,
+         CAST(SUM(x.C) AS decimal(18,2)) AS CAMT, CAST(SUM(x.B) AS decimal(18,2)) AS Bal
+    FROM (SELECT v.VoucherDate, IFNULL(d.DepNo,'') AS DepNo,
+                 CASE n.k WHEN 1 THEN d.ItemID WHEN 2 THEN fnPar('acc3353') ELSE fnPar('acc1111') END AS ItemID,
+                 CASE WHEN n.k < 3 THEN IFNULL(d.DAmount,0) WHEN v.VoucherType = '2' THEN 0
+                      ELSE IFNULL(d.CAmount,0) END AS D,
+                 CASE WHEN n.k < 3 THEN IFNULL(d.CAmount,0) WHEN v.VoucherType = '2' THEN IFNULL(d.DAmount,0)
+                      ELSE 0 END AS C,
+                 CASE n.k WHEN 1 THEN fnBal(d.ItemID, d.DAmount, d.CAmount)
+                          WHEN 2 THEN IFNULL(d.CAmount,0) - IFNULL(d.DAmount,0)
+                          ELSE IF(v.VoucherType = '2', -IFNULL(d.DAmount,0), IFNULL(d.CAmount,0)) END AS B
+            FROM AccVoucher v JOIN AccVoucherDetail d ON d.VoucherID = v.VoucherID
+            JOIN (SELECT 1 AS k UNION ALL SELECT 2 UNION ALL SELECT 3) n
+              ON n.k = 1 OR (n.k = 2 AND LEFT(d.ItemID,1) > '3') OR (n.k = 3 AND IFNULL(v.VoucherType,'') <> '3')
+           WHERE DATE(v.VoucherDate) <= cd OR (v.Status = '2' AND DATE(v.VoucherDate) <= LAST_DAY(cd))) x
+   GROUP BY 1, 2, 3, 4 ORDER BY 1, 2, 3, 4;
+END//
+
+-- Closing balances of the balance-sheet items (first digit 1-3) for the close year, to open the
+-- next one; acc3351 and acc3353 are left to sp_GetAddUpBal. DAMT/CAMT hold the net side.
+CREATE OR REPLACE PROCEDURE sp_GetYearBal(CloseDate varchar(40))
+BEGIN
+  DECLARE cd date DEFAULT fnDate(CloseDate);
+  CALL p2Open(YEAR(cd), LPAD(MONTH(cd),2,'0'), NULL);
+  SELECT t.ItemID, t.DepNo, GREATEST(t.b,0) AS DAMT, GREATEST(-t.b,0) AS CAMT, t.b AS Bal
+    FROM (SELECT o.ItemID, o.DepNo, CAST(SUM(o.D - o.C) AS decimal(18,2)) AS b FROM tOpen o
+           WHERE LEFT(o.ItemID,1) BETWEEN '1' AND '3'
+             AND o.ItemID NOT IN (fnPar('acc3351'), fnPar('acc3353'))
+           GROUP BY o.ItemID, o.DepNo) t
+   ORDER BY 1, 2;
+END//
+
+-- Per department: acc3351's closing balance with the year's profit or loss (items above "3")
+-- carried into it, i.e. the next year's opening of acc3351 (Bal D-C: a profit lowers it).
+CREATE OR REPLACE PROCEDURE sp_GetAddUpBal(CloseDate varchar(40))
+BEGIN
+  DECLARE cd date DEFAULT fnDate(CloseDate);
+  CALL p2Open(YEAR(cd), LPAD(MONTH(cd),2,'0'), NULL);
+  SELECT t.DepNo, GREATEST(t.b,0) AS DAMT, GREATEST(-t.b,0) AS CAMT, t.b AS Bal
+    FROM (SELECT o.DepNo, CAST(SUM(o.D - o.C) AS decimal(18,2)) AS b FROM tOpen o
+           WHERE o.ItemID = fnPar('acc3351') OR LEFT(o.ItemID,1) > '3'
+           GROUP BY o.DepNo) t
+   ORDER BY 1;
+END//
+
+CREATE OR REPLACE PROCEDURE sp_ClearData(CloseDate varchar(40))
+BEGIN
+  DECLARE cd date DEFAULT fnDate(CloseDate);
+  DELETE d FROM AccVoucherDetail d JOIN AccVoucher v ON v.VoucherID = d.VoucherID
+   WHERE DATE(v.VoucherDate) <= cd;
+  DELETE FROM AccVoucher WHERE DATE(VoucherDate) <= cd;
+END//
+
+-- ---------- reports ----------
+-- Cash journal: lines of receipt (1) and payment (2) vouchers.
+CREATE OR REPLACE PROCEDURE sp_PRT110(BegDate datetime, EndDate datetime, BegDepNo varchar(20), EndDepNo varchar(20))
+  SELECT v.VoucherDate, v.VoucherID, v.VoucherType, d.SEQ, d.ItemID, i.ItemChineseName, d.DepNo,
+         p.DepName, d.Notes, d.DAmount, d.CAmount, d.Number
+    FROM AccVoucher v JOIN AccVoucherDetail d ON d.VoucherID = v.VoucherID
+         LEFT JOIN AccItem i ON i.ItemID = d.ItemID LEFT JOIN Department p ON p.DepNo = d.DepNo
+   WHERE v.VoucherType IN ('1','2') AND DATE(v.VoucherDate) BETWEEN DATE(BegDate) AND DATE(EndDate)
+     AND IFNULL(d.DepNo,'') BETWEEN IFNULL(BegDepNo,'') AND EndDepNo
+   ORDER BY v.VoucherDate, v.VoucherID, d.SEQ//
+
+-- Ledger: lines of the items in range (cash lines included), Bal runs on from the opening.
+CREATE OR REPLACE PROCEDURE sp_PRT120(BegDate datetime, EndDate datetime, BegID varchar(20),
+  EndID varchar(20), BegDepNo varchar(20), EndDepNo varchar(20))
+BEGIN
+  SET BegID = IFNULL(BegID,''), BegDepNo = IFNULL(BegDepNo,'');
+  CALL p2Open(YEAR(BegDate), '00', DATE(BegDate));
+  SELECT l.ItemID, i.ItemChineseName, l.VoucherDate, l.VoucherID, l.VoucherType, l.SEQ, l.DepNo,
+         p.DepName, l.Notes, l.DAmount, l.CAmount, IFNULL(o.b,0) AS BegBal,
+         CAST(IFNULL(o.b,0) + SUM(fnBal(l.ItemID, l.DAmount, l.CAmount)) OVER (PARTITION BY l.ItemID
+              ORDER BY l.VoucherDate, l.VoucherID, l.SEQ, l.Cash ROWS UNBOUNDED PRECEDING) AS decimal(18,2)) AS Bal
+    FROM vVouLine l
+         LEFT JOIN (SELECT t.ItemID, fnBal(t.ItemID, SUM(t.D), SUM(t.C)) AS b FROM tOpen t
+                     WHERE t.DepNo BETWEEN BegDepNo AND EndDepNo GROUP BY t.ItemID) o ON o.ItemID = l.ItemID
+         LEFT JOIN AccItem i ON i.ItemID = l.ItemID LEFT JOIN Department p ON p.DepNo = l.DepNo
+   WHERE DATE(l.VoucherDate) BETWEEN DATE(BegDate) AND DATE(EndDate)
+     AND l.ItemID BETWEEN BegID AND EndID AND l.DepNo BETWEEN BegDepNo AND EndDepNo
+   ORDER BY l.ItemID, l.VoucherDate, l.VoucherID, l.SEQ, l.Cash;
+END//
+
+-- Per item (ByDep = 1: per item and department): opening, period debit and credit, closing.
+CREATE OR REPLACE PROCEDURE p2PRT130(BegDate datetime, EndDate datetime, BegID varchar(20),
+  EndID varchar(20), BegDepNo varchar(20), EndDepNo varchar(20), ByDep int)
+BEGIN
+  SET BegID = IFNULL(BegID,''), BegDepNo = IFNULL(BegDepNo,'');
+  CALL p2Open(YEAR(BegDate), '00', DATE(BegDate));
+  SELECT x.ItemID, MAX(i.ItemChineseName) AS ItemChineseName, x.DepNo, MAX(p.DepName) AS DepName,
+         fnBal(x.ItemID, SUM(x.D0), SUM(x.C0)) AS BegBal, CAST(SUM(x.D) AS decimal(18,2)) AS DAmount,
+         CAST(SUM(x.C) AS decimal(18,2)) AS CAmount,
+         fnBal(x.ItemID, SUM(x.D0 + x.D), SUM(x.C0 + x.C)) AS EndBal
+    FROM (SELECT t.ItemID, IF(ByDep = 1, t.DepNo, '') AS DepNo, t.D AS D0, t.C AS C0, 0 AS D, 0 AS C
+            FROM tOpen t WHERE t.DepNo BETWEEN BegDepNo AND EndDepNo
+          UNION ALL
+          SELECT l.ItemID, IF(ByDep = 1, l.DepNo, ''), 0, 0, l.DAmount, l.CAmount FROM vVouLine l
+           WHERE DATE(l.VoucherDate) BETWEEN DATE(BegDate) AND DATE(EndDate)
+             AND l.DepNo BETWEEN BegDepNo AND EndDepNo) x
+         LEFT JOIN AccItem i ON i.ItemID = x.ItemID LEFT JOIN Department p ON p.DepNo = x.DepNo
+   WHERE x.ItemID BETWEEN BegID AND EndID
+   GROUP BY x.ItemID, x.DepNo ORDER BY x.ItemID, x.DepNo;
+END//
+
+CREATE OR REPLACE PROCEDURE sp_PRT130(BegDate datetime, EndDate datetime, BegID varchar(20),
+  EndID varchar(20), BegDepNo varchar(20), EndDepNo varchar(20))
+  CALL p2PRT130(BegDate, EndDate, BegID, EndID, BegDepNo, EndDepNo, 0)//
+
+CREATE OR REPLACE PROCEDURE sp_PRT130_2(BegDate datetime, EndDate datetime, BegID varchar(20),
+  EndID varchar(20), BegDepNo varchar(20), EndDepNo varchar(20))
+  CALL p2PRT130(BegDate, EndDate, BegID, EndID, BegDepNo, EndDepNo, 1)//
+
+-- Trial balance: period debit and credit per item, and the closing balance on its debit (DBal)
+-- or credit (CBal) side.
+CREATE OR REPLACE PROCEDURE sp_PRT140(BegDate datetime, EndDate datetime, BegDepNo varchar(20), EndDepNo varchar(20))
+BEGIN
+  SET BegDepNo = IFNULL(BegDepNo,'');
+  CALL p2Open(YEAR(BegDate), '00', DATE(BegDate));
+  SELECT y.ItemID, i.ItemChineseName, y.DAmount, y.CAmount, GREATEST(y.n,0) AS DBal,
+         GREATEST(-y.n,0) AS CBal
+    FROM (SELECT x.ItemID, CAST(SUM(x.D) AS decimal(18,2)) AS DAmount,
+                 CAST(SUM(x.C) AS decimal(18,2)) AS CAmount, CAST(SUM(x.D0 + x.D - x.C0 - x.C) AS decimal(18,2)) AS n
+            FROM (SELECT t.ItemID, t.D AS D0, t.C AS C0, 0 AS D, 0 AS C FROM tOpen t
+                   WHERE t.DepNo BETWEEN BegDepNo AND EndDepNo
+                  UNION ALL
+                  SELECT l.ItemID, 0, 0, l.DAmount, l.CAmount FROM vVouLine l
+                   WHERE DATE(l.VoucherDate) BETWEEN DATE(BegDate) AND DATE(EndDate)
+                     AND l.DepNo BETWEEN BegDepNo AND EndDepNo) x
+           GROUP BY x.ItemID) y
+         LEFT JOIN AccItem i ON i.ItemID = y.ItemID
+   ORDER BY y.ItemID;
+END//
+
+-- Income and expense items (first digit above 3) over the period; Bal = C-D.
+CREATE OR REPLACE PROCEDURE sp_PRT150(BegDate datetime, EndDate datetime, BegDepNo varchar(20), EndDepNo varchar(20))
+  SELECT l.ItemID, MAX(i.ItemChineseName) AS ItemChineseName, CAST(SUM(l.DAmount) AS decimal(18,2)) AS DAmount,
+         CAST(SUM(l.CAmount) AS decimal(18,2)) AS CAmount, fnBal(l.ItemID, SUM(l.DAmount), SUM(l.CAmount)) AS Bal
+    FROM vVouLine l LEFT JOIN AccItem i ON i.ItemID = l.ItemID
+   WHERE LEFT(l.ItemID,1) > '3' AND DATE(l.VoucherDate) BETWEEN DATE(BegDate) AND DATE(EndDate)
+     AND l.DepNo BETWEEN IFNULL(BegDepNo,'') AND EndDepNo
+   GROUP BY l.ItemID ORDER BY l.ItemID//
+
+-- Income and expense items: the month (DAMT, CAMT, Bal) and the year to that month (Y…).
+CREATE OR REPLACE PROCEDURE sp_PRT160(Year varchar(4), Mon varchar(2), BegDepNo varchar(20), EndDepNo varchar(20))
+BEGIN
+  SET Mon = LPAD(Mon,2,'0'), BegDepNo = IFNULL(BegDepNo,'');
+  CALL p2Open(Year, Mon, NULL);
+  SELECT x.ItemID, MAX(i.ItemChineseName) AS ItemChineseName, CAST(SUM(x.D) AS decimal(18,2)) AS DAMT,
+         CAST(SUM(x.C) AS decimal(18,2)) AS CAMT, fnBal(x.ItemID, SUM(x.D), SUM(x.C)) AS Bal,
+         CAST(SUM(x.YD) AS decimal(18,2)) AS YDAMT, CAST(SUM(x.YC) AS decimal(18,2)) AS YCAMT,
+         fnBal(x.ItemID, SUM(x.YD), SUM(x.YC)) AS YBal
+    FROM (SELECT t.ItemID, t.DepNo, 0 AS D, 0 AS C, t.D AS YD, t.C AS YC FROM tOpen t
+          UNION ALL
+          SELECT b.ItemID, b.DepNo, b.DAMT, b.CAMT, 0, 0 FROM AccBalance b
+           WHERE b.Year = Year AND b.Mon = Mon) x
+         LEFT JOIN AccItem i ON i.ItemID = x.ItemID
+   WHERE LEFT(x.ItemID,1) > '3' AND x.DepNo BETWEEN BegDepNo AND EndDepNo
+   GROUP BY x.ItemID ORDER BY x.ItemID;
+END//
+
+-- Balances at the end of the month (opening and months so far) of items whose first digit is in
+-- [lo, hi]: PRT161 assets (1), PRT162 liabilities and equity (2-3).
+CREATE OR REPLACE PROCEDURE p2Sheet(Year varchar(4), Mon varchar(2), BegDepNo varchar(20),
+  EndDepNo varchar(20), lo char(1), hi char(1))
+BEGIN
+  CALL p2Open(Year, LPAD(Mon,2,'0'), NULL);
+  SELECT t.ItemID, MAX(i.ItemChineseName) AS ItemChineseName, CAST(SUM(t.D) AS decimal(18,2)) AS DAMT,
+         CAST(SUM(t.C) AS decimal(18,2)) AS CAMT, fnBal(t.ItemID, SUM(t.D), SUM(t.C)) AS Bal
+    FROM tOpen t LEFT JOIN AccItem i ON i.ItemID = t.ItemID
+   WHERE LEFT(t.ItemID,1) BETWEEN lo AND hi AND t.DepNo BETWEEN IFNULL(BegDepNo,'') AND EndDepNo
+   GROUP BY t.ItemID ORDER BY t.ItemID;
+END//
+
+CREATE OR REPLACE PROCEDURE sp_PRT161(Year varchar(4), Mon varchar(2), BegDepNo varchar(20), EndDepNo varchar(20))
+  CALL p2Sheet(Year, Mon, BegDepNo, EndDepNo, '1', '1')//
+
+CREATE OR REPLACE PROCEDURE sp_PRT162(Year varchar(4), Mon varchar(2), BegDepNo varchar(20), EndDepNo varchar(20))
+  CALL p2Sheet(Year, Mon, BegDepNo, EndDepNo, '2', '3')//
+
+-- Span (BegYear/BegMon .. EndYear/EndMon) over AccBalance. How = 0 per item, 1 per item and
+-- department, 2 per item and month. PreBal = balance before the span (the start year's opening
+-- and its earlier months); DAMT, CAMT, Bal = the span's months; EndBal = PreBal + Bal (for How 2
+-- running month by month).
+CREATE OR REPLACE PROCEDURE p2LogBal(BegYear varchar(4), EndYear varchar(4), BegMon varchar(2),
+  EndMon varchar(2), BegDepNo varchar(20), EndDepNo varchar(20), How int)
+BEGIN
+  SET BegYear = IFNULL(NULLIF(BegYear,''), (SELECT IFNULL(MIN(z.Year),'0000') FROM AccBalance z)),
+      EndYear = IFNULL(NULLIF(EndYear,''), '9999'), BegMon = LPAD(IFNULL(NULLIF(BegMon,''),'01'),2,'0'),
+      EndMon = LPAD(IFNULL(NULLIF(EndMon,''),'12'),2,'0'), BegDepNo = IFNULL(BegDepNo,'');
+  CALL p2Open(BegYear, LPAD(GREATEST(BegMon - 1, 0),2,'0'), NULL);
+  DROP TEMPORARY TABLE IF EXISTS tLog;
+  CREATE TEMPORARY TABLE tLog AS
+    SELECT x.ItemID, x.DepNo, x.Year, x.Mon, SUM(x.D0) AS D0, SUM(x.C0) AS C0, SUM(x.D) AS D, SUM(x.C) AS C
+      FROM (SELECT t.ItemID, IF(How = 1, t.DepNo, '') AS DepNo, '' AS Year, '' AS Mon,
+                   t.D AS D0, t.C AS C0, 0 AS D, 0 AS C
+              FROM tOpen t WHERE t.DepNo BETWEEN BegDepNo AND EndDepNo
+            UNION ALL
+            SELECT b.ItemID, IF(How = 1, b.DepNo, ''), IF(How = 2, b.Year, ''), IF(How = 2, b.Mon, ''),
+                   0, 0, b.DAMT, b.CAMT
+              FROM AccBalance b
+             WHERE b.Mon <> '00' AND CONCAT(b.Year, b.Mon) BETWEEN CONCAT(BegYear, BegMon) AND CONCAT(EndYear, EndMon)
+               AND b.DepNo BETWEEN BegDepNo AND EndDepNo) x
+     GROUP BY x.ItemID, x.DepNo, x.Year, x.Mon;
+  SELECT y.* FROM (
+    SELECT g.ItemID, i.ItemChineseName, g.DepNo, p.DepName, g.Year, g.Mon,
+           CAST(SUM(fnBal(g.ItemID, g.D0, g.C0)) OVER w0 AS decimal(18,2)) AS PreBal,
+           CAST(g.D AS decimal(18,2)) AS DAMT, CAST(g.C AS decimal(18,2)) AS CAMT, fnBal(g.ItemID, g.D, g.C) AS Bal,
+           CAST(SUM(fnBal(g.ItemID, g.D0 + g.D, g.C0 + g.C)) OVER (w0 ORDER BY g.Year, g.Mon
+                ROWS UNBOUNDED PRECEDING) AS decimal(18,2)) AS EndBal
+      FROM tLog g LEFT JOIN AccItem i ON i.ItemID = g.ItemID LEFT JOIN Department p ON p.DepNo = g.DepNo
+    WINDOW w0 AS (PARTITION BY g.ItemID, g.DepNo)) y
+   WHERE How <> 2 OR y.Year <> ''
+   ORDER BY y.ItemID, y.DepNo, y.Year, y.Mon;
+END//
+
+CREATE OR REPLACE PROCEDURE sp_PRT170(BegYear varchar(4), EndYear varchar(4), BegMon varchar(2),
+  EndMon varchar(2), BegDepNo varchar(20), EndDepNo varchar(20))
+  CALL p2LogBal(BegYear, EndYear, BegMon, EndMon, BegDepNo, EndDepNo, 0)//
+
+CREATE OR REPLACE PROCEDURE sp_PRT180(BegYear varchar(4), EndYear varchar(4), BegMon varchar(2),
+  EndMon varchar(2), BegDepNo varchar(20), EndDepNo varchar(20))
+  CALL p2LogBal(BegYear, EndYear, BegMon, EndMon, BegDepNo, EndDepNo, 1)//
+
+CREATE OR REPLACE PROCEDURE sp_PRT190(BegYear varchar(4), EndYear varchar(4), BegMon varchar(2),
+  EndMon varchar(2), BegDepNo varchar(20), EndDepNo varchar(20))
+  CALL p2LogBal(BegYear, EndYear, BegMon, EndMon, BegDepNo, EndDepNo, 2)//
+
+-- Purchases in range with their lines' total; ErrorReason: a supplier code not on file.
+CREATE OR REPLACE PROCEDURE sp_CheckPurchase(BegDate datetime, EndDate datetime)
+  SELECT h.PurchaseID, h.PurchaseDate, IFNULL(h.PurchaseProperty,'') AS PurchaseProperty, h.SupplierID,
+         h.InvoiceNo, IFNULL(h.TaxType,'') AS TaxType, IFNULL(h.SubTotal,0) AS SubTotal,
+         IFNULL(h.ValueAddTax,0) AS ValueAddTax, IFNULL(h.Amount,0) AS Amount,
+         CAST(IFNULL((SELECT SUM(d.Amount) FROM PurchaseDetail d WHERE d.PurchaseID = h.PurchaseID),0)
+              AS decimal(18,2)) AS DetailAmount,
+         CASE WHEN h.PurchaseProperty = '1' AND IFNULL(h.SupplierID,'') <> ''
+               AND NOT EXISTS (SELECT 1 FROM Supplier s WHERE s.SupplierID = h.SupplierID)
+              THEN '廠商代號不存在。' END AS ErrorReason
+    FROM Purchase h
+   WHERE DATE(h.PurchaseDate) BETWEEN DATE(BegDate) AND DATE(EndDate) ORDER BY h.PurchaseID//
+
+CREATE OR REPLACE PROCEDURE sp_CheckDelivery(BegDate datetime, EndDate datetime)
+  SELECT h.DeliveryID, h.DeliveryDate, h.CustomerID, h.InvoiceNo, IFNULL(h.TaxType,'') AS TaxType,
+         IFNULL(h.SubTotal,0) AS SubTotal, IFNULL(h.ValueAddTax,0) AS ValueAddTax, IFNULL(h.Amount,0) AS Amount,
+         CAST(IFNULL((SELECT SUM(d.Amount) FROM DeliveryDetail d WHERE d.DeliveryID = h.DeliveryID),0)
+              AS decimal(18,2)) AS DetailAmount,
+         CASE WHEN IFNULL(h.CustomerID,'') <> ''
+               AND NOT EXISTS (SELECT 1 FROM Customer c WHERE c.CustomerID = h.CustomerID)
+              THEN '客戶代號不存在。' END AS ErrorReason
+    FROM Delivery h
+   WHERE DATE(h.DeliveryDate) BETWEEN DATE(BegDate) AND DATE(EndDate) ORDER BY h.DeliveryID//
+
+DELIMITER ;

@@ -38,15 +38,15 @@ Class Session
     Shared ReadOnly Inv As CultureInfo = CultureInfo.InvariantCulture
     Shared TranIds As Long
     ReadOnly Client As TcpClient, Net As NetworkStream
-    ReadOnly O As New MemoryStream()
+    ReadOnly Buf As New MemoryStream()
     ReadOnly W As BinaryWriter
-    Db As MySqlConnection
-    PacketSize As Integer = 4096
-    TranId As Long
+    Dim Db As MySqlConnection
+    Dim PacketSize As Integer = 4096
+    Dim TranId As Long
     ReadOnly Temps As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
     Sub New(c As TcpClient)
-        Client = c : Net = c.GetStream() : W = New BinaryWriter(O)
+        Client = c : Net = c.GetStream() : W = New BinaryWriter(Buf)
     End Sub
 
     Sub Run()
@@ -111,7 +111,7 @@ Class Session
 
     ' Sends the buffered tokens as type 4 packets; the last, short packet only when final.
     Sub Send(final As Boolean)
-        Dim data = O.ToArray(), pos = 0, room = PacketSize - 8
+        Dim data = Buf.ToArray(), pos = 0, room = PacketSize - 8
         While data.Length - pos > room OrElse (final AndAlso (pos < data.Length OrElse pos = 0))
             Dim n = Math.Min(room, data.Length - pos), last = final AndAlso pos + n = data.Length
             Dim hdr As Byte() = {4, If(last, 1, 0), CByte((n + 8) >> 8), CByte((n + 8) And 255), 0, 0, 1, 0}
@@ -119,8 +119,8 @@ Class Session
             pos += n
             If last Then Exit While
         End While
-        O.SetLength(0)
-        O.Write(data, pos, data.Length - pos)
+        Buf.SetLength(0)
+        Buf.Write(data, pos, data.Length - pos)
     End Sub
 
     ' ---- tokens ----
@@ -213,6 +213,7 @@ Class Session
     End Sub
 
     Sub Exec(sql As String)
+        If Db.State <> ConnectionState.Open Then Db.Close() : Db.Open()
         Using cmd As New MySqlCommand(sql, Db)
             cmd.ExecuteNonQuery()
         End Using
@@ -359,6 +360,7 @@ Class Session
     ' Runs one MariaDB statement, sending its result sets and its row count.
     Sub Run(sql As String, values As List(Of MySqlParameter), inProc As Boolean, count As Boolean)
         Dim tok As Byte = If(inProc, &HFF, &HFD)
+        If Db.State <> ConnectionState.Open Then Db.Close() : Db.Open()
         Using cmd As New MySqlCommand(sql, Db) With {.CommandTimeout = 0}
             If values IsNot Nothing Then
                 For Each v In values
@@ -382,7 +384,7 @@ Class Session
                                 WriteVal(types(i), rd.GetValue(i))
                             Next
                             rows += 1
-                            If O.Length > 65536 Then Send(False)
+                            If Buf.Length > 65536 Then Send(False)
                         End While
                         Done(tok, &H11, &HC1, rows)
                     End If
@@ -404,6 +406,7 @@ Class Session
         Dim res(rd.FieldCount - 1) As TI
         For i = 0 To res.Length - 1
             Dim c = schema(i), t = rd.GetFieldType(i)
+            If c.DataTypeName = "BIT" AndAlso c.ColumnSize = 1 Then t = GetType(Boolean)
             Select Case Type.GetTypeCode(t)
                 Case TypeCode.Boolean : res(i) = New TI(&H68, 1)
                 Case TypeCode.SByte, TypeCode.Byte, TypeCode.Int16, TypeCode.UInt16, TypeCode.Int32 : res(i) = New TI(&H26, 4)

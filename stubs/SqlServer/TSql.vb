@@ -1,7 +1,7 @@
 ' Part of the SQL Server stand-in: turns the T-SQL the library sends into MariaDB statements, and
 ' MariaDB errors into SQL Server's numbers and message shapes.
 Module TSql
-    Const Opts = RegexOptions.IgnoreCase Or RegexOptions.Singleline
+    Const Opts As RegexOptions = RegexOptions.IgnoreCase Or RegexOptions.Singleline
     ReadOnly StmtStart As New Regex("\G[ \t\r\n]*(select|insert|update|delete|create|drop|truncate|declare|set|exec|execute|if|begin|commit|rollback|with|alter)\b", Opts)
     ReadOnly Continues As New Regex("(\b(union|all|into|as|and|or|not|in|exists|then|else|from|where|by|on|join|select|values)|[,(=<>+\-*/)])\s*$", Opts)
 
