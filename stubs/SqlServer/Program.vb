@@ -337,7 +337,7 @@ Class Session
     ' Runs T-SQL text statement by statement; stops at the first error. Returns False after an error.
     Function RunText(sql As String, values As List(Of MySqlParameter), inProc As Boolean) As Boolean
         If Trace Then Console.WriteLine("   sql " & sql)
-        Dim made As New List(Of String)
+        Dim made As New List(Of String), stmt = sql
         Try
             For Each stmt In TSql.Translate(sql)
                 Dim m = Regex.Match(stmt, "^CREATE TEMPORARY TABLE (`#\w+`)")
@@ -349,7 +349,7 @@ Class Session
             Next
             Return True
         Catch ex As MySqlException
-            SendError(ex, sql)
+            SendError(ex, stmt)
             If Not inProc Then Done(&HFD, 2, 0, 0)
             Return False
         Finally
