@@ -129,7 +129,7 @@ Public Class BAS160
             If strCriterial <> "" Then
                 sCmd.Parameters.Add("@Criterial", SqlDbType.VarChar, strCriterial.Length).Value = strCriterial
             End If
-            dr = sCmd.ExecuteReader(CommandBehavior.SequentialAccess)
+            dr = sCmd.ExecuteReader()
             If dr.Read Then
                 If Not TypeOf (dr.Item("MaxID")) Is System.DBNull Then
                     strID = CStr(dr.Item("MaxID")).Trim() '處理右邊空白

@@ -59,8 +59,8 @@ Public Class PRT110
 
             With objCmd
                 .CommandText = "sp_PRT110"
-                .Parameters.Add("@BegDate", SqlDbType.SmallDateTime).Value = mstrBegDate
-                .Parameters.Add("@EndDate", SqlDbType.SmallDateTime).Value = mstrEndDate
+                .Parameters.Add("@BegDate", SqlDbType.DateTime).Value = mstrBegDate
+                .Parameters.Add("@EndDate", SqlDbType.DateTime).Value = mstrEndDate
                 .Parameters.Add("@BegDepNo", SqlDbType.VarChar, 10).Value = mStrBegNo
                 .Parameters.Add("@EndDepNo", SqlDbType.VarChar, 10).Value = mStrEndNo
 

@@ -109,8 +109,8 @@ Public Class PRT120
                 .CommandText = "sp_PRT120"
                 ' The date strings are converted to smalldatetime when the command runs. A value
                 ' that cannot be converted ends up in the catch below.
-                .Parameters.Add("@BegDate", SqlDbType.SmallDateTime).Value = mstrBegDate
-                .Parameters.Add("@EndDate", SqlDbType.SmallDateTime).Value = mstrEndDate
+                .Parameters.Add("@BegDate", SqlDbType.DateTime).Value = mstrBegDate
+                .Parameters.Add("@EndDate", SqlDbType.DateTime).Value = mstrEndDate
                 .Parameters.Add("@BegID", SqlDbType.VarChar, 12).Value = mStrBegID
                 .Parameters.Add("@EndID", SqlDbType.VarChar, 12).Value = mStrEndID
                 .Parameters.Add("@BegDepNo", SqlDbType.VarChar, 10).Value = mStrBegNo

@@ -111,8 +111,8 @@ Public Class PRT130
                 ' Reads the first procedure into a fresh data set, so separate calls never mix
                 ' their rows.
                 .CommandText = "sp_PRT130"
-                .Parameters.Add("@BegDate", SqlDbType.SmallDateTime).Value = mstrBegDate
-                .Parameters.Add("@EndDate", SqlDbType.SmallDateTime).Value = mstrEndDate
+                .Parameters.Add("@BegDate", SqlDbType.DateTime).Value = mstrBegDate
+                .Parameters.Add("@EndDate", SqlDbType.DateTime).Value = mstrEndDate
                 .Parameters.Add("@BegID", SqlDbType.VarChar, 12).Value = mStrBegID
                 .Parameters.Add("@EndID", SqlDbType.VarChar, 12).Value = mStrEndID
                 .Parameters.Add("@BegDepNo", SqlDbType.VarChar, 10).Value = mStrBegNo
@@ -145,8 +145,8 @@ Public Class PRT130
                 ' Sends the same six parameters as CreateDataSet but calls a different procedure.
                 ' That procedure must accept exactly these parameter names and types.
                 .CommandText = "sp_PRT130_2"
-                .Parameters.Add("@BegDate", SqlDbType.SmallDateTime).Value = mstrBegDate
-                .Parameters.Add("@EndDate", SqlDbType.SmallDateTime).Value = mstrEndDate
+                .Parameters.Add("@BegDate", SqlDbType.DateTime).Value = mstrBegDate
+                .Parameters.Add("@EndDate", SqlDbType.DateTime).Value = mstrEndDate
                 .Parameters.Add("@BegID", SqlDbType.VarChar, 12).Value = mStrBegID
                 .Parameters.Add("@EndID", SqlDbType.VarChar, 12).Value = mStrEndID
                 .Parameters.Add("@BegDepNo", SqlDbType.VarChar, 10).Value = mStrBegNo

@@ -67,8 +67,8 @@ Public Class PRT140
 
             With objCmd
                 .CommandText = "sp_PRT140"
-                .Parameters.Add("@BegDate", SqlDbType.SmallDateTime).Value = mstrBegDate
-                .Parameters.Add("@EndDate", SqlDbType.SmallDateTime).Value = mstrEndDate
+                .Parameters.Add("@BegDate", SqlDbType.DateTime).Value = mstrBegDate
+                .Parameters.Add("@EndDate", SqlDbType.DateTime).Value = mstrEndDate
                 .Parameters.Add("@BegDepNo", SqlDbType.VarChar, 10).Value = mStrBegNo
                 .Parameters.Add("@EndDepNo", SqlDbType.VarChar, 10).Value = mStrEndNo
 

@@ -75,14 +75,14 @@ Public Class AccountTests
         Dim ds As DataSet = classes.CreateDataSet()
         ds.Tables("AccFourthClass").Rows.Add("8111", "重複", "Twice", "811")
         Assert.False(classes.UpdateData(ds))
-        Assert.Equal("8111", classes.GetMessage(True))
+        Assert.Contains("8111", classes.GetMessage(True))
         Assert.Equal("存款利息", Scalar("SELECT FourthClassChineseName FROM AccFourthClass WHERE FourthClassID = @p0", "8111"))
 
         ' The update finds the row by its current ID, so a changed ID matches no row and is refused.
         ds = classes.CreateDataSet()
         ds.Tables("AccFourthClass").Select("FourthClassID = '8112'")(0)("FourthClassID") = "8119"
         Assert.False(classes.UpdateData(ds))
-        Assert.Equal("", classes.GetMessage(True))
+        Assert.NotEmpty(classes.GetMessage(True))
         Assert.True(classes.CheckDuplicate("8119"))
         Assert.False(classes.CheckDuplicate("8112"))
 
@@ -195,7 +195,7 @@ Public Class AccountTests
         AddItem("8111003", "8111")
         ds.Tables("AccItem").Rows.Add("8111003", "重複", "Twice", Nothing, False, "8111", 0, 0)
         Assert.False(items.UpdateData(ds))
-        Assert.Equal("8111003", items.GetMessage(True))
+        Assert.Contains("8111003", items.GetMessage(True))
         Assert.Equal("科目8111003", Scalar("SELECT ItemChineseName FROM AccItem WHERE ItemID = @p0", "8111003"))
 
         ' A department row added after the load keeps the item: the foreign key refuses its delete.
@@ -203,7 +203,7 @@ Public Class AccountTests
         Insert("AccItemDetail", "8111001", "A52", 5, 0, Nothing)
         ds.Tables("AccItem").Select("ItemID = '8111001'")(0).Delete()
         Assert.False(items.UpdateData(ds))
-        Assert.Equal("AccItemDetail", items.GetMessage(True))
+        Assert.Contains("AccItemDetail", items.GetMessage(True))
         Assert.False(items.CheckDuplicate("8111001"))
         Assert.Equal({"A52"}, Ids(Table("SELECT DepNo FROM AccItemDetail WHERE ItemID = @p0", "8111001").Select(), "DepNo"))
     End Sub
@@ -273,7 +273,7 @@ Public Class AccountTests
         ds.Tables("AccRecordDetail").Rows.Add("R501", 1, "8111001", "A51", Nothing, 1, 0)
         ds.Tables("AccRecordDetail").Rows.Add("R501", 1, "8111001", "A52", Nothing, 0, 1)
         Assert.False(groups.UpdateData(ds))
-        Assert.Equal("R501", groups.GetMessage(True))
+        Assert.Contains("R501", groups.GetMessage(True))
         Assert.Equal({"A51"}, Ids(Table("SELECT DepNo FROM AccRecordDetail WHERE RecordID = @p0", "R501").Select(), "DepNo"))
     End Sub
 

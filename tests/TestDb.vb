@@ -1,4 +1,5 @@
 Imports System.Configuration
+Imports System.Reflection
 Imports System.Windows.Forms
 
 ' Test fixtures: rows the tests make, and closing the message boxes the library shows.
@@ -59,5 +60,23 @@ Public Module TestDb
         End Using
         Return closed
     End Function
+
+    ''' <summary>
+    ''' Runs action, then puts back the application's configuration: on Mono the first web service
+    ''' client switches the domain to the web configuration, which lacks ConnectSQLString.
+    ''' </summary>
+    Public Sub KeepingAppConfig(ByVal action As Action)
+        Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Static
+        Dim managerField As FieldInfo = GetType(ConfigurationManager).GetField("configSystem", flags)
+        Dim settingsField As FieldInfo = GetType(ConfigurationSettings).GetField("config", flags)
+        Dim managerSystem As Object = managerField.GetValue(Nothing)
+        Dim settingsSystem As Object = settingsField.GetValue(Nothing)
+        Try
+            action()
+        Finally
+            managerField.SetValue(Nothing, managerSystem)
+            settingsField.SetValue(Nothing, settingsSystem)
+        End Try
+    End Sub
 
 End Module

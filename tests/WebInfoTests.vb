@@ -5,35 +5,42 @@ Public Class WebInfoTests
 
     <Fact>
     Public Sub ProductInfoUrlDirectAndAsync()
-        Dim service As New ACCDAL.WSInfo.Resource
-        Dim url As String = service.GetProductInfoUrl()
-        Assert.StartsWith("http://", url)
-        Assert.Equal(url, service.EndGetProductInfoUrl(service.BeginGetProductInfoUrl(Nothing, Nothing)))
+        KeepingAppConfig(
+            Sub()
+                Dim service As New ACCDAL.WSInfo.Resource
+                Dim url As String = service.GetProductInfoUrl()
+                Assert.StartsWith("http://", url)
+                Assert.Equal(url, service.EndGetProductInfoUrl(service.BeginGetProductInfoUrl(Nothing, Nothing)))
+            End Sub)
     End Sub
 
     <Fact>
     Public Sub NewsHoldsTheRowsOfOneId()
-        Dim service As New ACCDAL.WSInfo.Resource
-        Dim news As DataTable = service.GetNews(1).Tables(0)
-        Assert.Equal(2, news.Rows.Count)
-        Assert.All(news.Rows.Cast(Of DataRow), Sub(r) Assert.Equal(1, CInt(r("News_ID"))))
-        Assert.Equal(0, service.GetNews(9).Tables(0).Rows.Count)
-        Dim async As DataSet = service.EndGetNews(service.BeginGetNews(2, Nothing, Nothing))
-        Assert.Equal(1, async.Tables(0).Rows.Count)
+        KeepingAppConfig(
+            Sub()
+                Dim service As New ACCDAL.WSInfo.Resource
+                Dim news As DataTable = service.GetNews(1).Tables(0)
+                Assert.Equal(2, news.Rows.Count)
+                Assert.All(news.Rows.Cast(Of DataRow), Sub(r) Assert.Equal(1, CInt(r("News_ID"))))
+                Assert.Equal(0, service.GetNews(9).Tables(0).Rows.Count)
+                Assert.Equal(1, service.EndGetNews(service.BeginGetNews(2, Nothing, Nothing)).Tables(0).Rows.Count)
+            End Sub)
     End Sub
 
     <Fact>
     Public Sub LicenceServerRefusesAndRegistrationStoresZero()
-        Dim service As New ACCDAL.WSInfo.Resource
-        Assert.False(service.CheckValid("ABC1234567", "公司"))
-        Assert.False(service.EndCheckValid(service.BeginCheckValid("ABC1234567", "公司", Nothing, Nothing)))
-
         Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\\QBoss", False)
         Dim register As New ACCDAL.QBossRegister
         Assert.Equal("1", register.GetQBossValue())
         Dim sy As New ACCDAL.SY150 With {.CompanyName = "測試公司", .RegisterCode = "ABC1234567"}
         sy.UpdateRegisterData2()
-        register.IsValid()
+        KeepingAppConfig(
+            Sub()
+                register.IsValid()
+                Dim service As New ACCDAL.WSInfo.Resource
+                Assert.False(service.CheckValid("ABC1234567", "測試公司"))
+                Assert.False(service.EndCheckValid(service.BeginCheckValid("ABC1234567", "測試公司", Nothing, Nothing)))
+            End Sub)
         Assert.Equal("0", register.GetQBossValue())
     End Sub
 
