@@ -14,7 +14,7 @@ Public Class CoreDbTests
 
     Public Sub New()
         Exec("DELETE FROM Users WHERE UserID IN ('L01', 'R01', 'P01', 'U101', 'U111')")
-        Exec("DELETE FROM Department WHERE DepNo IN ('D01', 'D02', 'D03', 'D12', 'M108', 'M109', 'ZZ9', 'X01')")
+        Exec("DELETE FROM Department WHERE DepNo LIKE 'D0%' OR DepNo IN ('D12', 'M108', 'M109', 'ZZ9', 'X01')")
         Exec("DELETE FROM SetParameter WHERE ParName IN ('testPar', 'testRunner')")
     End Sub
 
