@@ -107,7 +107,7 @@ Public Class PRT120
 
             With objCmd
                 .CommandText = "sp_PRT120"
-                ' The date strings are converted to smalldatetime when the command runs. A value
+                ' The date strings are converted to datetime when the command runs. A value
                 ' that cannot be converted ends up in the catch below.
                 .Parameters.Add("@BegDate", SqlDbType.DateTime).Value = mstrBegDate
                 .Parameters.Add("@EndDate", SqlDbType.DateTime).Value = mstrEndDate
