@@ -740,10 +740,10 @@ BEGIN
   END IF;
 END//
 
--- Month rows as VouPost posts them, for every voucher up to the close date (and the posted ones
--- later in that month, already in the balances): the line on its item; lines of items above "3"
--- again on acc3353 (Bal C-D); lines of cash vouchers (type <> 3) on the cash item acc1111
--- (type 2: C = line's D, Bal -D; else D = line's C, Bal +C). sp_AccBalanceAddNew sets each row.
+-- Month rows as VouPost posts them, for the vouchers of the close date's year up to that date (and
+-- the posted ones later in that month, already in the balances): the line on its item; lines of
+-- items above "3" again on acc3353 (Bal C-D); lines of cash vouchers (type <> 3) on acc3353 once
+-- more (type 2: C = line's D, Bal -D; else D = line's C, Bal +C). sp_AccBalanceAddNew sets each row.
 CREATE OR REPLACE PROCEDURE sp_SelectVoucherBal(CloseDate varchar(40))
 BEGIN
   DECLARE cd date DEFAULT fnDate(CloseDate);
@@ -751,7 +751,7 @@ BEGIN
          x.ItemID, x.DepNo, CAST(SUM(x.D) AS decimal(18,2)) AS DAMT,
          CAST(SUM(x.C) AS decimal(18,2)) AS CAMT, CAST(SUM(x.B) AS decimal(18,2)) AS Bal
     FROM (SELECT v.VoucherDate, IFNULL(d.DepNo,'') AS DepNo,
-                 CASE n.k WHEN 1 THEN d.ItemID WHEN 2 THEN fnPar('acc3353') ELSE fnPar('acc1111') END AS ItemID,
+                 CASE n.k WHEN 1 THEN d.ItemID WHEN 2 THEN fnPar('acc3353') ELSE fnPar('acc3353') END AS ItemID,
                  CASE WHEN n.k < 3 THEN IFNULL(d.DAmount,0) WHEN v.VoucherType = '2' THEN 0
                       ELSE IFNULL(d.CAmount,0) END AS D,
                  CASE WHEN n.k < 3 THEN IFNULL(d.CAmount,0) WHEN v.VoucherType = '2' THEN IFNULL(d.DAmount,0)
@@ -762,7 +762,8 @@ BEGIN
             FROM AccVoucher v JOIN AccVoucherDetail d ON d.VoucherID = v.VoucherID
             JOIN (SELECT 1 AS k UNION ALL SELECT 2 UNION ALL SELECT 3) n
               ON n.k = 1 OR (n.k = 2 AND LEFT(d.ItemID,1) > '3') OR (n.k = 3 AND IFNULL(v.VoucherType,'') <> '3')
-           WHERE DATE(v.VoucherDate) <= cd OR (v.Status = '2' AND DATE(v.VoucherDate) <= LAST_DAY(cd))) x
+           WHERE YEAR(v.VoucherDate) = YEAR(cd)
+             AND (DATE(v.VoucherDate) <= cd OR (v.Status = '2' AND DATE(v.VoucherDate) <= LAST_DAY(cd)))) x
    GROUP BY 1, 2, 3, 4 ORDER BY 1, 2, 3, 4;
 END//
 
@@ -793,12 +794,13 @@ BEGIN
    ORDER BY 1;
 END//
 
+-- The closed vouchers: those of the close date's year up to that date.
 CREATE OR REPLACE PROCEDURE sp_ClearData(CloseDate varchar(40))
 BEGIN
   DECLARE cd date DEFAULT fnDate(CloseDate);
   DELETE d FROM AccVoucherDetail d JOIN AccVoucher v ON v.VoucherID = d.VoucherID
-   WHERE DATE(v.VoucherDate) <= cd;
-  DELETE FROM AccVoucher WHERE DATE(VoucherDate) <= cd;
+   WHERE DATE(v.VoucherDate) BETWEEN MAKEDATE(YEAR(cd),1) AND cd;
+  DELETE FROM AccVoucher WHERE DATE(VoucherDate) BETWEEN MAKEDATE(YEAR(cd),1) AND cd;
 END//
 
 -- ---------- reports ----------

@@ -47,7 +47,7 @@ Public Class VoucherTests
     End Function
 
     Private Shared Function Ids(ByVal rows As IEnumerable(Of DataRow), ByVal ParamArray columns() As String) As String()
-        Return rows.Select(Function(r) String.Join("/", columns.Select(Function(c) If(TypeOf r(c) Is Decimal, CDec(r(c)).ToString("0.##"), CStr(If(r(c), "")).Trim)))).ToArray
+        Return rows.Select(Function(r) String.Join("/", columns.Select(Function(c) If(TypeOf r(c) Is Decimal, CDec(r(c)).ToString("0.##"), r(c).ToString.Trim)))).ToArray
     End Function
 
     Private Shared Function Rows(ByVal sql As String, ByVal ParamArray values() As Object) As DataRow()
@@ -65,7 +65,7 @@ Public Class VoucherTests
     End Function
 
     Private Shared Sub SetPar(ByVal name As String, ByVal value As String)
-        New ACCDAL.Utility().CreateUpdateParValue(name, value)
+        Call New ACCDAL.Utility().CreateUpdateParValue(name, value)
     End Sub
 
     Private Shared Function EndBalance() As Decimal
@@ -81,7 +81,7 @@ Public Class VoucherTests
         For Each v In {"203005010001 3 2030/5/1 5201001 V81 700 0 5101001 V82 0 700", "203005020001 1 2030/5/2 5101001 V81 0 250",
                        "203006010001 3 2030/6/1 5201001 V82 90 0 5101001 V82 0 90"}
             Dim p() As String = v.Split(" "c)
-            Add(ds.Tables("AccVoucher"), "VoucherID", p(0), "VoucherType", p(1), "VoucherDate", CDate(p(2)), "Status", "1", "SysUser", "V8", "Amount", CDec(p(6)) + CDec(p(7)), "Notes", "記" & p(0))
+            Add(ds.Tables("AccVoucher"), "VoucherID", p(0), "VoucherType", p(1), "VoucherDate", CDate(p(2)), "Status", "1", "SysUser", "V8", "Amount", CDec(p(5)) + CDec(p(6)), "Notes", "記" & p(0))
             For i As Integer = 3 To p.Length - 1 Step 4
                 Add(ds.Tables("AccVoucherDetail"), "VoucherID", p(0), "SEQ", (i + 1) \ 4, "ItemID", p(i), "DepNo", p(i + 1), "DAmount", CDec(p(i + 2)), "CAmount", CDec(p(i + 3)))
             Next
@@ -90,7 +90,7 @@ Public Class VoucherTests
 
         vou = New ACCDAL.VOU100 With {.BegID = "203005", .EndID = "203005", .Type = "0"}
         ds = vou.CreateDataSet()
-        Assert.Equal({"203005020001/1", "203005010001/3"}, Ids(ds.Tables("AccVoucher").Select(), "VoucherID", "VoucherType"))
+        Assert.Equal({"203005020001/1", "203005010001/3"}, Ids(ds.Tables("AccVoucher").Rows.Cast(Of DataRow), "VoucherID", "VoucherType"))
         Assert.Equal({"203005010001/1/5201001/租金支出/V81/八一部/700", "203005010001/2/5101001/勞務收入/V82/八二部/0", "203005020001/1/5101001/勞務收入/V81/八一部/0"},
                      Ids(ds.Tables("AccVoucherDetail").Select(), "VoucherID", "SEQ", "ItemID", "ItemChineseName", "DepNo", "DepName", "DAmount"))
         vou = New ACCDAL.VOU100 With {.BegDate = "2030/5/2", .EndDate = "2030/6/30", .Type = "3"}
@@ -239,8 +239,8 @@ Public Class VoucherTests
     Public Sub PostingAddsVoucherLinesToBalances()
         Fresh()
         Call New ACCDAL.WinAppHelper().SetPrincipal("V8P")
-        Dim a3353 As String = Par("acc3353")
-        Voucher("203007100001", "3", #7/10/2030#, "5110001 V81 800 0", "5101001 V81 0 800")
+        Dim a3353 As String = Par("acc3353"), a1111 As String = Par("acc1111")
+        Voucher("203007100001", "3", #7/10/2030#, a1111 & " V81 800 0", "5101001 V81 0 800")
         Voucher("203007200001", "2", #7/20/2030#, "5201001 V81 300 0")
         Voucher("203007250001", "1", #7/25/2030#, "5101001 V82 0 200")
         Dim helper As New ACCDAL.AccDataHelper
@@ -249,10 +249,11 @@ Public Class VoucherTests
         Assert.Equal("V8P", result(0))
         Assert.InRange(CDate(result(1)), before, Now.AddSeconds(1))
         Assert.Equal({"2/V8P"}, Ids(Rows("SELECT Status, AppUser FROM AccVoucher WHERE VoucherID = '203007100001'"), "Status", "AppUser"))
+        Assert.InRange(CDate(Scalar("SELECT AppDate FROM AccVoucher WHERE VoucherID = '203007100001'")), before, Now.AddSeconds(1))
         Assert.Equal("V8P", helper.VouPost("203007200001")(0))
         Assert.Equal("V8P", helper.VouPost("203007250001")(0))
 
-        Assert.Equal("800/0/800", Bal("2030", "07", "5110001", "V81"))
+        Assert.Equal("800/0/800", Bal("2030", "07", a1111, "V81"))
         Assert.Equal("0/800/800", Bal("2030", "07", "5101001", "V81"))
         Assert.Equal("300/0/-300", Bal("2030", "07", "5201001", "V81"))
         Assert.Equal("300/1100/200", Bal("2030", "07", a3353, "V81"))
@@ -261,7 +262,7 @@ Public Class VoucherTests
 
         Assert.Null(helper.VouPost("203007100001")(0))
         Assert.Null(helper.VouPost("203007109999")(0))
-        Assert.Equal("800/0/800", Bal("2030", "07", "5110001", "V81"))
+        Assert.Equal("800/0/800", Bal("2030", "07", a1111, "V81"))
     End Sub
 
     <Fact>
