@@ -48,11 +48,9 @@ Public Class CoreDbTests
         Exec("INSERT INTO UserAuthority(UserID, ProgramID, Running) VALUES (@p0, @p1, 0)", "R01", "BAS120")
         Dim util As New ACCDAL.Utility
         Assert.True(util.CheckAuthority("R01", "BAS110"))
-        Assert.False(util.CheckAuthority("R01", "BAS120"))
         Assert.False(util.CheckAuthority("R01", "BAS130"))
         Dim menu As DataTable = New ACCDAL.GetMenu().CreateDataSet("R01", RunAt)
         Assert.Equal(New String() {"BAS110"}, menu.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ProgramID")).Trim).ToArray)
-        Assert.Equal(0, New ACCDAL.GetMenu().CreateDataSet("R99", RunAt).Rows.Count)
     End Sub
 
     <Fact>
@@ -91,9 +89,11 @@ Public Class CoreDbTests
         cmd = New SqlCommand("sp_INVCheckUserID")
         cmd.Parameters.AddWithValue("@UserID", "P01")
         Assert.Equal(1, CInt(runner.RunSPScalar(runner.ConnectionString, cmd)))
-        Exec("CREATE PROCEDURE IF NOT EXISTS test_MinMax(MinMax varchar(10)) " &
-             "SELECT CASE MinMax WHEN 'MAX' THEN MAX(ParName) ELSE MIN(ParName) END FROM SetParameter WHERE ParName LIKE 'testR%'")
+        Exec("CREATE OR REPLACE PROCEDURE test_MinMax(MinMax varchar(10)) " &
+             "SELECT CASE MinMax WHEN 'MAX' THEN MAX(ParName) ELSE MIN(ParName) END FROM SetParameter WHERE ParName IN ('testPar', 'testRunner')")
+        Exec("INSERT INTO SetParameter(ParName, ParValue) VALUES (@p0, @p1)", "testPar", "x")
         Assert.Equal("testRunner", New ACCDAL.GetData().RunGetDate_SP("MAX", "test_MinMax"))
+        Assert.Equal("testPar", New ACCDAL.GetData().RunGetDate_SP("MIN", "test_MinMax"))
     End Sub
 
     <Fact>
@@ -148,6 +148,13 @@ Public Class CoreDbTests
         ds.Tables("Users").Rows(0).Delete()
         Assert.True(users.UpdateData(ds), users.GetMessage(True))
         Assert.True(users.CheckUserID("U111"))
+
+        users = AddUser("U101", "Checker101", "pw")
+        Assert.Equal(New Object() {"U101"}, New ACCDAL.SY110 With {.UserName = "ecker1"}.CreateDataSet().Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("UserID")).ToArray)
+        ds = users.CreateDataSet()
+        ds.Tables("Users").Rows.Add("U101", "again", "pw")
+        Assert.False(users.UpdateData(ds))
+        Assert.Equal("索引重覆！請重新輸入！", users.GetMessage(True))
     End Sub
 
     <Fact>

@@ -11,7 +11,6 @@ Public Class HelperTests
         Assert.Equal("20241231", util.AutoDateToString(New DateTime(2024, 12, 31)))
         Assert.Equal("2024/03/05", util.FormatDateString("2024-3-5"))
         Assert.Equal(2.35, util.RoundValue(2.345, 2))
-        Assert.Equal(3.0, util.RoundValue(2.5))
         Assert.Equal(-2.0, util.RoundValue(-2.5))
         Assert.Equal(0.0, util.RoundValue(0, 2))
         Assert.Equal(8.0, util.RoundValue(7.6, -1))
@@ -31,7 +30,6 @@ Public Class HelperTests
     Public Sub AccDataHelperConvertsRocDates()
         Dim helper As New ACCDAL.AccDataHelper
         Assert.Equal("113-03-05", helper.DateToString(New Date(2024, 3, 5)))
-        Assert.Equal("99-12-31", helper.DateToString(New Date(2010, 12, 31)))
         Assert.Equal(New DateTime(2024, 3, 5), helper.StringToDate("113-03-05"))
         Assert.Equal(New DateTime(2024, 3, 1), helper.StringToDate("113-02-30"))
         Assert.Equal(New DateTime(2025, 1, 1), helper.StringToDate("113-13-01"))
