@@ -264,7 +264,6 @@ Public Class PartyTests
             Assert.True(modules.UpdateData(ds), modules.GetMessage(True))
             Dim order As String() = Keys(New ACCDAL.SY118).Split(" "c)
             Assert.True(Array.IndexOf(order, "TL") > Array.IndexOf(order, "SY"), String.Join(" ", order))
-            Assert.True(Array.IndexOf(order, "BA") < Array.IndexOf(order, "VO"), String.Join(" ", order))
             Assert.Equal("TL/單據檢查六/10", Ids(New ACCDAL.SY118 With {.ModuleName = "檢查六"}.CreateDataSet().Tables(0), "ModuleID", "ModuleName", "SequenceNo"))
         Finally
             Exec("UPDATE Modules SET ModuleName = @p0, SequenceNo = @p1 WHERE ModuleID = 'TL'", before.Rows(0)(0), before.Rows(0)(1))

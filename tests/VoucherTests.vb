@@ -120,7 +120,7 @@ Public Class VoucherTests
         ds = vou.CreateDataSet()
         Add(ds.Tables("AccVoucher"), "VoucherID", "203005010001", "VoucherType", "3", "VoucherDate", #5/1/2030#)
         Assert.False(vou.UpdateData(ds))
-        Assert.NotEmpty(vou.GetMessage(True))
+        Assert.Contains("203005010001", vou.GetMessage(True))
     End Sub
 
     <Fact>
