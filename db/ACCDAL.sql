@@ -487,8 +487,6 @@ END//
 DELIMITER ;
 
 -- ==== Vouchers, bills, bank, year end, reports (second part) ====
--- ACCDAL schema, part 2: vouchers, bills, bank slips, drafts, balances, purchase/delivery checks,
--- and the procedures for vouchers, bills, bank, year end and reports. Loads after ACCDAL.sql.
 -- Balance sign rule (AccDataHelper.VouPost): items starting "1"-"3" D-C, others C-D.
 -- AccBalance: Year = Western yyyy, Mon "01".."12" = the month's postings, "00" = the opening the
 -- year-end close carried in. AccItemDetail holds the openings of every year before the first
@@ -751,7 +749,7 @@ BEGIN
          x.ItemID, x.DepNo, CAST(SUM(x.D) AS decimal(18,2)) AS DAMT,
          CAST(SUM(x.C) AS decimal(18,2)) AS CAMT, CAST(SUM(x.B) AS decimal(18,2)) AS Bal
     FROM (SELECT v.VoucherDate, IFNULL(d.DepNo,'') AS DepNo,
-                 CASE n.k WHEN 1 THEN d.ItemID WHEN 2 THEN fnPar('acc3353') ELSE fnPar('acc3353') END AS ItemID,
+                 IF(n.k = 1, d.ItemID, fnPar('acc3353')) AS ItemID,
                  CASE WHEN n.k < 3 THEN IFNULL(d.DAmount,0) WHEN v.VoucherType = '2' THEN 0
                       ELSE IFNULL(d.CAmount,0) END AS D,
                  CASE WHEN n.k < 3 THEN IFNULL(d.CAmount,0) WHEN v.VoucherType = '2' THEN IFNULL(d.DAmount,0)

@@ -8,10 +8,8 @@ Namespace AuthKeyGenerator
 
     Public Class KeyGenerator
         Private Shared ReadOnly Secret As String = Guid.NewGuid().ToString("N")
-        Private ReadOnly _algorithm As KeyGenHashingAlgorithm
 
         Public Sub New(ByVal algorithm As KeyGenHashingAlgorithm)
-            _algorithm = algorithm
         End Sub
 
         Public Function keyGen(ByVal text As String) As String

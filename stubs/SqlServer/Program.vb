@@ -3,13 +3,12 @@
 Module Program
     Public MariaDb As String
     Public Cp950 As Encoding
-    Public Trace As Boolean = Environment.GetEnvironmentVariable("ACC_TDS_TRACE") IsNot Nothing
 
     Sub Main()
         Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
         Cp950 = Encoding.GetEncoding(950)
         MariaDb = If(Environment.GetEnvironmentVariable("ACC_MARIADB"), "Server=127.0.0.1;Port=3306;Database=ACC;User ID=acc;Password=acc") &
-            ";AllowUserVariables=True;GuidFormat=None;ConvertZeroDateTime=True;CharacterSet=utf8mb4;UseAffectedRows=False"
+            ";AllowUserVariables=True;ConvertZeroDateTime=True"
         Dim listener As New TcpListener(IPAddress.Loopback, 1433)
         listener.Start()
         Console.WriteLine("SQL Server stand-in listening on 127.0.0.1:1433")
@@ -56,7 +55,6 @@ Class Session
                 Dim msg = ReadMessage(type, status)
                 If msg Is Nothing Then Exit Do
                 Dim r As New BinaryReader(New MemoryStream(msg), Encoding.Unicode)
-                If Trace Then Console.WriteLine($"<- type {type} status {status} {msg.Length} bytes")
                 Try
                     If (status And &H18) <> 0 Then Reset((status And 8) <> 0)
                     Select Case type
@@ -232,12 +230,6 @@ Class Session
                     Exec(If(kind = 7, "COMMIT", "ROLLBACK"))
                     EnvChange(CByte(kind + 2), {}, BitConverter.GetBytes(TranId))
                     TranId = 0
-                    r.ReadBytes(r.ReadByte() * 2)
-                    If r.BaseStream.Position < r.BaseStream.Length AndAlso (r.ReadByte() And 1) <> 0 Then
-                        Exec("START TRANSACTION")
-                        TranId = Interlocked.Increment(TranIds)
-                        EnvChange(8, BitConverter.GetBytes(TranId), {})
-                    End If
             End Select
             Done(&HFD, 0, 0, 0)
         Catch ex As MySqlException
@@ -258,14 +250,12 @@ Class Session
         r.ReadUInt16()
         Dim prms As New List(Of RpcParam)
         While r.BaseStream.Position < r.BaseStream.Length
-            If PeekByte(r) >= &H80 Then Exit While ' a second RPC in the batch: not sent by SqlClient
             Dim p As New RpcParam With {.Name = New String(r.ReadChars(r.ReadByte()))}
             p.Output = (r.ReadByte() And 1) <> 0
             p.Type = ReadTI(r)
             p.Value = ReadVal(r, p.Type)
             prms.Add(p)
         End While
-        If Trace Then Console.WriteLine($"   rpc {name} " & String.Join(", ", prms.Select(Function(p) $"{p.Name}={p.Value}")))
         If name.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) Then
             Dim values = prms.Skip(2).Select(Function(p) New MySqlParameter(p.Name, p.Value)).ToList()
             Dim ok = RunText(CStr(prms(0).Value), values, True)
@@ -275,15 +265,9 @@ Class Session
         End If
     End Sub
 
-    Function PeekByte(r As BinaryReader) As Integer
-        Dim b = r.ReadByte()
-        r.BaseStream.Position -= 1
-        Return b
-    End Function
-
     Sub CallProc(name As String, prms As List(Of RpcParam))
         name = name.Split("."c).Last().Trim("["c, "]"c)
-        Dim args As New List(Of String), pre As New List(Of String), outs As New List(Of (Index As Integer, Var As String))
+        Dim args As New List(Of String), outs As New List(Of (Index As Integer, Var As String))
         Dim values As New List(Of MySqlParameter), found = False
         Using cmd As New MySqlCommand("SELECT p.PARAMETER_NAME, p.PARAMETER_MODE FROM information_schema.ROUTINES r LEFT JOIN information_schema.PARAMETERS p " &
                 "ON p.SPECIFIC_SCHEMA = r.ROUTINE_SCHEMA AND p.SPECIFIC_NAME = r.ROUTINE_NAME AND p.ORDINAL_POSITION > 0 " &
@@ -300,7 +284,6 @@ Class Session
                         args.Add(If(k >= 0, "@p" & i, "NULL"))
                     Else
                         args.Add("@_o" & i)
-                        pre.Add($"@_o{i} = " & If(k >= 0 AndAlso mode = "INOUT", "@p" & i, "NULL"))
                         If k >= 0 AndAlso prms(k).Output Then outs.Add((k, "@_o" & i))
                     End If
                 End While
@@ -312,7 +295,6 @@ Class Session
             Return
         End If
         Try
-            If pre.Count > 0 Then Run("SET " & String.Join(", ", pre), values, True, False)
             Run($"CALL `{name}`({String.Join(", ", args)})", values, True, True)
             W.Write(CByte(&H79)) : W.Write(0)
             If outs.Count > 0 Then
@@ -336,7 +318,6 @@ Class Session
     ' ---- statements ----
     ' Runs T-SQL text statement by statement; stops at the first error. Returns False after an error.
     Function RunText(sql As String, values As List(Of MySqlParameter), inProc As Boolean) As Boolean
-        If Trace Then Console.WriteLine("   sql " & sql)
         Dim made As New List(Of String), stmt = sql
         Try
             For Each stmt In TSql.Translate(sql)
@@ -406,7 +387,6 @@ Class Session
         Dim res(rd.FieldCount - 1) As TI
         For i = 0 To res.Length - 1
             Dim c = schema(i), t = rd.GetFieldType(i)
-            If c.DataTypeName = "BIT" AndAlso c.ColumnSize = 1 Then t = GetType(Boolean)
             Select Case Type.GetTypeCode(t)
                 Case TypeCode.Boolean : res(i) = New TI(&H68, 1)
                 Case TypeCode.SByte, TypeCode.Byte, TypeCode.Int16, TypeCode.UInt16, TypeCode.Int32 : res(i) = New TI(&H26, 4)
@@ -437,10 +417,9 @@ Class Session
     Sub WriteTI(ti As TI)
         W.Write(ti.T)
         Select Case ti.T
-            Case &H26, &H68, &H6D, &H6F, &H6E, &H24 : W.Write(CByte(ti.L))
+            Case &H26, &H68, &H6D, &H6F : W.Write(CByte(ti.L))
             Case &H6A, &H6C : W.Write(CByte(ti.L)) : W.Write(ti.P) : W.Write(ti.S)
-            Case &H29, &H2A, &H2B : W.Write(ti.S)
-            Case &HA5, &HAD : W.Write(CUShort(ti.L))
+            Case &HA5 : W.Write(CUShort(ti.L))
             Case &HA7, &HAF, &HE7, &HEF : W.Write(CUShort(ti.L)) : W.Write(If(ti.C, Collation))
         End Select
     End Sub
@@ -449,10 +428,10 @@ Class Session
         Dim isNull = v Is Nothing OrElse IsDBNull(v)
         If TypeOf v Is DateTime AndAlso CDate(v) < #1/1/1753# Then isNull = True
         Select Case ti.T
-            Case &HA5, &HAD, &HA7, &HAF, &HE7, &HEF
+            Case &HA5, &HA7, &HAF, &HE7, &HEF
                 Dim b As Byte() = Nothing
                 If Not isNull Then
-                    If TypeOf v Is Byte() AndAlso (ti.T = &HA5 OrElse ti.T = &HAD) Then
+                    If TypeOf v Is Byte() AndAlso ti.T = &HA5 Then
                         b = DirectCast(v, Byte())
                     Else
                         Dim s = If(TypeOf v Is Byte(), Encoding.UTF8.GetString(DirectCast(v, Byte())), Convert.ToString(v, Inv))
@@ -475,31 +454,14 @@ Class Session
         Select Case ti.T
             Case &H26
                 W.Write(CByte(ti.L))
-                Select Case ti.L
-                    Case 1 : W.Write(Convert.ToByte(v))
-                    Case 2 : W.Write(Convert.ToInt16(v))
-                    Case 4 : W.Write(Convert.ToInt32(v))
-                    Case Else : W.Write(Convert.ToInt64(v))
-                End Select
+                If ti.L = 4 Then W.Write(Convert.ToInt32(v)) Else W.Write(Convert.ToInt64(v))
             Case &H68 : W.Write(CByte(1)) : W.Write(CByte(If(Convert.ToBoolean(v), 1, 0)))
-            Case &H6D
-                W.Write(CByte(ti.L))
-                If ti.L = 4 Then W.Write(Convert.ToSingle(v)) Else W.Write(Convert.ToDouble(v))
-            Case &H6E
-                Dim m = Decimal.Round(Convert.ToDecimal(v) * 10000D)
-                W.Write(CByte(ti.L))
-                If ti.L = 4 Then W.Write(CInt(m)) Else W.Write(CInt(CLng(m) >> 32)) : W.Write(CUInt(CLng(m) And &HFFFFFFFFL))
-            Case &H24 : W.Write(CByte(16)) : W.Write(If(TypeOf v Is Guid, DirectCast(v, Guid), Guid.Parse(v.ToString())).ToByteArray())
+            Case &H6D : W.Write(CByte(8)) : W.Write(Convert.ToDouble(v))
             Case &H6F
                 Dim d = Convert.ToDateTime(v, Inv), days = (d.Date - #1/1/1900#).Days
-                W.Write(CByte(ti.L))
-                If ti.L = 4 Then
-                    W.Write(CUShort(days)) : W.Write(CUShort(d.TimeOfDay.TotalMinutes))
-                Else
-                    Dim ticks = CLng(Math.Round(d.TimeOfDay.TotalMilliseconds * 0.3))
-                    If ticks >= 25920000 Then days += 1 : ticks = 0
-                    W.Write(days) : W.Write(CUInt(ticks))
-                End If
+                Dim ticks = CLng(Math.Round(d.TimeOfDay.TotalMilliseconds * 0.3))
+                If ticks >= 25920000 Then days += 1 : ticks = 0
+                W.Write(CByte(8)) : W.Write(days) : W.Write(CUInt(ticks))
             Case &H6A, &H6C
                 Dim d = Decimal.Round(Convert.ToDecimal(v, Inv), ti.S)
                 Dim big = BigInteger.Parse(Math.Abs(d).ToString("F" & ti.S, Inv).Replace(".", ""))
@@ -514,10 +476,8 @@ Class Session
     Function ReadTI(r As BinaryReader) As TI
         Dim ti As New TI(r.ReadByte())
         Select Case ti.T
-            Case &H26, &H68, &H6D, &H6F, &H6E, &H24 : ti.L = r.ReadByte()
+            Case &H26, &H68, &H6D, &H6F : ti.L = r.ReadByte()
             Case &H6A, &H6C : ti.L = r.ReadByte() : ti.P = r.ReadByte() : ti.S = r.ReadByte()
-            Case &H28
-            Case &H29, &H2A, &H2B : ti.S = r.ReadByte()
             Case &HA5, &HAD : ti.L = r.ReadUInt16()
             Case &HA7, &HAF, &HE7, &HEF : ti.L = r.ReadUInt16() : ti.C = r.ReadBytes(5)
             Case Else : Throw New NotSupportedException("TDS parameter type " & ti.T)
@@ -558,23 +518,13 @@ Class Session
             Case &H26 : Return If(len = 1, CInt(v(0)), If(len = 2, BitConverter.ToInt16(v, 0), If(len = 4, BitConverter.ToInt32(v, 0), BitConverter.ToInt64(v, 0))))
             Case &H68 : Return v(0) <> 0
             Case &H6D : Return If(len = 4, CDbl(BitConverter.ToSingle(v, 0)), BitConverter.ToDouble(v, 0))
-            Case &H6E : Return If(len = 4, BitConverter.ToInt32(v, 0), (CLng(BitConverter.ToInt32(v, 0)) << 32) Or BitConverter.ToUInt32(v, 4)) / 10000D
-            Case &H24 : Return New Guid(v)
             Case &H6F
                 If len = 4 Then Return #1/1/1900#.AddDays(BitConverter.ToUInt16(v, 0)).AddMinutes(BitConverter.ToUInt16(v, 2))
                 Return #1/1/1900#.AddDays(BitConverter.ToInt32(v, 0)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(v, 4) / 0.3))
-            Case &H6A, &H6C
+            Case Else ' &H6A, &H6C
                 Dim m(11) As Byte
                 Array.Copy(v, 1, m, 0, Math.Min(12, len - 1))
                 Return New Decimal(BitConverter.ToInt32(m, 0), BitConverter.ToInt32(m, 4), BitConverter.ToInt32(m, 8), v(0) = 0, ti.S)
-            Case Else ' date, time, datetime2, datetimeoffset
-                Dim tl = If(ti.T = &H28, 0, If(ti.S <= 2, 3, If(ti.S <= 4, 4, 5))), ticks = 0L
-                For i = tl - 1 To 0 Step -1
-                    ticks = ticks * 256 + v(i)
-                Next
-                Dim time = TimeSpan.FromTicks(ticks * CLng(10 ^ (7 - ti.S)))
-                If ti.T = &H29 Then Return time
-                Return New DateTime(1, 1, 1).AddDays(v(tl) Or v(tl + 1) << 8 Or v(tl + 2) << 16).Add(time)
         End Select
     End Function
 End Class

@@ -2,7 +2,7 @@
 ' MariaDB errors into SQL Server's numbers and message shapes.
 Module TSql
     Const Opts As RegexOptions = RegexOptions.IgnoreCase Or RegexOptions.Singleline
-    ReadOnly StmtStart As New Regex("\G[ \t\r\n]*(select|insert|update|delete|create|drop|truncate|declare|set|exec|execute|if|begin|commit|rollback|with|alter)\b", Opts)
+    ReadOnly StmtStart As New Regex("\G[ \t\r\n]*select\b", Opts)
     ReadOnly Continues As New Regex("(\b(union|all|into|as|and|or|not|in|exists|then|else|from|where|by|on|join|select|values)|[,(=<>+\-*/)])\s*$", Opts)
 
     ' Splits a batch into statements (at ";" and at line breaks that start a new statement) and rewrites each.
@@ -20,7 +20,7 @@ Module TSql
             If depth <= 0 AndAlso (c = ";"c OrElse (c = vbLf AndAlso StmtStart.IsMatch(s, i + 1) AndAlso Not Continues.IsMatch(s.Substring(start, i - start)))) Then
                 Dim stmt = s.Substring(start, i - start).Trim()
                 start = i + 1
-                If stmt = "" OrElse Regex.IsMatch(stmt, "^set\s+\w+(\s*,\s*\w+)*\s+(on|off)$", Opts) Then Continue For
+                If stmt = "" Then Continue For
                 stmt = Rewrite(stmt)
                 res.Add(Regex.Replace(stmt, ChrW(1) & "(\d+)" & ChrW(2), Function(m) lits(CInt(m.Groups(1).Value))))
             End If
@@ -29,10 +29,9 @@ Module TSql
     End Function
 
     Function Rewrite(s As String) As String
-        s = Regex.Replace(s, "\[([^\]]+)\]", "`$1`")
         s = Regex.Replace(s, "(?<![`\w])(#+\w+)", "`$1`")
-        s = Fn(s, "convert", AddressOf ConvertCall)
-        s = Fn(s, "dateadd", Function(a) If(a.Count <> 3, Nothing, $"DATE_ADD({a(2)}, INTERVAL ({a(1)}) {DatePart(a(0))})"))
+        s = Fn(s, "convert", Function(a) If(a.Count = 3 AndAlso a(2) = "111", $"DATE_FORMAT({a(1)}, '%Y/%m/%d')", Nothing))
+        s = Fn(s, "dateadd", Function(a) If(a.Count <> 3, Nothing, $"DATE_ADD({a(2)}, INTERVAL ({a(1)}) DAY)"))
         s = AliasCase(s)
         Dim m = Regex.Match(s, "^select\s+(.*?)\s+into\s+(`#+\w+`)\s+(from\b.*)$", Opts)
         If m.Success Then s = $"CREATE TEMPORARY TABLE {m.Groups(2).Value} AS SELECT {m.Groups(1).Value} {m.Groups(3).Value}"
@@ -59,49 +58,6 @@ Module TSql
             If r IsNot Nothing Then s = s.Substring(0, st) & r & s.Substring(i + 1)
         Next
         Return s
-    End Function
-
-    ' CONVERT(type, x [, style]); MariaDB's own CONVERT(x, type) and CONVERT(x USING cs) stay as they are.
-    Function ConvertCall(a As List(Of String)) As String
-        If a.Count < 2 Then Return Nothing
-        Dim t = a(0).ToLowerInvariant()
-        If Regex.IsMatch(t, "^n?(var)?char\b") Then
-            If a.Count = 3 Then
-                Dim fmt As String = Nothing
-                Select Case a(2).Trim()
-                    Case "111" : fmt = "%Y/%m/%d"
-                    Case "11" : fmt = "%y/%m/%d"
-                    Case "112" : fmt = "%Y%m%d"
-                    Case "102" : fmt = "%Y.%m.%d"
-                    Case "23" : fmt = "%Y-%m-%d"
-                    Case "108", "8" : fmt = "%H:%i:%s"
-                    Case "120", "20" : fmt = "%Y-%m-%d %H:%i:%s"
-                    Case "121", "21" : fmt = "%Y-%m-%d %H:%i:%s.%f"
-                End Select
-                If fmt IsNot Nothing Then Return $"DATE_FORMAT({a(1)}, '{fmt}')"
-            End If
-            Return $"CAST({a(1)} AS CHAR)"
-        End If
-        Dim target As String = Nothing
-        If Regex.IsMatch(t, "^(int|integer|bigint|smallint|tinyint)$") Then target = "SIGNED"
-        If Regex.IsMatch(t, "^(datetime|smalldatetime|datetime2)$") Then target = "DATETIME"
-        If t = "date" Then target = "DATE"
-        If Regex.IsMatch(t, "^(float|real)$") Then target = "DOUBLE"
-        If Regex.IsMatch(t, "^(decimal|numeric|money)\b") Then target = "DECIMAL" & Regex.Match(t, "\(.*\)").Value
-        Return If(target Is Nothing, Nothing, $"CAST({a(1)} AS {target})")
-    End Function
-
-    Function DatePart(p As String) As String
-        Select Case p.Trim().ToLowerInvariant()
-            Case "year", "yy", "yyyy" : Return "YEAR"
-            Case "quarter", "qq", "q" : Return "QUARTER"
-            Case "month", "mm", "m" : Return "MONTH"
-            Case "week", "wk", "ww" : Return "WEEK"
-            Case "hour", "hh" : Return "HOUR"
-            Case "minute", "mi", "n" : Return "MINUTE"
-            Case "second", "ss", "s" : Return "SECOND"
-            Case Else : Return "DAY"
-        End Select
     End Function
 
     ' "Name = case ... end" as an item of a select list becomes "case ... end AS Name".
@@ -131,22 +87,16 @@ Module TSql
         Dim table = Regex.Match(sql, "\b(?:into|update|from)\s+`?(\w+)", Opts).Groups(1).Value
         Dim m As Match
         Select Case number
-            Case 1062, 1586
+            Case 1062
                 m = Regex.Match(message, "entry '(.*)' for key '([^']*)'")
                 Return (2627, $"違反 PRIMARY KEY 條件約束 '{m.Groups(2).Value}'。無法在物件 'dbo.{table}' 中插入重複的索引鍵。重複的索引鍵值是 ({m.Groups(1).Value})。", 14)
-            Case 1451, 1452, 1216, 1217
+            Case 1451, 1452
                 m = Regex.Match(message, "`([^`]*)`\.`([^`]*)`, CONSTRAINT `([^`]*)` FOREIGN KEY \(`([^`]*)`")
-                Return (547, $"{verb} 陳述式與 {If(number = 1451 OrElse number = 1217, "REFERENCE", "FOREIGN KEY")} 條件約束 ""{m.Groups(3).Value}"" 衝突。" &
+                Return (547, $"{verb} 陳述式與 {If(number = 1451, "REFERENCE", "FOREIGN KEY")} 條件約束 ""{m.Groups(3).Value}"" 衝突。" &
                         $"衝突發生在資料庫 ""{m.Groups(1).Value}""，資料表 '{m.Groups(2).Value}', column '{m.Groups(4).Value}'。陳述式已經結束。", 16)
             Case 1048, 1364
                 m = Regex.Match(message, "'([^']*)'")
                 Return (515, $"無法插入 NULL 值到資料行 '{m.Groups(1).Value}'，資料表 'ACC.dbo.{table}'; 資料行不得有 Null。{verb} 失敗。", 16)
-            Case 1406 : Return (8152, "字串或二進位資料會被截斷。" & message, 16)
-            Case 1064 : Return (102, message, 15)
-            Case 1146 : Return (208, message, 16)
-            Case 1054 : Return (207, message, 16)
-            Case 1305 : Return (2812, message, 16)
-            Case 1213 : Return (1205, message, 13)
             Case Else : Return (If(number > 0, number, 50000), message, 16)
         End Select
     End Function
