@@ -11,15 +11,6 @@ Public Class PartyTests
         Next
     End Sub
 
-    Private Shared Function AddRow(ByVal t As DataTable, ByVal ParamArray pairs() As Object) As DataRow
-        Dim r As DataRow = t.NewRow()
-        For i As Integer = 0 To pairs.Length - 2 Step 2
-            r(CStr(pairs(i))) = pairs(i + 1)
-        Next
-        t.Rows.Add(r)
-        Return r
-    End Function
-
     Private Shared Function Ids(ByVal t As DataTable, ByVal ParamArray columns() As String) As String
         Return String.Join(" ", t.Rows.Cast(Of DataRow).Select(
             Function(r) String.Join("/", columns.Select(Function(c) Convert.ToString(r(c)).Trim))))

@@ -42,6 +42,16 @@ Public Module TestDb
         End Using
     End Function
 
+    ''' <summary>Adds a row to t from pairs of column name and value.</summary>
+    Public Function AddRow(ByVal t As DataTable, ByVal ParamArray pairs() As Object) As DataRow
+        Dim r As DataRow = t.NewRow()
+        For i As Integer = 0 To pairs.Length - 2 Step 2
+            r(CStr(pairs(i))) = pairs(i + 1)
+        Next
+        t.Rows.Add(r)
+        Return r
+    End Function
+
     ''' <summary>
     ''' Runs action while a timer on this thread closes every form it finds, and returns how many
     ''' it closed (the library shows MessageBox on some paths).

@@ -37,15 +37,6 @@ Public Class VoucherTests
         Next
     End Sub
 
-    Private Shared Function Add(ByVal t As DataTable, ByVal ParamArray pairs() As Object) As DataRow
-        Dim r As DataRow = t.NewRow
-        For i As Integer = 0 To pairs.Length - 1 Step 2
-            r(CStr(pairs(i))) = pairs(i + 1)
-        Next
-        t.Rows.Add(r)
-        Return r
-    End Function
-
     Private Shared Function Ids(ByVal rows As IEnumerable(Of DataRow), ByVal ParamArray columns() As String) As String()
         Return rows.Select(Function(r) String.Join("/", columns.Select(Function(c) If(TypeOf r(c) Is Decimal, CDec(r(c)).ToString("0.##"), r(c).ToString.Trim)))).ToArray
     End Function
@@ -81,9 +72,9 @@ Public Class VoucherTests
         For Each v In {"203005010001 3 2030/5/1 5201001 V81 700 0 5101001 V82 0 700", "203005020001 1 2030/5/2 5101001 V81 0 250",
                        "203006010001 3 2030/6/1 5201001 V82 90 0 5101001 V82 0 90"}
             Dim p() As String = v.Split(" "c)
-            Add(ds.Tables("AccVoucher"), "VoucherID", p(0), "VoucherType", p(1), "VoucherDate", CDate(p(2)), "Status", "1", "SysUser", "V8", "Amount", CDec(p(5)) + CDec(p(6)), "Notes", "記" & p(0))
+            AddRow(ds.Tables("AccVoucher"), "VoucherID", p(0), "VoucherType", p(1), "VoucherDate", CDate(p(2)), "Status", "1", "SysUser", "V8", "Amount", CDec(p(5)) + CDec(p(6)), "Notes", "記" & p(0))
             For i As Integer = 3 To p.Length - 1 Step 4
-                Add(ds.Tables("AccVoucherDetail"), "VoucherID", p(0), "SEQ", (i + 1) \ 4, "ItemID", p(i), "DepNo", p(i + 1), "DAmount", CDec(p(i + 2)), "CAmount", CDec(p(i + 3)))
+                AddRow(ds.Tables("AccVoucherDetail"), "VoucherID", p(0), "SEQ", (i + 1) \ 4, "ItemID", p(i), "DepNo", p(i + 1), "DAmount", CDec(p(i + 2)), "CAmount", CDec(p(i + 3)))
             Next
         Next
         Assert.True(vou.UpdateData(ds), vou.GetMessage(True))
@@ -103,7 +94,7 @@ Public Class VoucherTests
         Dim lines() As DataRow = master.GetChildRows("MasterDetail")
         lines(0)("DAmount") = 95D
         lines(1)("CAmount") = 95D
-        Add(ds.Tables("AccVoucherDetail"), "VoucherID", "203006010001", "SEQ", 3, "ItemID", "5120001", "DepNo", "V82", "DAmount", 0D, "CAmount", 0D)
+        AddRow(ds.Tables("AccVoucherDetail"), "VoucherID", "203006010001", "SEQ", 3, "ItemID", "5120001", "DepNo", "V82", "DAmount", 0D, "CAmount", 0D)
         Assert.True(vou.UpdateData(ds), vou.GetMessage(True))
         Assert.Equal("改過", Scalar("SELECT Notes FROM AccVoucher WHERE VoucherID = '203006010001'"))
         Assert.Equal({"1/95/0", "2/0/95", "3/0/0"}, Ids(Rows("SELECT * FROM AccVoucherDetail WHERE VoucherID = '203006010001' ORDER BY SEQ"), "SEQ", "DAmount", "CAmount"))
@@ -118,7 +109,7 @@ Public Class VoucherTests
         Assert.False(vou.CheckDuplicate("203005010001"))
 
         ds = vou.CreateDataSet()
-        Add(ds.Tables("AccVoucher"), "VoucherID", "203005010001", "VoucherType", "3", "VoucherDate", #5/1/2030#)
+        AddRow(ds.Tables("AccVoucher"), "VoucherID", "203005010001", "VoucherType", "3", "VoucherDate", #5/1/2030#)
         Assert.False(vou.UpdateData(ds))
         Assert.Contains("203005010001", vou.GetMessage(True))
     End Sub
@@ -192,7 +183,7 @@ Public Class VoucherTests
     ' Runs Transfer on the stored draft and returns "result/message boxes closed".
     Private Shared Function Transfer(ByVal type As String, ByVal id As String) As String
         Dim master As DataTable = Table("SELECT * FROM VoucMasterTemp WHERE VoucID = @p0", id)
-        If master.Rows.Count = 0 Then Add(master, "VoucID", id, "VoucDate", "119-08-09", "VoucDRAmount", 1, "VoucCRAmount", 1)
+        If master.Rows.Count = 0 Then AddRow(master, "VoucID", id, "VoucDate", "119-08-09", "VoucDRAmount", 1, "VoucCRAmount", 1)
         Dim result As Boolean
         Dim closed As Integer = ClosingMessageBoxes(Sub() result = New ACCDAL.AccDataHelper().Transfer(type, master.Rows(0), Rows("SELECT * FROM VoucDetailTemp WHERE VoucID = @p0 ORDER BY VoucItem", id)))
         Return result & "/" & closed
@@ -301,8 +292,8 @@ Public Class VoucherTests
         ' A paid payable's kind 3 movement, deleted, takes its amount off the account.
         Dim bil As New ACCDAL.BIL100 With {.Type = "P", .BegID = "BL8", .EndID = "BL8"}
         Dim ds As DataSet = bil.CreateDataSet()
-        Add(ds.Tables("AccBilling"), "Type", "P", "BillingID", "BL821", "BillingDate", #9/3/2030#, "SupplierID", "S81", "AccountID", "K81", "Amount", 250D, "Status", "3")
-        Add(ds.Tables("AccBillingDetail"), "Type", "P", "BillingID", "BL821", "Kind", "3", "MoveDate", #9/30/2030#)
+        AddRow(ds.Tables("AccBilling"), "Type", "P", "BillingID", "BL821", "BillingDate", #9/3/2030#, "SupplierID", "S81", "AccountID", "K81", "Amount", 250D, "Status", "3")
+        AddRow(ds.Tables("AccBillingDetail"), "Type", "P", "BillingID", "BL821", "Kind", "3", "MoveDate", #9/30/2030#)
         Assert.True(bil.UpdateData(ds), bil.GetMessage(True))
         ds.Tables("AccBillingDetail").Rows(0).Delete()
         Assert.True(bil.UpdateData(ds), bil.GetMessage(True))
@@ -318,11 +309,11 @@ Public Class VoucherTests
         Assert.Equal(0, ds.Tables("AccBilling").Rows.Count)
         For Each b In {"BL801 2030/9/1 400", "BL802 2030/9/15 900"}
             Dim p() As String = b.Split(" "c)
-            Add(ds.Tables("AccBilling"), "Type", "R", "BillingID", p(0), "BillingDate", CDate(p(1)), "CustomerID", "C81", "AccountID", "K81",
+            AddRow(ds.Tables("AccBilling"), "Type", "R", "BillingID", p(0), "BillingDate", CDate(p(1)), "CustomerID", "C81", "AccountID", "K81",
                 "DueDate", CDate(p(1)).AddMonths(1), "Amount", CDec(p(2)), "DepNo", "V81", "Status", "1", "Notes", "票" & p(0))
-            Add(ds.Tables("AccBillingDetail"), "Type", "R", "BillingID", p(0), "Kind", "1", "MoveDate", CDate(p(1)))
+            AddRow(ds.Tables("AccBillingDetail"), "Type", "R", "BillingID", p(0), "Kind", "1", "MoveDate", CDate(p(1)))
         Next
-        Add(ds.Tables("AccBillingDetail"), "Type", "R", "BillingID", "BL801", "Kind", "3", "MoveDate", #10/1/2030#, "VoucherID", "203010010001")
+        AddRow(ds.Tables("AccBillingDetail"), "Type", "R", "BillingID", "BL801", "Kind", "3", "MoveDate", #10/1/2030#, "VoucherID", "203010010001")
         Assert.True(bil.UpdateData(ds), bil.GetMessage(True))
         Assert.False(bil.CheckBillingID("R", "BL801"))
         Assert.True(bil.CheckBillingID("P", "BL801"))
