@@ -237,7 +237,7 @@ Public Class PartyTests
         Dim ds As DataSet = accounts.CreateDataSet()
         AddRow(ds.Tables(0), "AccountID", "K6N01", "BankID", "B6M9")
         Assert.False(accounts.UpdateData(ds))
-        Assert.Equal("儲存失敗！因為【BankAccount】裡有這個BankID的資料！", accounts.GetMessage(True))
+        Assert.Equal("儲存失敗！因為【Bank】裡有這個BankID的資料！", accounts.GetMessage(True))
         ds = accounts.CreateDataSet()
         AddRow(ds.Tables(0), "AccountID", "K6N09", "BankID", "B6M1")
         Assert.False(accounts.UpdateData(ds))

@@ -91,9 +91,11 @@ Module TSql
                 m = Regex.Match(message, "entry '(.*)' for key '([^']*)'")
                 Return (2627, $"違反 PRIMARY KEY 條件約束 '{m.Groups(2).Value}'。無法在物件 'dbo.{table}' 中插入重複的索引鍵。重複的索引鍵值是 ({m.Groups(1).Value})。", 14)
             Case 1451, 1452
-                m = Regex.Match(message, "`([^`]*)`\.`([^`]*)`, CONSTRAINT `([^`]*)` FOREIGN KEY \(`([^`]*)`")
+                ' A delete names the referencing table and column, an insert or update the referenced ones.
+                m = Regex.Match(message, "`([^`]*)`\.`([^`]*)`, CONSTRAINT `([^`]*)` FOREIGN KEY \(`([^`]*)`\) REFERENCES `([^`]*)` \(`([^`]*)`")
+                Dim t = If(number = 1451, 2, 5), c = If(number = 1451, 4, 6)
                 Return (547, $"{verb} 陳述式與 {If(number = 1451, "REFERENCE", "FOREIGN KEY")} 條件約束 ""{m.Groups(3).Value}"" 衝突。" &
-                        $"衝突發生在資料庫 ""{m.Groups(1).Value}""，資料表 '{m.Groups(2).Value}', column '{m.Groups(4).Value}'。陳述式已經結束。", 16)
+                        $"衝突發生在資料庫 ""{m.Groups(1).Value}""，資料表 '{m.Groups(t).Value}', column '{m.Groups(c).Value}'。陳述式已經結束。", 16)
             Case 1048, 1364
                 m = Regex.Match(message, "'([^']*)'")
                 Return (515, $"無法插入 NULL 值到資料行 '{m.Groups(1).Value}'，資料表 'ACC.dbo.{table}'; 資料行不得有 Null。{verb} 失敗。", 16)
