@@ -170,9 +170,9 @@ Public Class VoucherTests
         Assert.Equal("1200502001", helper.GetVoucTempID("120-05-02"))
     End Sub
 
-    Private Shared Sub Draft(ByVal id As String, ByVal type As String, ByVal dr As Integer, ByVal cr As Integer, ByVal status As String, ByVal ParamArray lines() As String)
-        Exec("INSERT INTO VoucMasterTemp(VoucID, VoucDate, VoucDRAmount, VoucCRAmount, VoucType, Status) VALUES (@p0, @p1, @p2, @p3, @p4, @p5)",
-             id, "119-" & id.Substring(3, 2) & "-" & id.Substring(5, 2), dr, cr, type, status)
+    Private Shared Sub Draft(ByVal id As String, ByVal type As String, ByVal dr As Integer, ByVal cr As Integer, ByVal tranVoucID As String, ByVal ParamArray lines() As String)
+        Exec("INSERT INTO VoucMasterTemp(VoucID, VoucDate, VoucDRAmount, VoucCRAmount, VoucType, TranVoucID) VALUES (@p0, @p1, @p2, @p3, @p4, @p5)",
+             id, "119-" & id.Substring(3, 2) & "-" & id.Substring(5, 2), dr, cr, type, tranVoucID)
         For i As Integer = 0 To lines.Length - 1
             Dim p() As String = lines(i).Split(" "c)
             Exec("INSERT INTO VoucDetailTemp(VoucID, VoucItem, AccItemID, DRAmount, CRAmount, Description, ModUser) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, 'V8M')",
@@ -195,6 +195,7 @@ Public Class VoucherTests
         Call New ACCDAL.WinAppHelper().SetPrincipal("V8T")
         Draft("1190801001", "1", 500, 0, Nothing, "5101001 0 300 勞務", "5120001 0 200 暫收")
         Assert.Equal("True/1", Transfer("1", "1190801001"))
+        Assert.Equal("False/1", Transfer("1", "1190801001"))
         Assert.Equal({"1190801001/119-08-01/0/0/1/V8T"}, Ids(Rows("SELECT * FROM VoucMaster WHERE VoucTempID = '1190801001'"), "VoucID", "VoucDate", "VoucDRAmount", "VoucCRAmount", "VoucType", "UserNo"))
         Dim formal() As DataRow = Rows("SELECT * FROM VoucDetail WHERE VoucID = '1190801001' ORDER BY VoucItem")
         Assert.Equal({"001/5101001/0/300/V8M", "002/5120001/0/200/V8M", "003/1111.0000/0/500/V8T"}, Ids(formal, "VoucItem", "AccItemID", "DRAmount", "CRAmount", "UserNo"))
@@ -206,6 +207,8 @@ Public Class VoucherTests
         Assert.True(New ACCDAL.AccDataHelper().TransferBack(Rows("SELECT * FROM VoucMaster WHERE VoucID = '1190801001'")(0), formal))
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM VoucMasterTemp WHERE VoucID = '1190801001' AND (Status IS NOT NULL OR TranVoucID IS NOT NULL)")))
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM VoucDetailTemp WHERE VoucID = '1190801001' AND TranVoucID IS NOT NULL")))
+        Assert.Equal("True/1", Transfer("1", "1190801001"))
+        Assert.Equal("1190801002", Scalar("SELECT TranVoucID FROM VoucMasterTemp WHERE VoucID = '1190801001'"))
     End Sub
 
     <Fact>
@@ -213,7 +216,7 @@ Public Class VoucherTests
         Fresh()
         Draft("1190802001", "2", 0, 640, Nothing, "5201001 640 0 租金")
         Draft("1190802002", "0", 80, 80, Nothing, "5201001 80 0 甲", "5101001 0 80 乙")
-        Draft("1190802003", "0", 10, 10, "1", "5201001 10 0 丙")
+        Draft("1190802003", "0", 10, 10, "1190802009", "5201001 10 0 丙")
         Assert.Equal("True/1", Transfer("2", "1190802001"))
         Assert.Equal("True/1", Transfer("0", "1190802002"))
         Assert.Equal({"1190802001/001/5201001/640/0", "1190802001/002/1111.0000/640/0", "1190802002/001/5201001/80/0", "1190802002/002/5101001/0/80"},
