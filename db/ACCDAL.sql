@@ -740,8 +740,8 @@ END//
 
 -- Month rows as VouPost posts them, for the vouchers of the close date's year up to that date (and
 -- the posted ones later in that month, already in the balances): the line on its item; lines of
--- items above "3" again on acc3353 (Bal C-D); lines of cash vouchers (type <> 3) on acc3353 once
--- more (type 2: C = line's D, Bal -D; else D = line's C, Bal +C). sp_AccBalanceAddNew sets each row.
+-- items above "3" again on acc3353 (Bal C-D); the cash side of cash vouchers (type <> 3) on acc1111
+-- (type 2: C = line's D, Bal -D; else D = line's C, Bal +C). sp_AccBalanceAddNew sets each row.
 CREATE OR REPLACE PROCEDURE sp_SelectVoucherBal(CloseDate varchar(40))
 BEGIN
   DECLARE cd date DEFAULT fnDate(CloseDate);
@@ -749,7 +749,7 @@ BEGIN
          x.ItemID, x.DepNo, CAST(SUM(x.D) AS decimal(18,2)) AS DAMT,
          CAST(SUM(x.C) AS decimal(18,2)) AS CAMT, CAST(SUM(x.B) AS decimal(18,2)) AS Bal
     FROM (SELECT v.VoucherDate, IFNULL(d.DepNo,'') AS DepNo,
-                 IF(n.k = 1, d.ItemID, fnPar('acc3353')) AS ItemID,
+                 CASE n.k WHEN 1 THEN d.ItemID WHEN 2 THEN fnPar('acc3353') ELSE fnPar('acc1111') END AS ItemID,
                  CASE WHEN n.k < 3 THEN IFNULL(d.DAmount,0) WHEN v.VoucherType = '2' THEN 0
                       ELSE IFNULL(d.CAmount,0) END AS D,
                  CASE WHEN n.k < 3 THEN IFNULL(d.CAmount,0) WHEN v.VoucherType = '2' THEN IFNULL(d.DAmount,0)

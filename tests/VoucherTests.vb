@@ -247,16 +247,18 @@ Public Class VoucherTests
         Assert.Equal("V8P", helper.VouPost("203007200001")(0))
         Assert.Equal("V8P", helper.VouPost("203007250001")(0))
 
-        Assert.Equal("800/0/800", Bal("2030", "07", a1111, "V81"))
+        ' The payment takes 300 off cash, the receipt adds 200.
+        Assert.Equal("800/300/500", Bal("2030", "07", a1111, "V81"))
         Assert.Equal("0/800/800", Bal("2030", "07", "5101001", "V81"))
         Assert.Equal("300/0/-300", Bal("2030", "07", "5201001", "V81"))
-        Assert.Equal("300/1100/200", Bal("2030", "07", a3353, "V81"))
+        Assert.Equal("300/800/500", Bal("2030", "07", a3353, "V81"))
         Assert.Equal("0/200/200", Bal("2030", "07", "5101001", "V82"))
-        Assert.Equal("200/200/400", Bal("2030", "07", a3353, "V82"))
+        Assert.Equal("0/200/200", Bal("2030", "07", a3353, "V82"))
+        Assert.Equal("200/0/200", Bal("2030", "07", a1111, "V82"))
 
         Assert.Null(helper.VouPost("203007100001")(0))
         Assert.Null(helper.VouPost("203007109999")(0))
-        Assert.Equal("800/0/800", Bal("2030", "07", a1111, "V81"))
+        Assert.Equal("800/300/500", Bal("2030", "07", a1111, "V81"))
     End Sub
 
     <Fact>
@@ -394,7 +396,7 @@ Public Class VoucherTests
         Dim year As String = Par("accYear"), closeDate As String = Par("accCloseDate")
         Try
             SetPar("accYear", "2031")
-            Exec("INSERT INTO AccBalance(Year, Mon, ItemID, DepNo, DAMT, CAMT, Bal) VALUES ('2031', '00', @p0, 'V81', 2000, 0, 2000), ('2031', '00', @p1, 'V81', 0, 5000, -5000)", a1111, a3351)
+            Exec("INSERT INTO AccBalance(Year, Mon, ItemID, DepNo, DAMT, CAMT, Bal) VALUES ('2031', '00', @p0, 'V81', 5000, 0, 5000), ('2031', '00', @p1, 'V81', 0, 5000, -5000)", a1111, a3351)
             Voucher("203011020001", "3", #11/2/2030#, a1111 & " V81 50 0", "5101001 V81 0 50")
             Voucher("203103100001", "3", #3/10/2031#, a1111 & " V81 1000 0", "5101001 V81 0 1000")
             Voucher("203105200001", "3", #5/20/2031#, "5201001 V81 300 0", a1111 & " V81 0 300")
@@ -406,9 +408,11 @@ Public Class VoucherTests
             Assert.Equal("", close.CreateDataset())
             Assert.Equal({"1000/0/1000", "0/1000/1000", "0/1000/1000"}, {Bal("2031", "03", a1111, "V81"), Bal("2031", "03", "5101001", "V81"), Bal("2031", "03", a3353, "V81")})
             Assert.Equal({"300/0/-300", "0/300/-300", "300/0/-300"}, {Bal("2031", "05", "5201001", "V81"), Bal("2031", "05", a1111, "V81"), Bal("2031", "05", a3353, "V81")})
-            Assert.Equal({"0/200/200", "200/200/400"}, {Bal("2031", "06", "5101001", "V82"), Bal("2031", "06", a3353, "V82")})
-            Assert.Equal({"2700/0/2700", "0/5700/-5700", "0/200/-200", "none", "none"},
-                         {Bal("2032", "00", a1111, "V81"), Bal("2032", "00", a3351, "V81"), Bal("2032", "00", a3351, "V82"), Bal("2032", "00", a3353, "V81"), Bal("2032", "00", "5101001", "V81")})
+            Assert.Equal({"0/200/200", "0/200/200", "200/0/200"}, {Bal("2031", "06", "5101001", "V82"), Bal("2031", "06", a3353, "V82"), Bal("2031", "06", a1111, "V82")})
+            Assert.Equal({"5700/0/5700", "0/5700/-5700", "200/0/200", "0/200/-200", "none", "none"},
+                         {Bal("2032", "00", a1111, "V81"), Bal("2032", "00", a3351, "V81"), Bal("2032", "00", a1111, "V82"), Bal("2032", "00", a3351, "V82"), Bal("2032", "00", a3353, "V81"), Bal("2032", "00", "5101001", "V81")})
+            ' Each department's openings balance.
+            Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM (SELECT DepNo FROM AccBalance WHERE Year = '2032' AND Mon = '00' AND DepNo LIKE 'V8%' GROUP BY DepNo HAVING SUM(DAMT - CAMT) <> 0) x")))
             Assert.Equal("2032", close.GetAccYear())
             Assert.Equal(#12/31/2031#, CDate(Par("accCloseDate")))
             Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM AccVoucher WHERE VoucherID LIKE '2031%'")))
