@@ -47,7 +47,8 @@ CREATE TABLE AccItem (
   FourthClassID varchar(4),
   DBalance decimal(18,2) DEFAULT 0,
   CBalance decimal(18,2) DEFAULT 0,
-  KEY IX_AccItem_FourthClassID (FourthClassID));
+  KEY IX_AccItem_FourthClassID (FourthClassID),
+  CONSTRAINT FK_AccItem_AccFourthClass FOREIGN KEY (FourthClassID) REFERENCES AccFourthClass (FourthClassID));
 
 CREATE TABLE AccItemDetail (
   ItemID varchar(12) NOT NULL,
@@ -204,6 +205,35 @@ INSERT INTO Programs (ProgramID, ProgramName) VALUES
   ('TL200', '進銷單據檢查'),
   ('SY110', '使用者資料'), ('SY118', '模組資料'), ('SY130', '使用者權限'),
   ('SY140', '變更密碼'), ('SY150', '註冊資料');
+
+-- The chart's upper levels (BAS100 writes only the fourth level): the eight first-level classes,
+-- one second- and one third-level class under each, and the class path and items of the cash
+-- and equity items that the settings acc1111 and acc3351-acc3353 name.
+INSERT INTO AccFirstClass (FirstClassID, FirstClassChineseName, FirstClassEnglishName) VALUES
+  ('1', '資產', 'Assets'), ('2', '負債', 'Liabilities'), ('3', '權益', 'Equity'),
+  ('4', '營業收入', 'Operating revenue'), ('5', '營業成本', 'Operating costs'),
+  ('6', '營業費用', 'Operating expenses'), ('7', '營業外收益及費損', 'Non-operating income and expenses'),
+  ('8', '所得稅費用', 'Income tax expense');
+
+INSERT INTO AccSecondClass (SecondClassID, SecondClassChineseName, SecondClassEnglishName, FirstClassID) VALUES
+  ('11', '流動資產', 'Current assets', '1'), ('21', '流動負債', 'Current liabilities', '2'),
+  ('33', '保留盈餘', 'Retained earnings', '3'), ('41', '銷貨收入', 'Sales revenue', '4'),
+  ('51', '銷貨成本', 'Cost of goods sold', '5'), ('61', '推銷費用', 'Selling expenses', '6'),
+  ('71', '營業外收益', 'Non-operating income', '7'), ('81', '所得稅費用', 'Income tax expense', '8');
+
+INSERT INTO AccThirdClass (ThirdClassID, ThirdClassChineseName, ThirdClassEnglishName, SecondClassID) VALUES
+  ('111', '現金及約當現金', 'Cash and cash equivalents', '11'), ('211', '短期借款', 'Short-term borrowings', '21'),
+  ('335', '未分配盈餘', 'Unappropriated retained earnings', '33'), ('411', '銷貨收入', 'Sales revenue', '41'),
+  ('511', '銷貨成本', 'Cost of goods sold', '51'), ('615', '推銷費用', 'Selling expenses', '61'),
+  ('711', '利息收入', 'Interest income', '71'), ('811', '所得稅費用', 'Income tax expense', '81');
+
+INSERT INTO AccFourthClass (FourthClassID, FourthClassChineseName, FourthClassEnglishName, ThirdClassID) VALUES
+  ('1111', '現金', 'Cash', '111'), ('3351', '累積盈虧', 'Accumulated profit or loss', '335'),
+  ('3352', '前期損益調整', 'Prior-period adjustments', '335'), ('3353', '本期損益', 'Profit or loss of the period', '335');
+
+INSERT INTO AccItem (ItemID, ItemChineseName, ItemEnglishName, FourthClassID) VALUES
+  ('1111', '現金', 'Cash', '1111'), ('3351', '累積盈虧', 'Accumulated profit or loss', '3351'),
+  ('3352', '前期損益調整', 'Prior-period adjustments', '3352'), ('3353', '本期損益', 'Profit or loss of the period', '3353');
 
 -- ==== Procedures: system, users, settings ====
 -- Column names that equal a parameter name are always qualified: MariaDB reads an unqualified

@@ -1,23 +1,21 @@
 ' Master data through the SQL Server stand-in: account classes (BAS100), account items with their
 ' department balances (BAS120) and record groups with their lines (BAS130).
-' This file's rows: classes and items "8…", departments "A5x", record groups "R5…".
+' This file's rows: fourth-level classes and items "8…" under the shipped class 811, classes 89 and
+' 891, departments "A5x", record groups "R5…".
 Public Class AccountTests
 
     Private Shared Sub Insert(ByVal table As String, ByVal ParamArray values() As Object)
         Exec("INSERT INTO " & table & " VALUES (" & String.Join(", ", values.Select(Function(v, i) "@p" & i)) & ")", values)
     End Sub
 
-    ' Clears this file's rows, then makes classes 8 > 81 > 811 > 8111, 8112 and departments A51-A53.
+    ' Clears this file's rows, then makes classes 8111 and 8112 and departments A51-A53.
     Private Shared Sub Fresh()
         For Each t As String In {"AccRecordDetail RecordID R5", "AccRecord RecordID R5", "AccItemDetail ItemID 8",
-                                 "AccItem ItemID 8", "AccFourthClass FourthClassID 8", "AccThirdClass ThirdClassID 8",
-                                 "AccSecondClass SecondClassID 8", "AccFirstClass FirstClassID 8", "Department DepNo A5"}
+                                 "AccItem ItemID 8", "AccFourthClass FourthClassID 8", "AccThirdClass ThirdClassID 89",
+                                 "AccSecondClass SecondClassID 89", "Department DepNo A5"}
             Dim p() As String = t.Split(" "c)
             Exec("DELETE FROM " & p(0) & " WHERE " & p(1) & " LIKE @p0", p(2) & "%")
         Next
-        Insert("AccFirstClass", "8", "其他", "Other")
-        Insert("AccSecondClass", "81", "其他收入", "Other income", "8")
-        Insert("AccThirdClass", "811", "利息收入", "Interest", "81")
         Insert("AccFourthClass", "8111", "存款利息", "Deposit interest", "811")
         Insert("AccFourthClass", "8112", "放款利息", "Loan interest", "811")
         For Each d As String In {"A51 甲部", "A52 乙部", "A53 丙部"}
@@ -43,26 +41,42 @@ Public Class AccountTests
     <Fact>
     Public Sub AccountClassesAreLoadedAddedChangedAndDeleted()
         Fresh()
+        Insert("AccSecondClass", "89", "其他", "Other", "8")
+        Insert("AccThirdClass", "891", "其他", "Other", "89")
         Dim classes As New ACCDAL.BAS100
         Dim ds As DataSet = classes.CreateDataSet()
-        Dim second As DataRow = ds.Tables("AccFirstClass").Select("FirstClassID = '8'")(0).GetChildRows("FirstSecondClass").Single
+        Assert.Equal({"1", "2", "3", "4", "5", "6", "7", "8"}, Ids(ds.Tables("AccFirstClass").Select(), "FirstClassID"))
+        Dim second As DataRow = ds.Tables("AccSecondClass").Select("SecondClassID = '89'")(0)
         Dim third As DataRow = second.GetChildRows("SecondThirdClass").Single
-        Assert.Equal({"811"}, Ids({third}, "ThirdClassID"))
-        Assert.Equal({"8111/存款利息", "8112/放款利息"}, Ids(third.GetChildRows("ThirdFourthClass"), "FourthClassID", "FourthClassChineseName"))
+        Assert.Equal({"891"}, Ids({third}, "ThirdClassID"))
+        Assert.Equal({"8111/存款利息", "8112/放款利息"}, Ids(ds.Tables("AccThirdClass").Select("ThirdClassID = '811'")(0).GetChildRows("ThirdFourthClass"), "FourthClassID", "FourthClassChineseName"))
 
+        ' A new class on the shipped chart takes an item of its own.
         ds.Tables("AccFourthClass").Rows.Add("8113", "票券利息", "Bills", "811")
         second("SecondClassChineseName") = "營業外收入"
         third("ThirdClassEnglishName") = "Interest income"
         Assert.True(classes.UpdateData(ds), classes.GetMessage(True))
         Assert.False(classes.CheckDuplicate("8113"))
-        Assert.Equal("營業外收入", Scalar("SELECT SecondClassChineseName FROM AccSecondClass WHERE SecondClassID = @p0", "81"))
-        Assert.Equal("Interest income", Scalar("SELECT ThirdClassEnglishName FROM AccThirdClass WHERE ThirdClassID = @p0", "811"))
+        Assert.Equal("營業外收入", Scalar("SELECT SecondClassChineseName FROM AccSecondClass WHERE SecondClassID = @p0", "89"))
+        Assert.Equal("Interest income", Scalar("SELECT ThirdClassEnglishName FROM AccThirdClass WHERE ThirdClassID = @p0", "891"))
+        Dim items As New ACCDAL.BAS120
+        Dim itemSet As DataSet = items.CreateDataSet()
+        itemSet.Tables("AccItem").Rows.Add("8113001", "票券利息收入", "Bills interest", Nothing, False, "8113", 0, 0)
+        Assert.True(items.UpdateData(itemSet), items.GetMessage(True))
+        Assert.Equal("票券利息", Scalar("SELECT f.FourthClassChineseName FROM AccItem i JOIN AccFourthClass f ON f.FourthClassID = i.FourthClassID WHERE i.ItemID = @p0", "8113001"))
 
         Dim added As DataRow = ds.Tables("AccFourthClass").Select("FourthClassID = '8113'")(0)
         added("FourthClassChineseName") = "票據利息"
         Assert.True(classes.UpdateData(ds), classes.GetMessage(True))
         Assert.Equal("票據利息", Scalar("SELECT FourthClassChineseName FROM AccFourthClass WHERE FourthClassID = @p0", "8113"))
+
+        ' A class that still has an item is kept; once the item is gone it can go.
         added.Delete()
+        Assert.False(classes.UpdateData(ds))
+        Assert.Contains("AccItem", classes.GetMessage(True))
+        Assert.False(classes.CheckDuplicate("8113"))
+        itemSet.Tables("AccItem").Select("ItemID = '8113001'")(0).Delete()
+        Assert.True(items.UpdateData(itemSet), items.GetMessage(True))
         Assert.True(classes.UpdateData(ds), classes.GetMessage(True))
         Assert.True(classes.CheckDuplicate("8113"))
         Assert.False(classes.CheckDuplicate("8111"))

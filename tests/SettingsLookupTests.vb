@@ -1,13 +1,10 @@
 ' Settings (AccParameter, SetParameter), registration (SY150), pick lists (SelectData) and lookups (GetData).
 Public Class SettingsLookupTests
 
-    ' Rows every lookup test reads: a class chain, two items, two departments, customers, suppliers,
+    ' Rows every lookup test reads: a class under the shipped 615, two items, two departments, customers, suppliers,
     ' a bank and its account, record groups, a user and a module.
     Private Shared Sub AddLookupRows()
-        Exec("INSERT IGNORE INTO AccFirstClass VALUES ('6', '六類', 'Six');" &
-             "INSERT IGNORE INTO AccSecondClass VALUES ('61', '六一類', 'S61', '6');" &
-             "INSERT IGNORE INTO AccThirdClass VALUES ('611', '現金類', 'T611', '61');" &
-             "INSERT IGNORE INTO AccFourthClass VALUES ('6111', '庫存現金', 'Cash', '611');" &
+        Exec("INSERT IGNORE INTO AccFourthClass VALUES ('6111', '庫存現金', 'Cash', '615');" &
              "INSERT IGNORE INTO AccItem (ItemID, ItemChineseName, ItemEnglishName, AccTorF, FourthClassID) VALUES " &
              "('6111001', '零用金', NULL, 1, '6111'), ('6111002', '週轉金', 'Fund', 0, '6111');" &
              "INSERT IGNORE INTO Department VALUES ('L71', '研發部'), ('L72', '稽核部');" &
@@ -214,7 +211,7 @@ Public Class SettingsLookupTests
             Assert.Equal("零用金", gd.GetDataValue("6111001", "ItemChineseName", key))
         Next
         Assert.Equal("第七銀行", gd.GetDataValue("B7001", "BankName", "BankID"))
-        Assert.Equal("現金類", gd.GetDataValue("6111", "ThirdClassChineseName", "FourthClassID"))
+        Assert.Equal("推銷費用", gd.GetDataValue("6111", "ThirdClassChineseName", "FourthClassID"))
         Assert.Equal("研發部", gd.GetDataValue("L71", "DepName", "DepNo"))
         Assert.Equal("L72", gd.GetDataValue("稽核部", "DepNo", "DepName"))
         Assert.Equal("甲客戶公司", gd.GetDataValue("C7001", "CustomerName", "CustomerID"))
@@ -230,7 +227,7 @@ Public Class SettingsLookupTests
         AddLookupRows()
         Dim gd As New ACCDAL.GetData
         Assert.Equal(New String() {"6111001", "零用金", "", "True"}, gd.GetItemValue("6111001"))
-        Assert.Equal(New String() {"6111", "庫存現金", "Cash", "611", "現金類"}, gd.GetClassValue("6111"))
+        Assert.Equal(New String() {"6111", "庫存現金", "Cash", "615", "推銷費用"}, gd.GetClassValue("6111"))
         Assert.Equal(New String() {"B7001", "七銀", "700-123", "6111001", 1234.5D.ToString("0.00")}, gd.GetAccountValue("K7001"))
         Assert.Equal(New String() {"6111001", "零用金", "700-123", "七銀"}, gd.GetAccountItemValue("K7001"))
         Assert.Equal(New String() {"6111001", "6111002", "", "甲客"}, gd.GetCustomerItemValue("C7001"))
