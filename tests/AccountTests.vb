@@ -162,6 +162,10 @@ Public Class AccountTests
         Assert.Equal({"8111", "8112"}, Ids(fourth, "FourthClassID"))
         Assert.Equal({"8111001", "8111002"}, Ids(fourth(0).GetChildRows("FourthItem"), "ItemID"))
         Assert.Equal({"8112001"}, Ids(fourth(1).GetChildRows("FourthItem"), "ItemID"))
+        ' The shipped cash and equity items stand in classes of their own IDs.
+        Assert.Equal({"1111/111/1111", "3351/335/3351", "3352/335/3352", "3353/335/3353"},
+                     tree.Tables("AccFourthClass").Select("FourthClassID IN ('1111', '3351', '3352', '3353')", "FourthClassID").Select(
+                         Function(f) String.Join("/", f("FourthClassID"), f("ThirdClassID"), f.GetChildRows("FourthItem").Single()("ItemID"))).ToArray)
     End Sub
 
     <Fact>
