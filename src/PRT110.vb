@@ -73,6 +73,8 @@ Public Class PRT110
             ' Errors are only shown to the user. The data set is returned either empty or partly
             ' filled.
             MessageBox.Show(ex.Message, "訊息", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        Finally
+            objConn.Close()
         End Try
         Return objDs
     End Function

@@ -125,6 +125,8 @@ Public Class PRT120
             ' The caller gets back an empty data set after a failure, and it looks the same as a
             ' result with no matching rows.
             MessageBox.Show(ex.Message, "訊息", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        Finally
+            objConn.Close()
         End Try
         Return objDs
     End Function

@@ -125,6 +125,8 @@ Public Class PRT130
 
         Catch ex As Exception
             MessageBox.Show(ex.Message, "訊息", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        Finally
+            objConn.Close()
         End Try
         Return objDs
     End Function
@@ -162,6 +164,8 @@ Public Class PRT130
         Catch ex As Exception
             ' Errors are only reported in a message box, and the returned data set may be empty.
             MessageBox.Show(ex.Message, "訊息", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        Finally
+            objConn.Close()
         End Try
         Return objDs
     End Function

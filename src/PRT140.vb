@@ -82,6 +82,8 @@ Public Class PRT140
             ' A failure leaves the user with only a warning. The returned data set then holds no
             ' table.
             MessageBox.Show(ex.Message, "訊息", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        Finally
+            objConn.Close()
         End Try
         Return objDs
     End Function

@@ -102,6 +102,8 @@ Public Class PRT150
         Catch ex As Exception
             ' Errors are only shown. An empty data set comes back in that case.
             MessageBox.Show(ex.Message, "訊息", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        Finally
+            objConn.Close()
         End Try
         Return objDs
     End Function

@@ -63,6 +63,8 @@ Public Class PRT160
         Catch ex As Exception
             ' Errors are only shown, and an empty data set is returned.
             MessageBox.Show(ex.Message, "訊息", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        Finally
+            objConn.Close()
         End Try
         Return objDs
     End Function

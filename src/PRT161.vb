@@ -68,6 +68,8 @@ Public Class PRT161
             objDa.Fill(objDs, "PRT162")
         Catch ex As Exception
             MessageBox.Show(ex.Message, "訊息", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        Finally
+            objConn.Close()
         End Try
         Return objDs
     End Function

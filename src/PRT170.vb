@@ -81,6 +81,8 @@ Public Class PRT170
         Catch ex As Exception
             ' Errors are only shown. The caller receives an empty data set.
             MessageBox.Show(ex.Message, "訊息", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        Finally
+            objConn.Close()
         End Try
         Return objDs
     End Function

@@ -114,6 +114,8 @@ Public Class PRT180
 
         Catch X As Exception
             MessageBox.Show(X.Message, "訊息", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        Finally
+            objConn.Close()
         End Try
 
         Return objDs

@@ -110,6 +110,8 @@ Public Class PRT190
 
         Catch X As Exception
             MessageBox.Show(X.Message, "訊息", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        Finally
+            objConn.Close()
         End Try
 
         Return objDs

@@ -96,6 +96,7 @@ Public Class ReportTests
         Same({"2028010002 100"}, Lines(Run(AddressOf report.CreateDataSet).Tables("VouCash"), "VoucherID", "DAmount"))
         report = New ACCDAL.PRT110 With {.BegDate = "2028/2/1", .BegNo = "P9", .EndNo = "P9"}
         Same({"2028030001 200"}, Lines(Run(AddressOf report.CreateDataSet).Tables("VouCash"), "VoucherID", "CAmount"))
+        TwiceOnOnePooledConnection(New ACCDAL.PRT110, Sub(r) r.CreateDataSet())
     End Sub
 
     <Fact>
@@ -103,6 +104,7 @@ Public Class ReportTests
         Dim ledger = Function(report As ACCDAL.PRT120) Lines(Run(AddressOf report.CreateDataSet).Tables("VouCash"), "VoucherID", "DAmount", "CAmount", "BegBal", "Bal")
         Same({"2028010001 0 1000 0 1000", "2028020001 0 500 0 1500", "2028030001 0 200 0 1700"},
              ledger(New ACCDAL.PRT120 With {.BegID = Income, .EndID = Income, .BegNo = "P9", .EndNo = "P9", .BegDate = "2028/1/1", .EndDate = "2028/12/31"}))
+        TwiceOnOnePooledConnection(New ACCDAL.PRT120, Sub(r) r.CreateDataSet())
     End Sub
 
     <Fact>
@@ -128,6 +130,8 @@ Public Class ReportTests
         report.EndDate = ""
         Same({"4928001 P91 0 0 1000 1000", "4928001 P92 0 0 500 500", "4928001 P93 0 0 200 200"},
              Lines(Run(AddressOf report.CreateDataSet2).Tables("VouCash"), "ItemID", "DepNo", "BegBal", "DAmount", "CAmount", "EndBal"))
+        TwiceOnOnePooledConnection(New ACCDAL.PRT130, Sub(r) r.CreateDataSet())
+        TwiceOnOnePooledConnection(New ACCDAL.PRT130, Sub(r) r.CreateDataSet2())
     End Sub
 
     <Fact>
@@ -137,6 +141,7 @@ Public Class ReportTests
         Same({$"{Cash} 1200 400 800 0", "1901001 500 0 500 0", "4928001 0 1700 0 1700", "7928001 400 0 400 0"},
              Lines(rows, "ItemID", "DAmount", "CAmount", "DBal", "CBal"))
         Assert.Equal(rows.Compute("SUM(DBal)", ""), rows.Compute("SUM(CBal)", ""))
+        TwiceOnOnePooledConnection(New ACCDAL.PRT140, Sub(r) r.CreateDataSet())
     End Sub
 
     <Fact>
@@ -154,6 +159,7 @@ Public Class ReportTests
         Same({"4928001 1000", "7928001 -300"}, Lines(Run(AddressOf report.CreateDataSet).Tables("Profit"), "ItemID", "Bal"))
         report = New ACCDAL.PRT150 With {.BegNo = "P9", .EndNo = "P9", .BegDate = "2028/2/6"}
         Same({"4928001 200"}, Lines(Run(AddressOf report.CreateDataSet).Tables("Profit"), "ItemID", "Bal"))
+        TwiceOnOnePooledConnection(New ACCDAL.PRT150, Sub(r) r.CreateDataSet())
     End Sub
 
     <Fact>
@@ -162,6 +168,7 @@ Public Class ReportTests
         Same({"4928001 0 500 500 0 1500 1500", "7928001 0 0 0 300 0 -300"}, profit(New ACCDAL.PRT160 With {.Year = "2028", .Mon = "2", .BegNo = "P9", .EndNo = "P9"}))
         Same({"4928001 0 1000 1000 0 1000 1000", "7928001 300 0 -300 300 0 -300"}, profit(New ACCDAL.PRT160 With {.Year = "2028", .Mon = "01", .BegNo = "P9", .EndNo = "P9"}))
         Same({"4928001 0 200 200 0 700 700"}, profit(New ACCDAL.PRT160 With {.Year = "2028", .Mon = "3", .BegNo = "P92", .EndNo = "P93"}))
+        TwiceOnOnePooledConnection(New ACCDAL.PRT160 With {.Year = "2028", .Mon = "3"}, Sub(r) r.CreateDataSet())
     End Sub
 
     <Fact>
@@ -176,6 +183,7 @@ Public Class ReportTests
         Assert.Empty(Run(AddressOf report.CreateDataSet).Tables("PRT161").Rows)
         report.BegNo = "P91"
         Same({"1901001 2000"}, Lines(Run(AddressOf report.CreateDataSet).Tables("PRT161"), "ItemID", "Bal"))
+        TwiceOnOnePooledConnection(report, Sub(r) r.CreateDataSet())
     End Sub
 
     <Fact>
@@ -183,6 +191,7 @@ Public Class ReportTests
         Dim report As New ACCDAL.PRT170 With {.BegYear = "2028", .EndYear = "2028", .BegMon = "2", .EndMon = "3", .BegNo = "P9", .EndNo = "P9"}
         Same({"1901001 2000 500 0 500 2500", "4928001 1000 0 700 700 1700", "7928001 -300 0 0 0 -300"},
              Lines(Run(AddressOf report.CreateDataSet).Tables("LogBal"), "ItemID", "PreBal", "DAMT", "CAMT", "Bal", "EndBal"))
+        TwiceOnOnePooledConnection(report, Sub(r) r.CreateDataSet())
     End Sub
 
     <Fact>
@@ -190,6 +199,7 @@ Public Class ReportTests
         Dim report As New ACCDAL.PRT180 With {.BegYear = "2028", .EndYear = "2028", .BegMon = "2", .EndMon = "3", .BegNo = "P9", .EndNo = "P9"}
         Same({"1901001 P91 2000 0 2000", "1901001 P92 0 500 500", "4928001 P91 1000 0 1000", "4928001 P92 0 500 500", "4928001 P93 0 200 200", "7928001 P91 -300 0 -300"},
              Lines(Run(AddressOf report.CreateDataSet).Tables("LogBal"), "ItemID", "DepNo", "PreBal", "Bal", "EndBal"))
+        TwiceOnOnePooledConnection(report, Sub(r) r.CreateDataSet())
     End Sub
 
     <Fact>
@@ -197,6 +207,7 @@ Public Class ReportTests
         Dim report As New ACCDAL.PRT190 With {.BegYear = "2028", .EndYear = "2028", .BegMon = "2", .EndMon = "3", .BegNo = "P9", .EndNo = "P9"}
         Same({"1901001 2028 02 500 2500", "4928001 2028 02 500 1500", "4928001 2028 03 200 1700"},
              Lines(Run(AddressOf report.CreateDataSet).Tables("LogBal"), "ItemID", "Year", "Mon", "Bal", "EndBal"))
+        TwiceOnOnePooledConnection(report, Sub(r) r.CreateDataSet())
     End Sub
 
     <Fact>

@@ -72,6 +72,20 @@ Public Module TestDb
     End Function
 
     ''' <summary>
+    ''' Runs action twice on target, a library object whose connection string is made to allow one
+    ''' pooled connection: a connection that the first run leaves open makes the second wait out the
+    ''' timeout and fail, or show a message box.
+    ''' </summary>
+    Public Sub TwiceOnOnePooledConnection(Of T As ACCDAL.DataObject)(ByVal target As T, ByVal action As Action(Of T))
+        Dim field As FieldInfo = GetType(ACCDAL.DataObject).GetField("_ConnectionString", BindingFlags.NonPublic Or BindingFlags.Instance)
+        field.SetValue(target, CStr(field.GetValue(target)) & "Max Pool Size=1;Connect Timeout=2;")
+        Assert.Equal(0, ClosingMessageBoxes(Sub()
+                                                action(target)
+                                                action(target)
+                                            End Sub))
+    End Sub
+
+    ''' <summary>
     ''' Runs action, then puts back the application's configuration: on Mono the first web service
     ''' client switches the domain to the web configuration, which lacks ConnectSQLString.
     ''' </summary>
