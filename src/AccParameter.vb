@@ -145,11 +145,10 @@ Public Class AccParameter
             .CommandType = CommandType.StoredProcedure
             Try
                 myDataAdapter.Fill(objTmp, "AccParm")
-            Catch ex As Exception
-
+            Finally
+                myConnection.Close()
             End Try
         End With
-        myConnection.Close()
         Return objTmp
     End Function
 
@@ -221,11 +220,10 @@ Public Class AccParameter
                 If Not IsDBNull(.Parameters("@ParValue").Value) Then
                     strReturn = CStr(.Parameters("@ParValue").Value)
                 End If
-            Catch ex As Exception
-
+            Finally
+                myConnection.Close()
             End Try
         End With
-        myConnection.Close()
         Return strReturn
     End Function
 
@@ -235,9 +233,12 @@ Public Class AccParameter
         myConnection.Open()
         With myCommand
             .CommandType = CommandType.StoredProcedure
-            CheckItemDetail = (CInt(.ExecuteScalar) = 0)
+            Try
+                CheckItemDetail = (CInt(.ExecuteScalar) = 0)
+            Finally
+                myConnection.Close()
+            End Try
         End With
-        myConnection.Close()
     End Function
 
     Public Function CheckVouDetail() As Boolean 'As True if not referenced
@@ -246,9 +247,12 @@ Public Class AccParameter
         myConnection.Open()
         With myCommand
             .CommandType = CommandType.StoredProcedure
-            CheckVouDetail = (CInt(.ExecuteScalar) = 0)
+            Try
+                CheckVouDetail = (CInt(.ExecuteScalar) = 0)
+            Finally
+                myConnection.Close()
+            End Try
         End With
-        myConnection.Close()
     End Function
 
 #End Region

@@ -28,9 +28,11 @@ Public Class DataPublic
 
         cnn.Open()
 
-        intResult = cmd.ExecuteNonQuery()
-
-        cnn.Close()
+        Try
+            intResult = cmd.ExecuteNonQuery()
+        Finally
+            cnn.Close()
+        End Try
 
         Return intResult
     End Function
@@ -54,13 +56,13 @@ Public Class DataPublic
         ' still needed.
         cnn.Open()
 
-        ' Any fill error is discarded and the DataSet is returned, possibly empty.
+        ' A fill error reaches the caller after the connection is closed.
         Try
             da.Fill(ds)
-        Catch ex As Exception
+        Finally
+            cnn.Close()
         End Try
 
-        cnn.Close()
         Return ds
     End Function
 
@@ -80,9 +82,12 @@ Public Class DataPublic
         cnn.Open()
 
         ' Returns the first column of the first row; Nothing when no rows come back.
-        Dim objResult As Object = cmd.ExecuteScalar()
-
-        cnn.Close()
+        Dim objResult As Object
+        Try
+            objResult = cmd.ExecuteScalar()
+        Finally
+            cnn.Close()
+        End Try
 
         Return objResult
 

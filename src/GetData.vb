@@ -100,7 +100,7 @@ Public Class GetData
                     strColumnName = dtrData.GetFieldType(intCount).Name
                     Select Case strColumnName
                         Case "Decimal", "Double", "Single"
-                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetDecimal(intCount))) Then
+                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
                                 strItemValue(intCount) = dtrData.Item(intCount)
                             End If
                         Case "Boolean"
@@ -108,7 +108,7 @@ Public Class GetData
                                 strItemValue(intCount) = dtrData.Item(intCount)
                             End If
                         Case Else
-                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetString(intCount))) Then
+                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
                                 strItemValue(intCount) = dtrData.Item(intCount)
                             End If
                     End Select
@@ -210,8 +210,12 @@ Public Class GetData
         ' parameters present at that moment.
         sqlcmdItem.Parameters.Add("@UnifyNo", SqlDbType.NVarChar, 8)
         sqlcmdItem.Parameters("@UnifyNo").Value = strUnifyNo
-        ' There is no Try here, so database errors reach the caller.
-        sqladpItem.Fill(dtsItem)
+        ' Database errors reach the caller; the connection is closed either way.
+        Try
+            sqladpItem.Fill(dtsItem)
+        Finally
+            sqlconItem.Close()
+        End Try
 
         Return dtsItem
     End Function
@@ -242,7 +246,11 @@ Public Class GetData
 
         sqlcmdItem.Parameters.Add("@UnifyNo", SqlDbType.NVarChar, 8)
         sqlcmdItem.Parameters("@UnifyNo").Value = strUnifyNo
-        sqladpItem.Fill(dtsItem)
+        Try
+            sqladpItem.Fill(dtsItem)
+        Finally
+            sqlconItem.Close()
+        End Try
 
         Return dtsItem
     End Function
@@ -286,8 +294,8 @@ Public Class GetData
         Dim intCount As Integer
         Dim strColumnName As String
         Dim dtrData As SqlClient.SqlDataReader
-        ' There are three slots (0 to 2). Unlike the text readers there is no Try, so a read error
-        ' or a fourth column reaches the caller.
+        ' There are three slots (0 to 2). Unlike the text readers nothing is caught, so a read
+        ' error or a fourth column reaches the caller after the connection is closed.
         Dim dclTotalAMT(2) As Decimal
 
         sqlconItem = New SqlClient.SqlConnection(ConnectionString)
@@ -295,27 +303,29 @@ Public Class GetData
         sqlconItem.Open()
         sqlcmdItem.CommandType = CommandType.StoredProcedure
 
-        dtrData = sqlcmdItem.ExecuteReader()
-        If dtrData.Read Then
-            For intCount = 0 To dtrData.FieldCount - 1
-                dclTotalAMT(intCount) = 0
-                strColumnName = dtrData.GetFieldType(intCount).Name
-                Select Case strColumnName
-                    Case "Decimal", "Double", "Single"
-                        If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetDecimal(intCount))) Then
-                            dclTotalAMT(intCount) = dtrData.Item(intCount)
-                        End If
-                    Case Else
-                        If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetString(intCount))) Then
-                            ' A non-numeric column is converted to Decimal on assignment, so it
-                            ' must hold a number.
-                            dclTotalAMT(intCount) = dtrData.Item(intCount)
-                        End If
-                End Select
-            Next
-        End If
-
-        sqlconItem.Close()
+        Try
+            dtrData = sqlcmdItem.ExecuteReader()
+            If dtrData.Read Then
+                For intCount = 0 To dtrData.FieldCount - 1
+                    dclTotalAMT(intCount) = 0
+                    strColumnName = dtrData.GetFieldType(intCount).Name
+                    Select Case strColumnName
+                        Case "Decimal", "Double", "Single"
+                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
+                                dclTotalAMT(intCount) = dtrData.Item(intCount)
+                            End If
+                        Case Else
+                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
+                                ' A non-numeric column is converted to Decimal on assignment, so it
+                                ' must hold a number.
+                                dclTotalAMT(intCount) = dtrData.Item(intCount)
+                            End If
+                    End Select
+                Next
+            End If
+        Finally
+            sqlconItem.Close()
+        End Try
         Return dclTotalAMT
     End Function
 
@@ -348,11 +358,11 @@ Public Class GetData
                     strColumnName = dtrData.GetFieldType(intCount).Name
                     Select Case strColumnName
                         Case "Decimal", "Double", "Single"
-                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetDecimal(intCount))) Then
+                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
                                 strValue(intCount) = dtrData.Item(intCount)
                             End If
                         Case Else
-                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetString(intCount))) Then
+                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
                                 strValue(intCount) = dtrData.Item(intCount)
                             End If
                     End Select
@@ -395,11 +405,11 @@ Public Class GetData
                     strColumnName = dtrData.GetFieldType(intCount).Name
                     Select Case strColumnName
                         Case "Decimal", "Double", "Single"
-                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetDecimal(intCount))) Then
+                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
                                 strValue(intCount) = dtrData.Item(intCount)
                             End If
                         Case Else
-                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetString(intCount))) Then
+                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
                                 strValue(intCount) = dtrData.Item(intCount)
                             End If
                     End Select
@@ -442,11 +452,11 @@ Public Class GetData
                     strColumnName = dtrData.GetFieldType(intCount).Name
                     Select Case strColumnName
                         Case "Decimal", "Double", "Single"
-                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetDecimal(intCount))) Then
+                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
                                 strValue(intCount) = dtrData.Item(intCount)
                             End If
                         Case Else
-                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetString(intCount))) Then
+                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
                                 strValue(intCount) = dtrData.Item(intCount)
                             End If
                     End Select
@@ -490,13 +500,13 @@ Public Class GetData
                     Select Case strColumnName
                         Case "Decimal", "Double", "Single"
 
-                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetDecimal(intCount))) Then
+                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
                                 strValue(intCount) = dtrData.Item(intCount)
 
                             End If
                         Case Else
 
-                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetString(intCount))) Then
+                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
                                 strValue(intCount) = dtrData.Item(intCount)
 
                             End If
@@ -573,13 +583,13 @@ Public Class GetData
                     Select Case strColumnName
                         Case "Decimal", "Double", "Single"
 
-                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetDecimal(intCount))) Then
+                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
                                 strValue(intCount) = dtrData.Item(intCount)
 
                             End If
                         Case Else
 
-                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetString(intCount))) Then
+                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
                                 strValue(intCount) = dtrData.Item(intCount)
 
                             End If
@@ -630,13 +640,13 @@ Public Class GetData
                     Select Case strColumnName
                         Case "Decimal", "Double", "Single"
 
-                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetDecimal(intCount))) Then
+                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
                                 strClassValue(intCount) = dtrData.Item(intCount)
 
                             End If
                         Case Else
 
-                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetString(intCount))) Then
+                            If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
                                 strClassValue(intCount) = dtrData.Item(intCount)
 
                             End If

@@ -168,8 +168,8 @@ Public Class SetParameter
     End Property
 
     ''' <summary>
-    ''' Open is outside the Try, so a connection failure goes to the caller. A failed Fill is
-    ''' swallowed and leaves a DataSet with no "CompanyData" table.
+    ''' Open is outside the Try, so a connection failure goes to the caller, and so does a failed
+    ''' Fill, after the connection is closed.
     ''' </summary>
     Public Function CreateDataset() As DataSet
         Dim objConn As New SqlConnection(ConnectionString)
@@ -182,11 +182,10 @@ Public Class SetParameter
             .CommandType = CommandType.StoredProcedure
             Try
                 objDa.Fill(objDs, "CompanyData")
-            Catch objException As Exception
-
+            Finally
+                objConn.Close()
             End Try
         End With
-        objConn.Close()
 
         Return objDs
     End Function

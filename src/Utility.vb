@@ -125,8 +125,11 @@ Public Class Utility
             .Parameters.Add("@Value", SqlDbType.NVarChar, 20).Value = Value
         End With
         objConn.Open()
-        i = CInt(objCommand.ExecuteScalar)
-        objConn.Close()
+        Try
+            i = CInt(objCommand.ExecuteScalar)
+        Finally
+            objConn.Close()
+        End Try
 
         If i = 0 Then 'д把计В锣Where Value
             Return True
@@ -179,10 +182,11 @@ Public Class Utility
                 End If
             End If
             ValueReader.Close()
-            ConAccount.Close()
         Catch objException As SqlException
             ' Only SqlException is caught here. Other exceptions reach the caller.
             MessageBox.Show(objException.Message, "訊息", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        Finally
+            ConAccount.Close()
         End Try
         'Return Value
         If strResult = "" Then
@@ -246,7 +250,7 @@ Public Class Utility
 #Region "参忌 protected function "
     ''' <summary>
     ''' Sets the command's text, type and connection itself. The table is named after spName and
-    ''' only the first is returned. A failed Fill leaves no table, so Tables(0) throws.
+    ''' only the first is returned. A failed Open or Fill reaches the caller.
     ''' </summary>
     Private Function RunGetDataSetProcedure(ByVal spName As String, ByVal cmd As SqlCommand) As DataTable
         Dim objDs As New DataSet
@@ -258,15 +262,15 @@ Public Class Utility
         Try
             objConn.Open()
             objDa.Fill(objDs, spName)
-        Catch ex As Exception
+        Finally
             '解数
+            objConn.Close()
         End Try
-        objConn.Close()
         Return objDs.Tables(0)
     End Function
 
     ''' <summary>
-    ''' Execution errors give 0. Errors from Open are not caught.
+    ''' Errors from Open and from the execution reach the caller.
     ''' </summary>
     Private Function RunUpdateProcedure(ByVal spName As String, ByVal cmd As SqlCommand) As Integer
         '参璸计r
@@ -278,9 +282,9 @@ Public Class Utility
         objConn.Open()
         Try
             intI = cmd.ExecuteNonQuery()
-        Catch ex As Exception
+        Finally
+            objConn.Close()
         End Try
-        objConn.Close()
         Return intI
     End Function
 #End Region

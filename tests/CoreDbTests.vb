@@ -61,6 +61,8 @@ Public Class CoreDbTests
         Assert.Equal("one", util.GetParValue("testPar"))
         Assert.Equal(1, util.CreateUpdateParValue("testPar", "two"))
         Assert.Equal("two", util.GetParValue("testPar"))
+        ' A name longer than the column is refused, and the refusal reaches the caller.
+        Assert.Throws(Of SqlException)(Function() util.CreateUpdateParValue("testParNameTooLongToKeep", "x"))
     End Sub
 
     <Fact>
@@ -89,6 +91,12 @@ Public Class CoreDbTests
         cmd = New SqlCommand("sp_INVCheckUserID")
         cmd.Parameters.AddWithValue("@UserID", "P01")
         Assert.Equal(1, CInt(runner.RunSPScalar(runner.ConnectionString, cmd)))
+        ' A failing procedure reaches the caller, and its connection is closed.
+        TwiceOnOnePooledConnection(runner, Sub(r)
+                                               Assert.Throws(Of SqlException)(Function() r.RunSPExcute(r.ConnectionString, New SqlCommand("sp_NoSuchProcedure")))
+                                               Assert.Throws(Of SqlException)(Function() r.RunSPScalar(r.ConnectionString, New SqlCommand("sp_NoSuchProcedure")))
+                                               Assert.Throws(Of SqlException)(Function() r.RunSPDataSet(r.ConnectionString, New SqlCommand("sp_NoSuchProcedure") With {.CommandType = CommandType.StoredProcedure}))
+                                           End Sub)
         Exec("CREATE OR REPLACE PROCEDURE test_MinMax(MinMax varchar(10)) " &
              "SELECT CASE MinMax WHEN 'MAX' THEN MAX(ParName) ELSE MIN(ParName) END FROM SetParameter WHERE ParName IN ('testPar', 'testRunner')")
         Exec("INSERT INTO SetParameter(ParName, ParValue) VALUES (@p0, @p1)", "testPar", "x")

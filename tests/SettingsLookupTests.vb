@@ -249,6 +249,8 @@ Public Class SettingsLookupTests
         Assert.Equal(New String() {"S7001", "S7002"}, ids(gd.GetSupplierData2("77770002"), "SupplierID"))
         Assert.Empty(ids(gd.GetCustomerData2("77770002"), "CustomerID"))
         Assert.Empty(ids(gd.GetSupplierData2("77770001"), "SupplierID"))
+        TwiceOnOnePooledConnection(New ACCDAL.GetData, Sub(g) g.GetCustomerData2("77770001"))
+        TwiceOnOnePooledConnection(New ACCDAL.GetData, Sub(g) g.GetSupplierData2("77770002"))
     End Sub
 
     <Fact>
