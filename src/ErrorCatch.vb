@@ -29,14 +29,17 @@ Public Class ErrorCatch
             Case 547 '外鍵的限制 主從表內容，有其中資料，刪除或更新錯誤資訊。
                 '以下--[INSERT 陳述式與 FOREIGN KEY 限制 "FK_QCF220_QCF100" 發生衝突。衝突發生在資料庫 "DORNEVEX"、資料表 "QCF100"，資料行 'CategoryNo1'。陳述式已經結束。
                 StartIndex = ErrMessage.IndexOf("資料表") + 5
-                ' The table name runs from five characters past the marker word up to the next
-                ' single quote; if either one is missing, Substring throws.
-                EndIndex = ErrMessage.IndexOf("'", StartIndex)
+                ' The table name runs from five characters past the marker word up to the quote
+                ' that matches the one before it, single or double; if either one is missing,
+                ' Substring throws.
+                EndIndex = ErrMessage.IndexOf(ErrMessage.Chars(StartIndex - 1), StartIndex)
                 TableName = FormatTableName(ErrMessage.Substring(StartIndex, EndIndex - StartIndex))
 
                 ' "column" plus a space and the opening quote is 8 characters, so for "column
-                ' 'CategoryNo1'" the start lands on the C.
+                ' 'CategoryNo1'" the start lands on the C; a message without "column" names the
+                ' field after "資料行" as above.
                 StartIndex = ErrMessage.IndexOf("column") + 8
+                If StartIndex < 8 Then StartIndex = ErrMessage.IndexOf("資料行") + 5
                 EndIndex = ErrMessage.IndexOf("'", StartIndex)
                 FieldName = GetCHFieldName(ErrMessage.Substring(StartIndex, EndIndex - StartIndex))
 
@@ -45,9 +48,10 @@ Public Class ErrorCatch
 
             Case 515 '資料行輸入錯誤就不能空白
                 '--[INSERT 陳述式會導致 column 'RelationID',資料表 'QCF220'; 不允許資料行有 NULL 值。INSERT 失敗。陳述式已經結束。
-                StartIndex = ErrMessage.IndexOf("資料行") + 5
+                StartIndex = ErrMessage.IndexOf("資料行 '") + 5
                 ' Same pattern: skip five characters past the marker word, stop at the next single
-                ' quote.
+                ' quote; a message without "資料行 '" names the field after "column" as above.
+                If StartIndex < 5 Then StartIndex = ErrMessage.IndexOf("column") + 8
                 EndIndex = ErrMessage.IndexOf("'", StartIndex)
                 FieldName = GetCHFieldName(ErrMessage.Substring(StartIndex, EndIndex - StartIndex))
                 sb.Append("存取失敗！因為【" + FieldName + "】輸入錯誤！")

@@ -21,8 +21,11 @@ Public Class HelperTests
         Dim catcher As New ACCDAL.ErrorCatch
         Assert.Equal("索引重覆！請重新輸入！", catcher(2627, "Duplicate entry"))
         Assert.Equal("儲存失敗！因為【人員基本資料檔】裡有這個關係編號的資料！",
-                     catcher(547, "衝突發生在資料庫 ""X""、資料表 ""QCF220'，資料行 column 'RelationID'。"))
+                     catcher(547, "衝突發生在資料庫 ""X""，資料表 'QCF220', column 'RelationID'。"))
+        Assert.Equal("儲存失敗！因為【關係種類】裡有這個關係大類的資料！",
+                     catcher(547, "衝突發生在資料庫 ""X""、資料表 ""QCF100""，資料行 'CategoryNo1'。陳述式已經結束。"))
         Assert.Equal("存取失敗！因為【關係等級】輸入錯誤！", catcher(515, "不允許資料行 'LevelNo', 為 NULL"))
+        Assert.Equal("存取失敗！因為【關係編號】輸入錯誤！", catcher(515, "INSERT 陳述式會導致 column 'RelationID',資料表 'QCF220'; 不允許資料行有 NULL 值。"))
         Assert.Equal("other text", catcher(50000, "other text"))
     End Sub
 
