@@ -481,13 +481,12 @@ Public Class BAS120
                 End If
             End If
             drAdd.Close()
-
-            'Close sql connection
-            cnConnect.Close()
         Catch ex As Exception
             ' After a failure strItemID stays empty, so the caller still gets the fallback ID. The
             ' error is kept only through SetErrorMsg.
             SetErrorMsg(ex.Message)
+        Finally
+            cnConnect.Close()
         End Try
         ' Fallback: "0001" when no criterion is given. Otherwise the trimmed criterion is passed
         ' through objUti.FullString with 8.

@@ -217,11 +217,12 @@ Public Class BAS130
                 End If
             End If
             sdrResult.Close() '關閉Reader
-            xConn.Close() '關閉連線
         Catch objException As Exception
             ' The error is recorded, not rethrown. mId stays "" and falls back to the defaults
             ' below.
             SetErrorMsg(objException.Message)
+        Finally
+            xConn.Close() '關閉連線
         End Try
 
         ' mId is still "" when the table is empty (MAX returns NULL) or when the query failed.

@@ -115,10 +115,10 @@ Public Class BAS140
             .Parameters.Add("@BegID", SqlDbType.VarChar, 8)
             .Parameters.Add("@EndID", SqlDbType.VarChar, 8)
             .Parameters.Add("@UnifyNo", SqlDbType.VarChar, 8)
-            .Parameters.Add("@CustomerAttribName", SqlDbType.NVarChar, 10)
-            .Parameters.Add("@ContactPhone1", SqlDbType.VarChar, 20)
-            .Parameters.Add("@ContactPhone2", SqlDbType.VarChar, 20)
-            .Parameters.Add("@CustomerAddress", SqlDbType.VarChar, 50)
+            .Parameters.Add("@CustomerAttribName", SqlDbType.NVarChar, 12)
+            .Parameters.Add("@ContactPhone1", SqlDbType.VarChar, 22)
+            .Parameters.Add("@ContactPhone2", SqlDbType.VarChar, 22)
+            .Parameters.Add("@CustomerAddress", SqlDbType.VarChar, 52)
             .Parameters.Add("@BegDelDate", SqlDbType.DateTime, 10)
             .Parameters.Add("@EndDelDate", SqlDbType.DateTime, 10)
             .Parameters("@BegID").Value = mStrBegID
@@ -269,11 +269,12 @@ Public Class BAS140
                 strID = objUti.AutoIncreseNo(strID)
             End If
             rdr.Close()
-            objConnection.Close()
         Catch Exp As SqlException
             SetErrorMsg(Exp.Message, Exp.Number)
         Catch Exp As Exception
             SetErrorMsg(Exp.Message)
+        Finally
+            objConnection.Close()
         End Try
         '971009
         If strID = "" Then
@@ -300,8 +301,11 @@ Public Class BAS140
         cmd.CommandType = CommandType.StoredProcedure
         cmd.Parameters.Add("@CustomerID", SqlDbType.VarChar, 8)
         cmd.Parameters("@CustomerID").Value = CurrentID
-        CheckCustomerID = (CInt(cmd.ExecuteScalar) = 0)
-        objConnection.Close()
+        Try
+            CheckCustomerID = (CInt(cmd.ExecuteScalar) = 0)
+        Finally
+            objConnection.Close()
+        End Try
     End Function
     ''' <summary>
     ''' Same rule as CheckCustomerID, applied to the tax number.
@@ -314,8 +318,11 @@ Public Class BAS140
         cmd.CommandType = CommandType.StoredProcedure
         cmd.Parameters.Add("@UnifyNo", SqlDbType.VarChar, 8)
         cmd.Parameters("@UnifyNo").Value = CurrentUnifyNo
-        CheckCustomerUnifyNo = (CInt(cmd.ExecuteScalar) = 0)
-        objConnection.Close()
+        Try
+            CheckCustomerUnifyNo = (CInt(cmd.ExecuteScalar) = 0)
+        Finally
+            objConnection.Close()
+        End Try
     End Function
     ''' <summary>
     ''' Add, delete and modify all go through one adapter Update. Each row's RowState picks the

@@ -132,10 +132,10 @@ Public Class BAS150
             .Parameters.Add("@BegID", SqlDbType.VarChar, 8)
             .Parameters.Add("@EndID", SqlDbType.VarChar, 8)
             .Parameters.Add("@UnifyNo", SqlDbType.VarChar, 8)
-            .Parameters.Add("@SupplierAttribName", SqlDbType.VarChar, 10)
-            .Parameters.Add("@ContactPhone1", SqlDbType.VarChar, 20)
-            .Parameters.Add("@ContactPhone2", SqlDbType.VarChar, 20)
-            .Parameters.Add("@CompanyAddress", SqlDbType.VarChar, 50)
+            .Parameters.Add("@SupplierAttribName", SqlDbType.VarChar, 12)
+            .Parameters.Add("@ContactPhone1", SqlDbType.VarChar, 22)
+            .Parameters.Add("@ContactPhone2", SqlDbType.VarChar, 22)
+            .Parameters.Add("@CompanyAddress", SqlDbType.VarChar, 52)
             .Parameters.Add("@BegPurDate", SqlDbType.DateTime, 10)
             .Parameters.Add("@EndPurDate", SqlDbType.DateTime, 10)
 
@@ -276,11 +276,12 @@ Public Class BAS150
                 End If
             End If
             sqlReader.Close()
-            cnn.Close()
         Catch SQLex As Exception
             ' A failed query is only recorded. strMdNo stays "" and the fallback below still
             ' supplies a code.
             SetErrorMsg(SQLex.Message)
+        Finally
+            cnn.Close()
         End Try
 
         ' There is no existing code to increment. With no prefix the result is "0001"; otherwise
@@ -310,8 +311,11 @@ Public Class BAS150
         cmd.Parameters("@SupplierID").Value = CurrentID
         ' True only when the procedure's scalar is 0. If it returns no rows, ExecuteScalar yields
         ' Nothing, CInt turns that into 0, and the result is also True.
-        CheckSupplierID = (CInt(cmd.ExecuteScalar()) = 0)
-        cnn.Close()
+        Try
+            CheckSupplierID = (CInt(cmd.ExecuteScalar()) = 0)
+        Finally
+            cnn.Close()
+        End Try
     End Function
 
     ''' <summary>
@@ -326,8 +330,11 @@ Public Class BAS150
         cmd.CommandType = CommandType.StoredProcedure
         cmd.Parameters.Add("@UnifyNo", SqlDbType.VarChar, 8)
         cmd.Parameters("@UnifyNo").Value = CurrentUnifyNo
-        CheckSupplierUnifyNo = (CInt(cmd.ExecuteScalar()) = 0)
-        cnn.Close()
+        Try
+            CheckSupplierUnifyNo = (CInt(cmd.ExecuteScalar()) = 0)
+        Finally
+            cnn.Close()
+        End Try
     End Function
     ''' <summary>
     '''新增資料庫資料

@@ -137,11 +137,12 @@ Public Class BAS160
                 End If
             End If
             dr.Close()
-            Cn.Close()
         Catch ex As Exception
             ' A failed query is recorded but not thrown, and the fallback ID below is still
             ' returned.
             SetErrorMsg(ex.Message)
+        Finally
+            Cn.Close()
         End Try
         If strID = "" Then
             If strCriterial = "" Then
@@ -163,8 +164,11 @@ Public Class BAS160
         sCmd.Parameters.Add("@BankID", SqlDbType.VarChar, 8)
         sCmd.Parameters("@BankID").Value = CurrentID
         ' True only when the procedure's result is 0; a missing result also converts to 0.
-        CheckBankID = (CInt(sCmd.ExecuteScalar) = 0)
-        Cn.Close()
+        Try
+            CheckBankID = (CInt(sCmd.ExecuteScalar) = 0)
+        Finally
+            Cn.Close()
+        End Try
     End Function
 
 #Region "DataSet更新資料"

@@ -47,8 +47,8 @@ Public Class BAS170
         sql.Append("ORDER BY AccountID;")
         sdaBAS170 = New SqlDataAdapter(sql.ToString, ConnectionString)
         With sdaBAS170.SelectCommand
-            .Parameters.Add("@BegID", SqlDbType.VarChar, 8)
-            .Parameters.Add("@EndID", SqlDbType.VarChar, 8)
+            .Parameters.Add("@BegID", SqlDbType.VarChar, 10)
+            .Parameters.Add("@EndID", SqlDbType.VarChar, 10)
             .Parameters("@BegID").Value = mStrBegID
             .Parameters("@EndID").Value = mStrEndID
         End With
@@ -145,11 +145,12 @@ Public Class BAS170
                 End If
             End If
             dr.Close()
-            Cn.Close()
         Catch ex As Exception
             ' A failed query is recorded but not thrown, and the fallback ID below is still
             ' returned.
             SetErrorMsg(ex.Message)
+        Finally
+            Cn.Close()
         End Try
         ' This is reached when no ID matches or when the query failed.
         If strID = "" Then
@@ -172,8 +173,11 @@ Public Class BAS170
         sCmd.Parameters.Add("@BankID", SqlDbType.VarChar, 8)
         sCmd.Parameters("@BankID").Value = CurrentID
         ' True only when the procedure's result is 0; a missing result also converts to 0.
-        CheckBankID = (CInt(sCmd.ExecuteScalar) = 0)
-        Cn.Close()
+        Try
+            CheckBankID = (CInt(sCmd.ExecuteScalar) = 0)
+        Finally
+            Cn.Close()
+        End Try
     End Function
 
 #Region "DataSet更新資料"

@@ -287,8 +287,12 @@ Public Class BIL100
 		cmd.Parameters("@BillingID").Value = CurrentID
 		' When the procedure returns no rows, ExecuteScalar gives Nothing and CInt turns it into
 		' 0, so the ID counts as free. A DBNull result throws instead.
-		Dim intResult As Integer = CInt(cmd.ExecuteScalar())
-		conn.Close()
+		Dim intResult As Integer
+		Try
+			intResult = CInt(cmd.ExecuteScalar())
+		Finally
+			conn.Close()
+		End Try
 		Return (intResult = 0)
 	End Function
 

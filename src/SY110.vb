@@ -168,11 +168,12 @@ Public Class SY110
                 End If
             End If
             dr.Close()
-            myConnection.Close()
         Catch SQLex As SqlException
             SetErrorMsg(SQLex.Message, SQLex.Number)
         Catch ex As Exception
             SetErrorMsg(ex.Message)
+        Finally
+            myConnection.Close()
         End Try
         If strID = "" Then  '·í¸Ó®w¬°ªÅ®É¡§ó+1
             If strCriterial = "" Then
@@ -193,9 +194,12 @@ Public Class SY110
             .CommandType = CommandType.StoredProcedure
             .Parameters.Add("@UserID", SqlDbType.VarChar, 10)
             .Parameters.Item("@UserID").Value = CurrentID
-            CheckUserID = (CInt(.ExecuteScalar) = 0)
+            Try
+                CheckUserID = (CInt(.ExecuteScalar) = 0)
+            Finally
+                myConnection.Close()
+            End Try
         End With
-        myConnection.Close()
     End Function
 
 

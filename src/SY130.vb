@@ -201,9 +201,11 @@ Public Class SY130
             .Item("@ModuleID").Value = ModuleID
         End With
 
-        bFlag = cmd.ExecuteNonQuery >= 1
-
-        cnErp.Close()
+        Try
+            bFlag = cmd.ExecuteNonQuery >= 1
+        Finally
+            cnErp.Close()
+        End Try
 
         Return bFlag
     End Function

@@ -38,10 +38,12 @@ Public Class SY140
             .Parameters.Add("@Password", SqlDbType.VarChar, 10)
             .Parameters("@UserID").Value = mStrUserID
             .Parameters("@Password").Value = mStrOldPassword
-            bFlag = CInt(.ExecuteScalar()) = 1
+            Try
+                bFlag = CInt(.ExecuteScalar()) = 1
+            Finally
+                cnErp.Close()
+            End Try
         End With
-
-        cnErp.Close()
 
         Return bFlag
     End Function
@@ -58,10 +60,12 @@ Public Class SY140
             .Parameters.Add("@UserID", SqlDbType.VarChar, 10).Value = mStrUserID
             .Parameters.Add("@NewPassword", SqlDbType.VarChar, 10).Value = mStrNewPassword
 
-            bFlag = .ExecuteNonQuery() = 1
+            Try
+                bFlag = .ExecuteNonQuery() = 1
+            Finally
+                cnErp.Close()
+            End Try
         End With
-
-        cnErp.Close()
 
         Return bFlag
     End Function

@@ -224,9 +224,10 @@ Public Class SecUser
         Try
             cn.Open()
             result = cmd.ExecuteScalar.ToString
-            cn.Close()
         Catch ex As Exception
             result = "(" & userNo & ")"
+        Finally
+            cn.Close()
         End Try
 
         Return result

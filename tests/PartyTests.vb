@@ -233,6 +233,9 @@ Public Class PartyTests
         ' CheckDuplicate's table name arrives as "BankAccoun".
         Assert.False(accounts.CheckDuplicate("K6N09"))
         Assert.True(accounts.CheckDuplicate("K6N08"))
+        ' Range bounds keep the whole ten characters of an account ID.
+        Exec("INSERT INTO BankAccount(AccountID, BankID) VALUES ('K6R0000001', 'B6M1'), ('K6R0000002', 'B6M1'), ('K6R0000010', 'B6M1')")
+        Assert.Equal("K6R0000002", Keys(New ACCDAL.BAS170 With {.BegID = "K6R0000002", .EndID = "K6R0000002"}))
 
         Dim ds As DataSet = accounts.CreateDataSet()
         AddRow(ds.Tables(0), "AccountID", "K6N01", "BankID", "B6M9")
