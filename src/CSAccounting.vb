@@ -61,20 +61,23 @@ Public Class CSAccounting
         ' The helper commands use cnn without opening it, so it must be open before they run.
         cnn.Open()
 
-        ' Each step catches its own errors and the result is overwritten, so only the last step's
-        ' message is returned and accYear still advances after a failed step.
+        ' Each step catches its own errors. A failed step's message is returned, and the later
+        ' steps, the clearing and the new accYear are skipped; balances a failed step wrote are
+        ' replaced when the close runs again.
         strResult = InsertMonBalance()
-        strResult = InsertYearBalance()
-        strResult = InsertAddUpBalance()
+        If strResult = "" Then strResult = InsertYearBalance()
+        If strResult = "" Then strResult = InsertAddUpBalance()
 
-        If mstrType = "1" Then
+        If mstrType = "1" AndAlso strResult = "" Then
             strResult = ClearData()
         End If
 
         ' Must stay after the inserts, which read accYear and write to accYear + 1. Example: "100"
         ' becomes "101".
-        objUti.CreateUpdateParValue("accYear", CStr(CInt(CurrAccYear) + 1))
-        objUti.CreateUpdateParValue("accCloseDate", mstrEndDate)
+        If strResult = "" Then
+            objUti.CreateUpdateParValue("accYear", CStr(CInt(CurrAccYear) + 1))
+            objUti.CreateUpdateParValue("accCloseDate", mstrEndDate)
+        End If
 
         cnn.Close()
 

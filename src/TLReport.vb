@@ -53,32 +53,37 @@ Public Class TLReport
         Dim objTmp As New DataSet
         Dim myDataView As New DataView
 
-        With myCommand
-            .Connection = myConnection
-            myConnection.Open()
-            .CommandType = CommandType.StoredProcedure
+        ' Each run lists only its own rows.
+        myDataset.Tables("TL200").Clear()
+        Try
+            With myCommand
+                .Connection = myConnection
+                myConnection.Open()
+                .CommandType = CommandType.StoredProcedure
 
-            .Parameters.Add("@BegDate", SqlDbType.SmallDateTime).Value = _strBegDate
-            .Parameters.Add("@EndDate", SqlDbType.SmallDateTime).Value = _strEndDate
+                .Parameters.Add("@BegDate", SqlDbType.SmallDateTime).Value = _strBegDate
+                .Parameters.Add("@EndDate", SqlDbType.SmallDateTime).Value = _strEndDate
 
-            Select Case _strCheckTable
-                Case "進貨單"
-                    .CommandText = "sp_CheckPurchase"
-                    myDataAdapter.Fill(objTmp)
-                    myDataView = objTmp.Tables(0).DefaultView
-                    myDataView.Sort = "PurchaseID"
-                    CheckPurchase(myDataView)
-                Case "銷貨單"
-                    .CommandText = "sp_CheckDelivery"
-                    myDataAdapter.Fill(objTmp)
-                    myDataView = objTmp.Tables(0).DefaultView
-                    myDataView.Sort = "DeliveryID"
-                    CheckDelivery(myDataView)
-                Case "付款沖帳單"
-                Case "收款沖帳單"
-            End Select
-        End With
-        myConnection.Close()
+                Select Case _strCheckTable
+                    Case "進貨單"
+                        .CommandText = "sp_CheckPurchase"
+                        myDataAdapter.Fill(objTmp)
+                        myDataView = objTmp.Tables(0).DefaultView
+                        myDataView.Sort = "PurchaseID"
+                        CheckPurchase(myDataView)
+                    Case "銷貨單"
+                        .CommandText = "sp_CheckDelivery"
+                        myDataAdapter.Fill(objTmp)
+                        myDataView = objTmp.Tables(0).DefaultView
+                        myDataView.Sort = "DeliveryID"
+                        CheckDelivery(myDataView)
+                    Case "付款沖帳單"
+                    Case "收款沖帳單"
+                End Select
+            End With
+        Finally
+            myConnection.Close()
+        End Try
         Return myDataset
 
     End Function
@@ -168,7 +173,7 @@ Public Class TLReport
                     strWrong.Append("發票號碼未輸入。")
                 End If
                 If decTotalAmt <> 0 Then
-                    If CStr(dv(index)("TaxType")) = "1" Then
+                    If Not IsDBNull(dv(index)("TaxType")) AndAlso CStr(dv(index)("TaxType")) = "1" Then
                         If decTax <> objUtility.RoundValue(CDec(decTotalAmt * 0.05), 0) Then strWrong.Append("稅額 <> 5%  。")
                     End If
                     If decAmt <> decTotalAmt + decTax Then strWrong.Append("總計<>金額 + 稅額。")

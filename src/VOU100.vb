@@ -264,10 +264,10 @@ Public Class VOU100
             strPrefix = objUti.AutoDateToString(CDate(strCriterial))
         End If
 
-        ' With accDateStyle "E" the prefix is rebuilt from strCriterial shifted back 1911 years,
-        ' replacing the one made above.
-        If objUti.GetParValue("accDateStyle") = "E" Then
-            strPrefix = objUti.AutoDateToString(CDate(strCriterial).AddYears(-1911))
+        ' With accDateStyle "E" a date prefix is rebuilt from the same date (today for an empty
+        ' argument) shifted back 1911 years, replacing the one made above.
+        If objUti.GetParValue("accDateStyle") = "E" AndAlso strPrefix <> "" Then
+            strPrefix = objUti.AutoDateToString(CDate(IIf(strCriterial = "", Today, strCriterial)).AddYears(-1911))
         End If
 
         '計算前置長值

@@ -130,6 +130,8 @@ Public Class VoucherTests
         Try
             SetPar("accDateStyle", "E")
             Assert.Equal("119050300001", vou.AddID("2030/5/3"))
+            Assert.Matches("^" & New ACCDAL.Utility().AutoDateToString(Date.Today.AddYears(-1911)) & "\d{5}$", vou.AddID(""))
+            Assert.Equal(CStr(CLng(max) + 1), vou.AddID("not a date"))
         Finally
             SetPar("accDateStyle", style)
         End Try
@@ -403,7 +405,16 @@ Public Class VoucherTests
             Voucher("203106010001", "1", #6/1/2031#, "5101001 V82 0 200")
             Assert.NotNull(New ACCDAL.AccDataHelper().VouPost("203105200001")(0))
 
+            ' A line without an item stops the close: its message comes back, nothing is cleared and the year stays.
+            Exec("INSERT INTO AccVoucher(VoucherID, VoucherType, VoucherDate, Status) VALUES ('203104010001', '3', '2031-04-01', '1')")
+            Exec("INSERT INTO AccVoucherDetail(VoucherID, SEQ, DepNo, DAmount, CAmount) VALUES ('203104010001', 1, 'V81', 10, 0)")
             Dim close As New ACCDAL.CSAccounting With {.EndDate = "2031/12/31", .Type = "1"}
+            Assert.NotEqual("", close.CreateDataset())
+            Assert.Equal(4, CInt(Scalar("SELECT COUNT(*) FROM AccVoucher WHERE VoucherID LIKE '2031%'")))
+            Exec("DELETE FROM AccVoucherDetail WHERE VoucherID = '203104010001'")
+            Exec("DELETE FROM AccVoucher WHERE VoucherID = '203104010001'")
+
+            close = New ACCDAL.CSAccounting With {.EndDate = "2031/12/31", .Type = "1"}
             Assert.Equal("2031", close.GetAccYear())
             Assert.Equal("", close.CreateDataset())
             Assert.Equal({"1000/0/1000", "0/1000/1000", "0/1000/1000"}, {Bal("2031", "03", a1111, "V81"), Bal("2031", "03", "5101001", "V81"), Bal("2031", "03", a3353, "V81")})
