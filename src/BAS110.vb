@@ -75,7 +75,7 @@ Public Class BAS110
         With sdaBAS110.SelectCommand.Parameters
             .Add("@BegID", SqlDbType.VarChar, 10).Value = Me.mStrBegID
             .Add("@EndID", SqlDbType.VarChar, 10).Value = Me.mStrEndID
-            .Add("@DepName", SqlDbType.NVarChar, 20).Value = "%" & Me.mStrDepName & "%"
+            .Add("@DepName", SqlDbType.NVarChar, 22).Value = "%" & Me.mStrDepName & "%"
         End With
 
         Me.sdaBAS110.Fill(cDS, MasterTableName)

@@ -56,7 +56,7 @@ Public Class BAS130
             .Add("@EndID", SqlDbType.VarChar, 10).Value = mStrEndID
             ' @Name1 is always added, even when the name filter is left out of the SQL. The %
             ' signs make it a match on any part of the name.
-            .Add("@Name1", SqlDbType.NVarChar, 20).Value = "%" & mStrName & "%"
+            .Add("@Name1", SqlDbType.NVarChar, 22).Value = "%" & mStrName & "%"
         End With
         sdaMaster.Fill(myDataSet, MasterTableName) '將所有的資料讀入容器內
 
@@ -77,7 +77,7 @@ Public Class BAS130
         With sdaDetail.SelectCommand.Parameters
             .Add("@BegID", SqlDbType.VarChar, 10).Value = mStrBegID
             .Add("@EndID", SqlDbType.VarChar, 10).Value = mStrEndID
-            .Add("@Name1", SqlDbType.NVarChar, 20).Value = "%" & mStrName & "%"
+            .Add("@Name1", SqlDbType.NVarChar, 22).Value = "%" & mStrName & "%"
         End With
         sdaDetail.Fill(myDataSet, DetailTableName) '將所有的資料讀入容器內
 

@@ -52,7 +52,7 @@ Public Class BAS160
             .Parameters.Add("@BegID", SqlDbType.VarChar, 8)
             .Parameters.Add("@EndID", SqlDbType.VarChar, 8)
             ' This parameter is always added but is used only when a name filter is set.
-            .Parameters.Add("@BankAttribName", SqlDbType.VarChar, 100)
+            .Parameters.Add("@BankAttribName", SqlDbType.VarChar, 102)
             .Parameters("@BegID").Value = mStrBegID
             .Parameters("@EndID").Value = mStrEndID
             .Parameters("@BankAttribName").Value = "%" & mStrBankAttribName & "%"

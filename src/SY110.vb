@@ -70,7 +70,7 @@ Public Class SY110
         With sdaSY110.SelectCommand
             .Parameters.Add("@BegID", SqlDbType.VarChar, 10)
             .Parameters.Add("@EndID", SqlDbType.VarChar, 10)
-            .Parameters.Add("@UserName", SqlDbType.VarChar, 20)
+            .Parameters.Add("@UserName", SqlDbType.VarChar, 22)
             .Parameters("@BegID").Value = mStrBegID
             .Parameters("@EndID").Value = mStrEndID
             .Parameters("@UserName").Value = "%" & mStrUserName & "%"

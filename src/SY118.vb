@@ -46,7 +46,7 @@ Public Class SY118
         With sdaSY118.SelectCommand
             .Parameters.Add("@BegID", SqlDbType.VarChar, 10)
             .Parameters.Add("@EndID", SqlDbType.VarChar, 10)
-            .Parameters.Add("@ModuleName", SqlDbType.VarChar, 30)
+            .Parameters.Add("@ModuleName", SqlDbType.VarChar, 32)
 
             .Parameters("@BegID").Value = mStrBegID
             .Parameters("@EndID").Value = mStrEndID

@@ -287,8 +287,8 @@ Public Class VOU100
             If strPrefix <> "" Then sqlcmd.Parameters.Add("@Prefix", SqlDbType.VarChar, intLen).Value = strPrefix
 
             Dim sdr As SqlDataReader
-            ' CloseConnection makes sdr.Close close cnnFox too; the later cnnFox.Close then has
-            ' nothing left to do.
+            ' CloseConnection makes sdr.Close close cnnFox too; the cnnFox.Close in Finally then
+            ' has nothing left to do unless the read failed.
             sdr = sqlcmd.ExecuteReader(CommandBehavior.CloseConnection)
             If sdr.Read Then
                 ' Max over no matching rows still returns one row holding NULL, which leaves strID
@@ -299,11 +299,12 @@ Public Class VOU100
                 End If
             End If
             sdr.Close()
-            cnnFox.Close()
         Catch ex As Exception
             ' A database error is only recorded; the method still returns the prefix-based number
             ' below.
             SetErrorMsg(ex.Message)
+        Finally
+            If cnnFox IsNot Nothing Then cnnFox.Close()
         End Try
 
         '先將前置值放入，以確定該號碼是否存在
