@@ -72,7 +72,7 @@ Public Class SY130
         With sdaSY130Master.SelectCommand
             .Parameters.Add("@BegID", SqlDbType.VarChar, 10)
             .Parameters.Add("@EndID", SqlDbType.VarChar, 10)
-            .Parameters.Add("@UserName", SqlDbType.VarChar, 22)
+            .Parameters.Add("@UserName", SqlDbType.VarChar, 20)
 
             .Parameters("@BegID").Value = mStrBegID
             .Parameters("@EndID").Value = mStrEndID
@@ -97,10 +97,10 @@ Public Class SY130
         With sdaSY130Detail.SelectCommand
             .Parameters.Add("@BegID", SqlDbType.VarChar, 10)
             .Parameters.Add("@EndID", SqlDbType.VarChar, 10)
-            .Parameters.Add("@UserName", SqlDbType.VarChar, 22)
+            .Parameters.Add("@UserName", SqlDbType.VarChar, 20)
             .Parameters.Add("@BegModuleID", SqlDbType.VarChar, 10)
             .Parameters.Add("@EndModuleID", SqlDbType.VarChar, 10)
-            .Parameters.Add("@ModuleName", SqlDbType.VarChar, 32)
+            .Parameters.Add("@ModuleName", SqlDbType.VarChar, 30)
 
             .Parameters("@BegID").Value = mStrBegID
             .Parameters("@EndID").Value = mStrEndID
@@ -201,11 +201,9 @@ Public Class SY130
             .Item("@ModuleID").Value = ModuleID
         End With
 
-        Try
-            bFlag = cmd.ExecuteNonQuery >= 1
-        Finally
-            cnErp.Close()
-        End Try
+        bFlag = cmd.ExecuteNonQuery >= 1
+
+        cnErp.Close()
 
         Return bFlag
     End Function

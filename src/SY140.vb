@@ -38,12 +38,10 @@ Public Class SY140
             .Parameters.Add("@Password", SqlDbType.VarChar, 10)
             .Parameters("@UserID").Value = mStrUserID
             .Parameters("@Password").Value = mStrOldPassword
-            Try
-                bFlag = CInt(.ExecuteScalar()) = 1
-            Finally
-                cnErp.Close()
-            End Try
+            bFlag = CInt(.ExecuteScalar()) = 1
         End With
+
+        cnErp.Close()
 
         Return bFlag
     End Function
@@ -60,12 +58,10 @@ Public Class SY140
             .Parameters.Add("@UserID", SqlDbType.VarChar, 10).Value = mStrUserID
             .Parameters.Add("@NewPassword", SqlDbType.VarChar, 10).Value = mStrNewPassword
 
-            Try
-                bFlag = .ExecuteNonQuery() = 1
-            Finally
-                cnErp.Close()
-            End Try
+            bFlag = .ExecuteNonQuery() = 1
         End With
+
+        cnErp.Close()
 
         Return bFlag
     End Function
