@@ -137,7 +137,7 @@ Public Class BAS130
         strSQl.Append(" Where RecordID=@oldID")
         xcmd = New SqlCommand(strSQl.ToString, xConn)
         AddMasterParameters(xcmd)
-        xcmd.Parameters.Add(New SqlParameter("@oldID", SqlDbType.VarChar, 4, ParameterDirection.Input, False, CType(0, Byte), CType(0, Byte), "RecordID", DataRowVersion.Original, Nothing))
+        xcmd.Parameters.Add(New SqlParameter("@oldID", SqlDbType.VarChar, 4, ParameterDirection.Input, False, 0, 0, "RecordID", DataRowVersion.Original, Nothing))
         sdaMaster.UpdateCommand = xcmd
 
         '設定明細檔的新增指令參數
@@ -168,8 +168,8 @@ Public Class BAS130
         strSQl.Append(" Where RecordID=@oldID and SEQ=@oldSEQ")
         xcmd = New SqlCommand(strSQl.ToString, xConn)
         AddDetailParameters(xcmd)
-        xcmd.Parameters.Add(New SqlParameter("@oldID", SqlDbType.VarChar, 4, ParameterDirection.Input, False, CType(0, Byte), CType(0, Byte), "RecordID", DataRowVersion.Original, Nothing))
-        xcmd.Parameters.Add(New SqlParameter("@oldSEQ", SqlDbType.Int, 4, ParameterDirection.Input, False, CType(0, Byte), CType(0, Byte), "SEQ", DataRowVersion.Original, Nothing))
+        xcmd.Parameters.Add(New SqlParameter("@oldID", SqlDbType.VarChar, 4, ParameterDirection.Input, False, 0, 0, "RecordID", DataRowVersion.Original, Nothing))
+        xcmd.Parameters.Add(New SqlParameter("@oldSEQ", SqlDbType.Int, 4, ParameterDirection.Input, False, 0, 0, "SEQ", DataRowVersion.Original, Nothing))
         sdaDetail.UpdateCommand = xcmd
         xConn.Close() '關閉共用之資料庫連線
     End Sub
@@ -184,8 +184,8 @@ Public Class BAS130
         cmd.Parameters.Add(New SqlParameter("@ItemID", SqlDbType.VarChar, 12, "ItemID"))
         cmd.Parameters.Add(New SqlParameter("@DepNo", SqlDbType.VarChar, 10, "DepNo"))
         cmd.Parameters.Add(New SqlParameter("@Notes", SqlDbType.VarChar, 200, "Notes"))
-        cmd.Parameters.Add(New SqlParameter("@DAmount", SqlDbType.Decimal, 13, ParameterDirection.Input, False, CType(28, Byte), CType(0, Byte), "DAmount", DataRowVersion.Current, Nothing))
-        cmd.Parameters.Add(New SqlParameter("@CAmount", SqlDbType.Decimal, 13, ParameterDirection.Input, False, CType(28, Byte), CType(0, Byte), "CAmount", DataRowVersion.Current, Nothing))
+        cmd.Parameters.Add(New SqlParameter("@DAmount", SqlDbType.Decimal, 13, ParameterDirection.Input, False, 28, 0, "DAmount", DataRowVersion.Current, Nothing))
+        cmd.Parameters.Add(New SqlParameter("@CAmount", SqlDbType.Decimal, 13, ParameterDirection.Input, False, 28, 0, "CAmount", DataRowVersion.Current, Nothing))
     End Sub
     ''' <summary>
     ''' Returns the ID that follows the current largest RecordID. strCriterial is used only when

@@ -30,7 +30,7 @@ Public Class BAS140
             ' Chr(255) is appended so the end bound also covers longer IDs that start with the
             ' given value. For example, "C001" becomes "C001" + Chr(255), which keeps "C001" and
             ' "C0015" but not "C002".
-            mStrEndID = CStr(Value) + Chr(255)
+            mStrEndID = Value + Chr(255)
         End Set
     End Property
     WriteOnly Property UnifyNo() As String

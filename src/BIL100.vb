@@ -208,8 +208,8 @@ Public Class BIL100
 		strSQL.Append(" Where Type = @oldType AND BillingID = @oldID")
 		cmd = New SqlCommand(strSQL.ToString, conn)
 		AddMasterParameters(cmd)
-        cmd.Parameters.Add(New SqlParameter("@oldType", SqlDbType.VarChar, 1, ParameterDirection.Input, False, CType(0, Byte), CType(0, Byte), "Type", DataRowVersion.Original, Nothing))
-        cmd.Parameters.Add(New SqlParameter("@oldID", SqlDbType.VarChar, 12, ParameterDirection.Input, False, CType(0, Byte), CType(0, Byte), "BillingID", DataRowVersion.Original, Nothing))
+        cmd.Parameters.Add(New SqlParameter("@oldType", SqlDbType.VarChar, 1, ParameterDirection.Input, False, 0, 0, "Type", DataRowVersion.Original, Nothing))
+        cmd.Parameters.Add(New SqlParameter("@oldID", SqlDbType.VarChar, 12, ParameterDirection.Input, False, 0, 0, "BillingID", DataRowVersion.Original, Nothing))
 		sdaMaster.UpdateCommand = cmd
 
 		'-------------for detail purchase paper-----------------
@@ -239,9 +239,9 @@ Public Class BIL100
         strSQL.Append(" Where Type = @oldType AND BillingID = @oldID AND Kind = @oldKind")
 		cmd = New SqlCommand(strSQL.ToString, conn)
 		AddDetailParameters(cmd)
-		cmd.Parameters.Add(New SqlParameter("@oldType", SqlDbType.VarChar, 1, ParameterDirection.Input, False, CType(0, Byte), CType(0, Byte), "Type", DataRowVersion.Original, Nothing))
-        cmd.Parameters.Add(New SqlParameter("@oldID", SqlDbType.VarChar, 12, ParameterDirection.Input, False, CType(0, Byte), CType(0, Byte), "BillingID", DataRowVersion.Original, Nothing))
-		cmd.Parameters.Add(New SqlParameter("@oldKind", SqlDbType.VarChar, 1, ParameterDirection.Input, False, CType(0, Byte), CType(0, Byte), _
+		cmd.Parameters.Add(New SqlParameter("@oldType", SqlDbType.VarChar, 1, ParameterDirection.Input, False, 0, 0, "Type", DataRowVersion.Original, Nothing))
+        cmd.Parameters.Add(New SqlParameter("@oldID", SqlDbType.VarChar, 12, ParameterDirection.Input, False, 0, 0, "BillingID", DataRowVersion.Original, Nothing))
+		cmd.Parameters.Add(New SqlParameter("@oldKind", SqlDbType.VarChar, 1, ParameterDirection.Input, False, 0, 0, _
 				"Kind", DataRowVersion.Original, Nothing))
 		sdaDetail.UpdateCommand = cmd
 		conn.Close()
