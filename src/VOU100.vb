@@ -83,7 +83,7 @@ Public Class VOU100
     ''' </summary>
     Public Overrides Function CreateDataSet() As DataSet
         Dim ds As New dsVOU100, dtMaster, dtDetail As DataTable
-        Dim strFrom, strTo As String, drRelationA As DataRelation
+        Dim strKeyColumnName, strRelationName As String, drRelationA As DataRelation
         Dim sb As New System.Text.StringBuilder
 
         sb.Remove(0, sb.Length)
@@ -132,10 +132,10 @@ Public Class VOU100
 
         dtMaster = ds.Tables(MasterTableName)
         dtDetail = ds.Tables(DetailTableName)
-        strFrom = "VoucherID"
-        strTo = "MasterDetail"
+        strKeyColumnName = "VoucherID"
+        strRelationName = "MasterDetail"
         ' The relation links lines to vouchers on VoucherID under the name "MasterDetail".
-        drRelationA = CreateDataRelation(dtMaster, dtDetail, strFrom, strTo)
+        drRelationA = CreateDataRelation(dtMaster, dtDetail, strKeyColumnName, strRelationName)
         ds.Relations.Add(drRelationA)
         sdaDetail.Fill(ds, "AccVoucher.MasterDetail")
 
@@ -152,15 +152,15 @@ Public Class VOU100
     Protected Overrides Sub SetSqlCommand()
         Dim cmdInsert As SqlCommand, cmdDelete As SqlCommand, cmdUpdate As SqlCommand
         Dim sb As New System.Text.StringBuilder
-        Dim cnnFox As SqlConnection
-        cnnFox = New SqlConnection(ConnectionString)
-        cnnFox.Open()
+        Dim cnn As SqlConnection
+        cnn = New SqlConnection(ConnectionString)
+        cnn.Open()
 
         '插入Master
         sb.Remove(0, sb.Length)
         sb.Append("INSERT INTO AccVoucher(VoucherID,VoucherDate,VoucherType,Status,SysUser,SysDate,Amount,Notes,Source,VouCount)")
         sb.Append(" VALUES (@VoucherID,@VoucherDate,@VoucherType,@Status,@SysUser,@SysDate,@Amount,@Notes,@Source,@VouCount) ")
-        cmdInsert = New SqlCommand(sb.ToString, cnnFox)
+        cmdInsert = New SqlCommand(sb.ToString, cnn)
         AddMasterParameters(cmdInsert)
         sdaMaster.InsertCommand = cmdInsert
 
@@ -168,7 +168,7 @@ Public Class VOU100
         '刪除Master
         sb.Remove(0, sb.Length)
         sb.Append("DELETE FROM AccVoucher Where VoucherID=@VoucherID")
-        cmdDelete = New SqlCommand(sb.ToString, cnnFox)
+        cmdDelete = New SqlCommand(sb.ToString, cnn)
         cmdDelete.Parameters.Add("@VoucherID", SqlDbType.VarChar, 12, "VoucherID")
         ' Deleted rows have no Current version, so the key must be read from Original.
         cmdDelete.Parameters("@VoucherID").SourceVersion = DataRowVersion.Original
@@ -181,16 +181,16 @@ Public Class VOU100
         ' matched on its original VoucherID.
         sb.Append("VoucherDate=@VoucherDate,VoucherType=@VoucherType,Status=@Status,SysUser=@SysUser,SysDate=@SysDate,Amount=@Amount,Notes=@Notes,VouCount=@VouCount")
         sb.Append(" Where VoucherID=@oldID")
-        cmdUpdate = New SqlCommand(sb.ToString, cnnFox)
+        cmdUpdate = New SqlCommand(sb.ToString, cnn)
         AddMasterParameters(cmdUpdate)
-        cmdUpdate.Parameters.Add(New SqlParameter("@oldID", SqlDbType.VarChar, 12, ParameterDirection.Input, False, CType(0, Byte), CType(0, Byte), "VoucherID", DataRowVersion.Original, Nothing))
+        cmdUpdate.Parameters.Add(New SqlParameter("@oldID", SqlDbType.VarChar, 12, ParameterDirection.Input, False, 0, 0, "VoucherID", DataRowVersion.Original, Nothing))
         sdaMaster.UpdateCommand = cmdUpdate
 
         '插入Detail
         sb.Remove(0, sb.Length)
         sb.Append("INSERT INTO AccVoucherDetail(VoucherID,SEQ,ItemID,DepNo,Notes,DAmount,CAmount)")
         sb.Append(" VALUES (@VoucherID,@SEQ,@ItemID,@DepNo,@Notes,@DAmount,@CAmount) ")
-        cmdInsert = New SqlCommand(sb.ToString, cnnFox)
+        cmdInsert = New SqlCommand(sb.ToString, cnn)
         AddDetailParameters(cmdInsert)
         sdaDetail.InsertCommand = cmdInsert
 
@@ -199,7 +199,7 @@ Public Class VOU100
         ' Matching on both VoucherID and SEQ removes one line and leaves the voucher's other lines
         ' in place.
         sb.Append("DELETE FROM AccVoucherDetail Where VoucherID=@VoucherID and SEQ=@SEQ")
-        cmdDelete = New SqlCommand(sb.ToString, cnnFox)
+        cmdDelete = New SqlCommand(sb.ToString, cnn)
         cmdDelete.Parameters.Add("@VoucherID", SqlDbType.VarChar, 12, "VoucherID")
         cmdDelete.Parameters.Add("@SEQ", SqlDbType.Int, 4, "SEQ")
         cmdDelete.Parameters("@VoucherID").SourceVersion = DataRowVersion.Original
@@ -212,15 +212,15 @@ Public Class VOU100
         ' VoucherID and SEQ are not updated; the line is found by their original values.
         sb.Append("DepNo=@DepNo,ItemID=@ItemID,Notes=@Notes,DAmount=@DAmount,CAmount=@CAmount")
         sb.Append(" Where VoucherID=@oldID and SEQ=@oldSEQ")
-        cmdUpdate = New SqlCommand(sb.ToString, cnnFox)
+        cmdUpdate = New SqlCommand(sb.ToString, cnn)
         AddDetailParameters(cmdUpdate)
-        cmdUpdate.Parameters.Add(New SqlParameter("@oldID", SqlDbType.VarChar, 12, ParameterDirection.Input, False, CType(0, Byte), CType(0, Byte), "VoucherID", DataRowVersion.Original, Nothing))
-        cmdUpdate.Parameters.Add(New SqlParameter("@oldSEQ", SqlDbType.Int, 4, ParameterDirection.Input, False, CType(0, Byte), CType(0, Byte), "SEQ", DataRowVersion.Original, Nothing))
+        cmdUpdate.Parameters.Add(New SqlParameter("@oldID", SqlDbType.VarChar, 12, ParameterDirection.Input, False, 0, 0, "VoucherID", DataRowVersion.Original, Nothing))
+        cmdUpdate.Parameters.Add(New SqlParameter("@oldSEQ", SqlDbType.Int, 4, ParameterDirection.Input, False, 0, 0, "SEQ", DataRowVersion.Original, Nothing))
         sdaDetail.UpdateCommand = cmdUpdate
 
         ' DataAdapter.Update opens a closed connection for the length of each call and closes it
         ' again, so the commands can keep this closed connection.
-        cnnFox.Close()
+        cnn.Close()
     End Sub
 
     Protected Overrides Sub AddMasterParameters(ByVal cmd As SqlCommand)
@@ -243,8 +243,8 @@ Public Class VOU100
         cmd.Parameters.Add(New SqlParameter("@ItemID", SqlDbType.VarChar, 12, "ItemID"))
         cmd.Parameters.Add(New SqlParameter("@DepNo", SqlDbType.VarChar, 10, "DepNo"))
         cmd.Parameters.Add(New SqlParameter("@Notes", SqlDbType.VarChar, 200, "Notes"))
-        cmd.Parameters.Add(New SqlParameter("@DAmount", SqlDbType.Decimal, 13, ParameterDirection.Input, False, CType(28, Byte), CType(0, Byte), "DAmount", DataRowVersion.Current, Nothing))
-        cmd.Parameters.Add(New SqlParameter("@CAmount", SqlDbType.Decimal, 13, ParameterDirection.Input, False, CType(28, Byte), CType(0, Byte), "CAmount", DataRowVersion.Current, Nothing))
+        cmd.Parameters.Add(New SqlParameter("@DAmount", SqlDbType.Decimal, 13, ParameterDirection.Input, False, 28, 0, "DAmount", DataRowVersion.Current, Nothing))
+        cmd.Parameters.Add(New SqlParameter("@CAmount", SqlDbType.Decimal, 13, ParameterDirection.Input, False, 28, 0, "CAmount", DataRowVersion.Current, Nothing))
     End Sub
 
     ''' <summary>
@@ -253,7 +253,7 @@ Public Class VOU100
     ''' table is used.
     ''' </summary>
     Public Function AddID(ByVal strCriterial As String) As String
-        Dim sqlcmd As SqlCommand, strID As String = "", cnnFox As SqlConnection
+        Dim sqlcmd As SqlCommand, strID As String = "", cnn As SqlConnection
         Dim strPrefix As String = ""
         Dim intLen As Integer
         Dim objUti As New Utility
@@ -274,8 +274,8 @@ Public Class VOU100
         intLen = Len(strPrefix)
 
         Try
-            cnnFox = New SqlConnection(ConnectionString)
-            cnnFox.Open()
+            cnn = New SqlConnection(ConnectionString)
+            cnn.Open()
             Dim strMaxID As String
 
             strMaxID = ""
@@ -283,11 +283,11 @@ Public Class VOU100
             ' The LEFT length is the prefix length, e.g. an 8-character prefix gives
             ' LEFT(VoucherID,8), so only numbers sharing the prefix compete for the maximum.
             If strPrefix <> "" Then strMaxID &= "WHERE LEFT(VoucherID," & intLen.ToString & ") = @Prefix "
-            sqlcmd = New SqlCommand(strMaxID, cnnFox)
+            sqlcmd = New SqlCommand(strMaxID, cnn)
             If strPrefix <> "" Then sqlcmd.Parameters.Add("@Prefix", SqlDbType.VarChar, intLen).Value = strPrefix
 
             Dim sdr As SqlDataReader
-            ' CloseConnection makes sdr.Close close cnnFox too; the cnnFox.Close in Finally then
+            ' CloseConnection makes sdr.Close close cnn too; the cnn.Close in Finally then
             ' has nothing left to do unless the read failed.
             sdr = sqlcmd.ExecuteReader(CommandBehavior.CloseConnection)
             If sdr.Read Then
@@ -304,7 +304,7 @@ Public Class VOU100
             ' below.
             SetErrorMsg(ex.Message)
         Finally
-            If cnnFox IsNot Nothing Then cnnFox.Close()
+            If cnn IsNot Nothing Then cnn.Close()
         End Try
 
         '先將前置值放入，以確定該號碼是否存在
@@ -322,15 +322,15 @@ Public Class VOU100
     ''' </summary>
     Public Function SelectVoucherDetail(ByVal ID As String) As DataSet
         Dim sqlcmd As SqlCommand
-        Dim cnnFox As SqlConnection
+        Dim cnn As SqlConnection
         Dim da As SqlDataAdapter
         Dim ds As DataSet
-        cnnFox = New SqlConnection(ConnectionString)
+        cnn = New SqlConnection(ConnectionString)
 
-        sqlcmd = New SqlCommand("sp_SelectVoucherDetail", cnnFox)
+        sqlcmd = New SqlCommand("sp_SelectVoucherDetail", cnn)
         da = New SqlDataAdapter(sqlcmd)
         ds = New DataSet
-        cnnFox.Open()
+        cnn.Open()
 
         With sqlcmd
             .CommandType = CommandType.StoredProcedure
@@ -342,22 +342,22 @@ Public Class VOU100
 
             End Try
         End With
-        cnnFox.Close()
+        cnn.Close()
 
         Return ds
     End Function
 
     Public Function SelectRecordDetail(ByVal ID As String) As DataSet
         Dim sqlcmd As SqlCommand
-        Dim cnnFox As SqlConnection
+        Dim cnn As SqlConnection
         Dim da As SqlDataAdapter
         Dim ds As DataSet
-        cnnFox = New SqlConnection(ConnectionString)
+        cnn = New SqlConnection(ConnectionString)
 
-        sqlcmd = New SqlCommand("sp_SelectRecordDetail", cnnFox)
+        sqlcmd = New SqlCommand("sp_SelectRecordDetail", cnn)
         da = New SqlDataAdapter(sqlcmd)
         ds = New DataSet
-        cnnFox.Open()
+        cnn.Open()
 
         With sqlcmd
             .CommandType = CommandType.StoredProcedure
@@ -369,7 +369,7 @@ Public Class VOU100
 
             End Try
         End With
-        cnnFox.Close()
+        cnn.Close()
 
         Return ds
     End Function
