@@ -93,7 +93,7 @@ Public Class BAS110
     Protected Overrides Sub SetSqlCommand()
 
         Dim cnNew As New SqlClient.SqlConnection(Me.ConnectionString)
-        Dim cmdUserInsert As New SqlClient.SqlCommand()
+        Dim cmd As New SqlClient.SqlCommand()
         ' String builder for sql statement
         Dim sbSql As New System.Text.StringBuilder
 
@@ -106,20 +106,20 @@ Public Class BAS110
             .Append("VALUES (@DepNo, @DepName ) ")
         End With
 
-        cmdUserInsert = New SqlClient.SqlCommand(sbSql.ToString, cnNew)
-        AddMasterParameters(cmdUserInsert)
+        cmd = New SqlClient.SqlCommand(sbSql.ToString, cnNew)
+        AddMasterParameters(cmd)
         'Define Insert command for master table
-        Me.sdaBAS110.InsertCommand = cmdUserInsert
+        Me.sdaBAS110.InsertCommand = cmd
         'Define Delete command for master table
         With sbSql
             .Remove(0, .Length)
             .Append("DELETE FROM Department WHERE DepNo = @DepNo")
         End With
 
-        cmdUserInsert = New SqlClient.SqlCommand(sbSql.ToString, cnNew)
-        cmdUserInsert.Parameters.Add("@DepNo", SqlDbType.VarChar, 10, "DepNo")
-        cmdUserInsert.Parameters("@DepNo").SourceVersion = DataRowVersion.Original
-        Me.sdaBAS110.DeleteCommand = cmdUserInsert
+        cmd = New SqlClient.SqlCommand(sbSql.ToString, cnNew)
+        cmd.Parameters.Add("@DepNo", SqlDbType.VarChar, 10, "DepNo")
+        cmd.Parameters("@DepNo").SourceVersion = DataRowVersion.Original
+        Me.sdaBAS110.DeleteCommand = cmd
 
         ' Sql update for master data
         With sbSql
@@ -130,16 +130,16 @@ Public Class BAS110
             .Append("WHERE(DepNo = @oldDepNo) ")
         End With
 
-        cmdUserInsert = New SqlClient.SqlCommand(sbSql.ToString, cnNew)
-        AddMasterParameters(cmdUserInsert)
-        cmdUserInsert.Parameters.Add(New SqlClient.SqlParameter("@oldDepNo", _
+        cmd = New SqlClient.SqlCommand(sbSql.ToString, cnNew)
+        AddMasterParameters(cmd)
+        cmd.Parameters.Add(New SqlClient.SqlParameter("@oldDepNo", _
                                                SqlDbType.VarChar, 10, _
                                                ParameterDirection.Input, _
                                                False, _
                                                0, 0, _
                                                "DepNo", _
                                                DataRowVersion.Original, Nothing))
-        Me.sdaBAS110.UpdateCommand = cmdUserInsert
+        Me.sdaBAS110.UpdateCommand = cmd
         'Close database connection
         cnNew.Close()
 

@@ -178,24 +178,24 @@ Public Class BAS120
             .Append("INSERT INTO AccItemDetail(ItemID,DepNo,DBalance,CBalance,Notes)")
             .Append(" VALUES (@ItemID,@DepNo,@DBalance,@CBalance,@Notes) ")
         End With
-        Dim cmdAppInsert As New SqlClient.SqlCommand(sbSql.ToString, cnNew)
-        AddDetailParameters(cmdAppInsert)
+        Dim cmdDetailInsert As New SqlClient.SqlCommand(sbSql.ToString, cnNew)
+        AddDetailParameters(cmdDetailInsert)
         'Define Insert command for detail table
-        Me.sdaDetail.InsertCommand = cmdAppInsert
+        Me.sdaDetail.InsertCommand = cmdDetailInsert
 
         ' Sql Delete for detail data
         With sbSql
             .Remove(0, .Length)
             .Append("DELETE FROM AccItemDetail Where ItemID=@ItemID and DepNo=@DepNo")
         End With
-        Dim cmdAppDel As New SqlClient.SqlCommand(sbSql.ToString, cnNew)
-        cmdAppDel.Parameters.Add("@ItemID", SqlDbType.VarChar, 12, "ItemID")
-        cmdAppDel.Parameters.Add("@DepNo", SqlDbType.VarChar, 10, "DepNo")
-        cmdAppDel.Parameters("@ItemID").SourceVersion = DataRowVersion.Original
+        Dim cmdDetailDel As New SqlClient.SqlCommand(sbSql.ToString, cnNew)
+        cmdDetailDel.Parameters.Add("@ItemID", SqlDbType.VarChar, 12, "ItemID")
+        cmdDetailDel.Parameters.Add("@DepNo", SqlDbType.VarChar, 10, "DepNo")
+        cmdDetailDel.Parameters("@ItemID").SourceVersion = DataRowVersion.Original
         ' Detail rows are keyed on the pair (ItemID, DepNo). Both key values come from the
         ' original row version.
-        cmdAppDel.Parameters("@DepNo").SourceVersion = DataRowVersion.Original
-        Me.sdaDetail.DeleteCommand = cmdAppDel
+        cmdDetailDel.Parameters("@DepNo").SourceVersion = DataRowVersion.Original
+        Me.sdaDetail.DeleteCommand = cmdDetailDel
 
         With sbSql
             .Remove(0, .Length)
@@ -205,23 +205,23 @@ Public Class BAS120
             ' values and are never changed here.
             .Append(" Where ItemID=@oldItemID and DepNo=@oldDepNo")
         End With
-        Dim cmdAppUpdate As New SqlClient.SqlCommand(sbSql.ToString, cnNew)
-        AddDetailParameters(cmdAppUpdate)
-        cmdAppUpdate.Parameters.Add(New SqlClient.SqlParameter("@oldItemID", _
+        Dim cmdDetailUpdate As New SqlClient.SqlCommand(sbSql.ToString, cnNew)
+        AddDetailParameters(cmdDetailUpdate)
+        cmdDetailUpdate.Parameters.Add(New SqlClient.SqlParameter("@oldItemID", _
                                                SqlDbType.VarChar, 12, _
                                                ParameterDirection.Input, _
                                                False, _
                                                0, 0, _
                                                "ItemID", _
                                                DataRowVersion.Original, Nothing))
-        cmdAppUpdate.Parameters.Add(New SqlClient.SqlParameter("@oldDepNo", _
+        cmdDetailUpdate.Parameters.Add(New SqlClient.SqlParameter("@oldDepNo", _
                                                SqlDbType.VarChar, 10, _
                                                ParameterDirection.Input, _
                                                False, _
                                                0, 0, _
                                                "DepNo", _
                                                DataRowVersion.Original, Nothing))
-        Me.sdaDetail.UpdateCommand = cmdAppUpdate
+        Me.sdaDetail.UpdateCommand = cmdDetailUpdate
 
         'Close database connection
         cnNew.Close()

@@ -76,7 +76,7 @@ Public Class PRT100
 
     Public Function CreateDataSet() As DataSet
         Dim ds As New DataSet
-        Dim sdaSecond As SqlDataAdapter
+        Dim sda As SqlDataAdapter
         Dim sb As New StringBuilder
         Dim tableName As String
 
@@ -116,9 +116,9 @@ Public Class PRT100
             sb.Append(" AND a.DepNo >= @BegDepNo And a.DepNo <= @EndDepNo ")
             sb.Append(" Order By AccVoucher.VoucherID")
 
-            sdaSecond = New SqlDataAdapter(sb.ToString, ConnectionString)
+            sda = New SqlDataAdapter(sb.ToString, ConnectionString)
 
-            With sdaSecond.SelectCommand.Parameters
+            With sda.SelectCommand.Parameters
                 .Add("@BegID", SqlDbType.VarChar, 12).Value = mStrBegID
                 .Add("@EndID", SqlDbType.VarChar, 12).Value = mStrEndID
                 .Add("@BegDate", SqlDbType.DateTime, 8).Value = mstrBegDate
@@ -128,7 +128,7 @@ Public Class PRT100
                 .Add("@Type", SqlDbType.VarChar, 1).Value = mStrType
             End With
 
-            sdaSecond.Fill(ds, "AccVoucherDetail")
+            sda.Fill(ds, "AccVoucherDetail")
         Catch ex As Exception
             ' On error the user sees a message box and gets back whatever the DataSet holds,
             ' possibly nothing.
