@@ -14,7 +14,7 @@ Public Class GetData
     Public Function GetDataValue(ByRef strID As String, ByVal strFieldName As String, ByVal strKeyName As String) As String
         Dim sqlcmdItem As SqlClient.SqlCommand = Nothing
         Dim sqlconItem As SqlClient.SqlConnection
-        Dim strCount As String = ""
+        Dim strValue As String = ""
         Dim dtrData As SqlClient.SqlDataReader
         Dim ex As Exception
 
@@ -55,7 +55,7 @@ Public Class GetData
                 If Not IsDBNull(dtrData.Item(strFieldName)) Then
                     ' Trim removes trailing blanks, so a padded value such as "A01   " is returned
                     ' as "A01".
-                    strCount = CStr(dtrData.Item(strFieldName)).Trim
+                    strValue = CStr(dtrData.Item(strFieldName)).Trim
                 End If
             End If
         Catch ex
@@ -64,7 +64,7 @@ Public Class GetData
         'Close Connection 
         sqlconItem.Close()
 
-        Return strCount
+        Return strValue
     End Function
 
     '讀取品號資料
@@ -74,8 +74,7 @@ Public Class GetData
         Dim sqlcmdItem As SqlClient.SqlCommand
         Dim sqlconItem As SqlClient.SqlConnection
         Dim intCount As Integer
-        Dim strColumnName As String
-        Dim strCount As String = ""
+        Dim strTypeName As String
         Dim dtrData As SqlClient.SqlDataReader
         Dim ex As Exception
         ' There are four slots (0 to 3). A fifth column raises inside the Try, and the columns
@@ -97,8 +96,8 @@ Public Class GetData
                 ' or "False".
                 For intCount = 0 To dtrData.FieldCount - 1
                     strItemValue(intCount) = ""
-                    strColumnName = dtrData.GetFieldType(intCount).Name
-                    Select Case strColumnName
+                    strTypeName = dtrData.GetFieldType(intCount).Name
+                    Select Case strTypeName
                         Case "Decimal", "Double", "Single"
                             If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
                                 strItemValue(intCount) = dtrData.Item(intCount)
@@ -292,7 +291,7 @@ Public Class GetData
         Dim sqlconItem As SqlClient.SqlConnection
         Dim sqlcmdItem As SqlClient.SqlCommand
         Dim intCount As Integer
-        Dim strColumnName As String
+        Dim strTypeName As String
         Dim dtrData As SqlClient.SqlDataReader
         ' There are three slots (0 to 2). Unlike the text readers nothing is caught, so a read
         ' error or a fourth column reaches the caller after the connection is closed.
@@ -308,8 +307,8 @@ Public Class GetData
             If dtrData.Read Then
                 For intCount = 0 To dtrData.FieldCount - 1
                     dclTotalAMT(intCount) = 0
-                    strColumnName = dtrData.GetFieldType(intCount).Name
-                    Select Case strColumnName
+                    strTypeName = dtrData.GetFieldType(intCount).Name
+                    Select Case strTypeName
                         Case "Decimal", "Double", "Single"
                             If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
                                 dclTotalAMT(intCount) = dtrData.Item(intCount)
@@ -336,7 +335,7 @@ Public Class GetData
         Dim sqlconItem As SqlClient.SqlConnection
         Dim sqlcmdItem As SqlClient.SqlCommand
         Dim intCount As Integer
-        Dim strColumnName As String
+        Dim strTypeName As String
         Dim dtrData As SqlClient.SqlDataReader
         ' There are five slots (0 to 4).
         Dim strValue(4) As String
@@ -355,8 +354,8 @@ Public Class GetData
 
                 For intCount = 0 To dtrData.FieldCount - 1
                     strValue(intCount) = ""
-                    strColumnName = dtrData.GetFieldType(intCount).Name
-                    Select Case strColumnName
+                    strTypeName = dtrData.GetFieldType(intCount).Name
+                    Select Case strTypeName
                         Case "Decimal", "Double", "Single"
                             If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
                                 strValue(intCount) = dtrData.Item(intCount)
@@ -384,7 +383,7 @@ Public Class GetData
         Dim sqlconItem As SqlClient.SqlConnection
         Dim sqlcmdItem As SqlClient.SqlCommand
         Dim intCount As Integer
-        Dim strColumnName As String
+        Dim strTypeName As String
         Dim dtrData As SqlClient.SqlDataReader
         Dim strValue(3) As String
 
@@ -402,8 +401,8 @@ Public Class GetData
 
                 For intCount = 0 To dtrData.FieldCount - 1
                     strValue(intCount) = ""
-                    strColumnName = dtrData.GetFieldType(intCount).Name
-                    Select Case strColumnName
+                    strTypeName = dtrData.GetFieldType(intCount).Name
+                    Select Case strTypeName
                         Case "Decimal", "Double", "Single"
                             If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
                                 strValue(intCount) = dtrData.Item(intCount)
@@ -431,7 +430,7 @@ Public Class GetData
         Dim sqlconItem As SqlClient.SqlConnection
         Dim sqlcmdItem As SqlClient.SqlCommand
         Dim intCount As Integer
-        Dim strColumnName As String
+        Dim strTypeName As String
         Dim dtrData As SqlClient.SqlDataReader
         Dim strValue(3) As String
 
@@ -449,8 +448,8 @@ Public Class GetData
 
                 For intCount = 0 To dtrData.FieldCount - 1
                     strValue(intCount) = ""
-                    strColumnName = dtrData.GetFieldType(intCount).Name
-                    Select Case strColumnName
+                    strTypeName = dtrData.GetFieldType(intCount).Name
+                    Select Case strTypeName
                         Case "Decimal", "Double", "Single"
                             If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
                                 strValue(intCount) = dtrData.Item(intCount)
@@ -478,7 +477,7 @@ Public Class GetData
         Dim sqlconItem As SqlClient.SqlConnection
         Dim sqlcmdItem As SqlClient.SqlCommand
         Dim intCount As Integer
-        Dim strColumnName As String
+        Dim strTypeName As String
         Dim dtrData As SqlClient.SqlDataReader
         Dim strValue(3) As String
 
@@ -496,8 +495,8 @@ Public Class GetData
 
                 For intCount = 0 To dtrData.FieldCount - 1
                     strValue(intCount) = ""
-                    strColumnName = dtrData.GetFieldType(intCount).Name
-                    Select Case strColumnName
+                    strTypeName = dtrData.GetFieldType(intCount).Name
+                    Select Case strTypeName
                         Case "Decimal", "Double", "Single"
 
                             If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
@@ -557,7 +556,7 @@ Public Class GetData
         Dim sqlconItem As SqlClient.SqlConnection
         Dim sqlcmdItem As SqlClient.SqlCommand
         Dim intCount As Integer
-        Dim strColumnName As String
+        Dim strTypeName As String
         Dim dtrData As SqlClient.SqlDataReader
         ' There are eight slots (0 to 7).
         Dim strValue(7) As String
@@ -579,8 +578,8 @@ Public Class GetData
 
                 For intCount = 0 To dtrData.FieldCount - 1
                     strValue(intCount) = ""
-                    strColumnName = dtrData.GetFieldType(intCount).Name
-                    Select Case strColumnName
+                    strTypeName = dtrData.GetFieldType(intCount).Name
+                    Select Case strTypeName
                         Case "Decimal", "Double", "Single"
 
                             If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
@@ -596,8 +595,8 @@ Public Class GetData
                     End Select
                 Next
             End If
-        Catch ax As Exception
-            MessageBox.Show(ax.Message, "訊息", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        Catch ex As Exception
+            MessageBox.Show(ex.Message, "訊息", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
 
         sqlconItem.Close()
@@ -612,8 +611,8 @@ Public Class GetData
         Dim sqlcmdItem As SqlClient.SqlCommand
         Dim dtrData As SqlClient.SqlDataReader
         Dim intCount As Integer
-        Dim ax As Exception
-        Dim strColumnName As String
+        Dim ex As Exception
+        Dim strTypeName As String
         ' There are five slots (0 to 4), one more than the item reader.
         Dim strClassValue(4) As String
 
@@ -636,8 +635,8 @@ Public Class GetData
 
                 For intCount = 0 To dtrData.FieldCount - 1
                     strClassValue(intCount) = ""
-                    strColumnName = dtrData.GetFieldType(intCount).Name
-                    Select Case strColumnName
+                    strTypeName = dtrData.GetFieldType(intCount).Name
+                    Select Case strTypeName
                         Case "Decimal", "Double", "Single"
 
                             If Not (dtrData.IsDBNull(intCount)) AndAlso Not (IsNothing(dtrData.GetValue(intCount))) Then
@@ -653,8 +652,8 @@ Public Class GetData
                     End Select
                 Next
             End If
-        Catch ax
-            MessageBox.Show(ax.Message, "訊息", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        Catch ex
+            MessageBox.Show(ex.Message, "訊息", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
 
         'Close Connection 
