@@ -58,7 +58,6 @@ Public Class SY130
 
         ' Create SELECT sql command
         Dim sb As New StringBuilder
-        Dim myStr As String = SetSQL()
 
         ' Create Sql DataAdapters
         sb.Remove(0, sb.Length)
@@ -116,22 +115,15 @@ Public Class SY130
         ' Create relationship
         Dim dt1 As DataTable = ds.Tables(MasterTableName)
         Dim dt2 As DataTable = ds.Tables(DetailTableName)
-        Dim StrDtCol1 As String = "UserID"
-        Dim StrDtCol2 As String = "UsersUserAuthority"
-        Dim dr As DataRelation = CreateDataRelation(dt1, dt2, StrDtCol1, StrDtCol2)
+        Dim strKeyColumnName As String = "UserID"
+        Dim strRelationName As String = "UsersUserAuthority"
+        Dim dr As DataRelation = CreateDataRelation(dt1, dt2, strKeyColumnName, strRelationName)
         ds.Relations.Add(dr)
         sdaSY130Detail.Fill(ds, "Users.UsersUserAuthority")
 
         SetSqlCommand()
 
         Return ds
-    End Function
-
-    Private Function SetSQL() As String
-        Dim sb As New StringBuilder
-
-        Return sb.ToString
-
     End Function
 
     Protected Overrides Sub SetSqlCommand()
