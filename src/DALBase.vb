@@ -53,7 +53,6 @@ Public MustInherit Class DALBase
     ''' </summary>
     Protected Sub SetErrorMsg(ByVal messageText As String, ByVal messageNo As Integer)
         Dim MsgObj As New ErrorCatch
-        Dim sb As New StringBuilder()
 
         '查詢ErrNumber=MsgNumber的資料加入_MessageList以備查詢
         _MessageList.Append(MsgObj.ShowErrorMsgBox(messageNo, messageText))
