@@ -1,13 +1,13 @@
 ' Stands in for SQL Server: a TDS 7.4 listener on 127.0.0.1:1433 that hands every SQL batch,
 ' sp_executesql call and stored-procedure call on to MariaDB (database ACC) through MySqlConnector.
 Module Program
-    Public MariaDb As String
+    Public MariaDbConnectionString As String
     Public Cp950 As Encoding
 
     Sub Main()
         Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
         Cp950 = Encoding.GetEncoding(950)
-        MariaDb = If(Environment.GetEnvironmentVariable("ACC_MARIADB"), "Server=127.0.0.1;Port=3306;Database=ACC;User ID=acc;Password=acc") &
+        MariaDbConnectionString = If(Environment.GetEnvironmentVariable("ACC_MARIADB"), "Server=127.0.0.1;Port=3306;Database=ACC;User ID=acc;Password=acc") &
             ";AllowUserVariables=True;ConvertZeroDateTime=True"
         Dim listener As New TcpListener(IPAddress.Loopback, 1433)
         listener.Start()
@@ -174,7 +174,7 @@ Class Session
 
     Sub Login()
         Try
-            Db = New MySqlConnection(MariaDb)
+            Db = New MySqlConnection(MariaDbConnectionString)
             Db.Open()
             Exec("SET SESSION TRANSACTION ISOLATION LEVEL READ COMMITTED")
         Catch ex As Exception
@@ -486,7 +486,7 @@ Class Session
     End Function
 
     ' VarChar bytes are code page 950; Chr(255) arrives as 0xFF (U+F8F8) and goes on as U+FFFF, which sorts after every ID.
-    Shared Function Fix(s As String) As String
+    Shared Function Chr255ToMaxChar(s As String) As String
         Return s.Replace(ChrW(&HF8F8), ChrW(&HFFFF)).Replace(ChrW(&HFF), ChrW(&HFFFF))
     End Function
 
@@ -509,7 +509,7 @@ Class Session
                     b = r.ReadBytes(n)
                 End If
                 If ti.T = &HA5 OrElse ti.T = &HAD Then Return b
-                Return Fix(If(ti.T = &HA7 OrElse ti.T = &HAF, Cp950, Encoding.Unicode).GetString(b))
+                Return Chr255ToMaxChar(If(ti.T = &HA7 OrElse ti.T = &HAF, Cp950, Encoding.Unicode).GetString(b))
         End Select
         Dim len = r.ReadByte()
         If len = 0 Then Return DBNull.Value

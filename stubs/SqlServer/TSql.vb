@@ -30,8 +30,8 @@ Module TSql
 
     Function Rewrite(s As String) As String
         s = Regex.Replace(s, "(?<![`\w])(#+\w+)", "`$1`")
-        s = Fn(s, "convert", Function(a) If(a.Count = 3 AndAlso a(2) = "111", $"DATE_FORMAT({a(1)}, '%Y/%m/%d')", Nothing))
-        s = Fn(s, "dateadd", Function(a) If(a.Count <> 3, Nothing, $"DATE_ADD({a(2)}, INTERVAL ({a(1)}) DAY)"))
+        s = RewriteCalls(s, "convert", Function(a) If(a.Count = 3 AndAlso a(2) = "111", $"DATE_FORMAT({a(1)}, '%Y/%m/%d')", Nothing))
+        s = RewriteCalls(s, "dateadd", Function(a) If(a.Count <> 3, Nothing, $"DATE_ADD({a(2)}, INTERVAL ({a(1)}) DAY)"))
         s = AliasCase(s)
         Dim m = Regex.Match(s, "^select\s+(.*?)\s+into\s+(`#+\w+`)\s+(from\b.*)$", Opts)
         If m.Success Then s = $"CREATE TEMPORARY TABLE {m.Groups(2).Value} AS SELECT {m.Groups(1).Value} {m.Groups(3).Value}"
@@ -39,7 +39,7 @@ Module TSql
     End Function
 
     ' Rewrites every call name(args) from the innermost out; f returns Nothing to keep a call as it is.
-    Function Fn(s As String, name As String, f As Func(Of List(Of String), String)) As String
+    Function RewriteCalls(s As String, name As String, f As Func(Of List(Of String), String)) As String
         Dim calls = Regex.Matches(s, "\b" & name & "\s*\(", Opts)
         For k = calls.Count - 1 To 0 Step -1
             Dim st = calls(k).Index, i = st + calls(k).Length, a = i, depth = 0
