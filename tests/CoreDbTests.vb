@@ -1,4 +1,4 @@
-' The first database jobs: connection, log in, users, rights, system parameters, next numbers,
+' Connection, log in, users, rights, system parameters, next numbers,
 ' procedure runners, departments and users, and the SQL Server stand-in's own duties.
 Public Class CoreDbTests
 

@@ -1,7 +1,7 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-' The jobs that need no database: the helpers of Utility and AccDataHelper, ErrorCatch and the
-' current user.
+' What needs no database: the helpers of Utility and AccDataHelper, ErrorCatch and the current
+' user.
 Public Class HelperTests
 
     <Fact>

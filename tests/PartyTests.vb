@@ -30,14 +30,14 @@ Public Class PartyTests
         Exec("INSERT INTO UserAuthority(UserID, ProgramID, Running) VALUES (@p0, @p1, @p2)", user, program, running)
     End Sub
 
-    ' Three customers or suppliers p01-p03 for the filters: name, unified number, two phones,
+    ' Three customers or suppliers, prefix & 01-03, for the filters: name, unified number, two phones,
     ' address and last delivery/purchase date.
-    Private Shared Sub MakeParties(ByVal table As String, ByVal columns As String, ByVal p As String)
+    Private Shared Sub MakeParties(ByVal table As String, ByVal columns As String, ByVal prefix As String)
         For Each v As String In {"01|北方商行|61000001|02-2700-1111|0911-000111|台北市信義路1號|2024-01-10",
                                  "02|南方商行|61000002|07-3300-2222|0922-000222|高雄市中山路2號|2024-02-20",
                                  "03|北極公司|61000003|07-3300-3333|0933-000333|高雄市民族路3號|2024-03-30"}
             Exec("INSERT INTO " & table & "(" & columns & ") VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6)",
-                 (p & v).Split("|"c).Cast(Of Object).ToArray)
+                 (prefix & v).Split("|"c))
         Next
     End Sub
 

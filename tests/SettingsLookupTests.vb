@@ -35,15 +35,15 @@ Public Class SettingsLookupTests
 
     ' Settings are global: puts every acc…/com… value back and removes those the action added.
     Private Shared Sub KeepingSettings(ByVal action As Action)
-        Const Mine As String = "SELECT ParName, ParValue FROM SetParameter WHERE ParName LIKE 'acc%' OR ParName LIKE 'com%'"
-        Dim old As DataTable = Table(Mine)
+        Const SettingsQuery As String = "SELECT ParName, ParValue FROM SetParameter WHERE ParName LIKE 'acc%' OR ParName LIKE 'com%'"
+        Dim old As DataTable = Table(SettingsQuery)
         Try
             action()
         Finally
             For Each r As DataRow In old.Rows
                 Exec("REPLACE INTO SetParameter (ParName, ParValue) VALUES (@p0, @p1)", r(0), r(1))
             Next
-            For Each r As DataRow In Table(Mine).Rows
+            For Each r As DataRow In Table(SettingsQuery).Rows
                 If old.Select("ParName = '" & CStr(r(0)) & "'").Length = 0 Then Exec("DELETE FROM SetParameter WHERE ParName = @p0", r(0))
             Next
         End Try
