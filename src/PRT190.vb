@@ -108,8 +108,8 @@ Public Class PRT190
             objDa.SelectCommand = objCmd
             objDa.Fill(objDs, "LogBal")
 
-        Catch X As Exception
-            MessageBox.Show(X.Message, "訊息", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        Catch ex As Exception
+            MessageBox.Show(ex.Message, "訊息", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         Finally
             objConn.Close()
         End Try
